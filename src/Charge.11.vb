@@ -1,0 +1,5 @@
+Namespace SIM
+Partial Public Class Charge
+
+End Class
+End Namespace
