@@ -6,12 +6,12 @@ Imports SIM.BELTERIX.Configuration
 Namespace SIM
 Partial Public Class Charge
 
-	Private m_Card$, m_Track$, m_Member$, m_Expdate$, m_ClientID$, m_UserID$, m_UserPW$
-	Private m_Port$, m_IPAddress$, m_URL$
-	Private m_Baud$, m_DataBits$, m_Parity$
-	Private m_EnteredCashback$, m_EnteredTipAmount$
+	Private m_Card$
+	Private m_Port$
+	Private m_Baud$
+	Private m_EnteredCashback$
 
-    Private m_LP_MasterKey$, m_LP_MasterResellerID$
+    Private m_LP_MasterKey$
 
 #Region "--- Properties ---"
 
@@ -1124,7 +1124,7 @@ Partial Public Class Charge
 
             ' Only these pads need baud, data bits and parity; every other device passes
             ' unchecked.
-            Case DeviceType.ppdIxdara_1000, DeviceType.ppdIxdara_2000, DeviceType.ppdIxdara_SC5000, DeviceType.ppdIxdara_Vx810, DeviceType.ppdIxdara_Vx810_Duet, DeviceType.ppdIxdara_VSP200, DeviceType.ppdIxdara_Vx700
+            Case DeviceType.ppdVerifone_1000, DeviceType.ppdVerifone_2000, DeviceType.ppdVerifone_SC5000, DeviceType.ppdVerifone_Vx810, DeviceType.ppdVerifone_Vx810_Duet, DeviceType.ppdVerifone_VSP200, DeviceType.ppdVerifone_Vx700
 
                 If (m_Baud = String.Empty) Or _
                    (m_DataBits = String.Empty) Or _

@@ -565,7 +565,7 @@ Partial Public Class Charge
                                     ' succeeds or fails. Nothing below runs and no request is sent
                                     ' in this call. The swipe data comes back through the OPOS
                                     ' object's events.
-                                    If Not .ActivateMSR(Nothing).ReturnValue Then
+                                    If Not .ActivateMSR(Nothing).Result Then
                                         objLog.LogText("Charge.RequestCardSwipe", 2, 2, "Request card swipe failed")
                                         g_ErrorCode = 20
                                         g_ErrorDesc = "Device Error"

@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Xml
 Imports SIM.Security
-Imports Interop.SaxComm8
 Imports System.Threading
 Imports System.Security.Cryptography.X509Certificates
 
@@ -682,7 +681,7 @@ Partial Public Class Charge
 
                 msr.DeviceName = m_OPOSMSRName
 
-                If Not msr.ActivateMSR.a Then
+                If Not msr.ActivateMSR(Nothing).Result Then
                     objLog.LogText("Charge.RequestCardSwipe", 2, 2, "Request card swipe failed")
                     g_ErrorCode = GEC_DEVICE_ERR
                     g_ErrorDesc = "Device Error"

@@ -41,13 +41,13 @@ Partial Public Class Charge
         With PinPad
             If .IsInitialized = True Then
                 Select Case Device
-                    Case DeviceType.ppdIxdara_SC5000, DeviceType.ppdIxdara_Mx830, _
-                                DeviceType.ppdIxdara_Mx850, DeviceType.ppdIxdara_Mx870, _
-                                DeviceType.ppdIxdara_SC5000_Interac, DeviceType.ppdIxdara_Mx860, _
-                                DeviceType.ppdIxdara_Vx810, DeviceType.ppdIxdara_Vx810_Duet, _
-                                DeviceType.ppdIxdara_Vx810_Interac, DeviceType.ppdIxdara_Vx810_Duet_Interac, _
-                                DeviceType.ppdIxdara_Mx880, DeviceType.ppdIxdara_VSP200, _
-                                DeviceType.ppdIxdara_Mx760, DeviceType.ppdIxdara_Vx700
+                    Case DeviceType.ppdVerifone_SC5000, DeviceType.ppdVerifone_Mx830, _
+                                DeviceType.ppdVerifone_Mx850, DeviceType.ppdVerifone_Mx870, _
+                                DeviceType.ppdVerifone_SC5000_Interac, DeviceType.ppdVerifone_Mx860, _
+                                DeviceType.ppdVerifone_Vx810, DeviceType.ppdVerifone_Vx810_Duet, _
+                                DeviceType.ppdVerifone_Vx810_Interac, DeviceType.ppdVerifone_Vx810_Duet_Interac, _
+                                DeviceType.ppdVerifone_Mx880, DeviceType.ppdVerifone_VSP200, _
+                                DeviceType.ppdVerifone_Mx760, DeviceType.ppdVerifone_Vx700
                         .TimeOut = m_SwipeTimeout
                         If .RequestManualCardEntry(SwipeTimeout) Then
                             Card = .GetCard
@@ -382,8 +382,8 @@ Partial Public Class Charge
         Try
             ' Signature capture is attempted only on the Mx830, Mx850, Mx860, Mx870 and Mx880. Any
             ' other device leaves the method without prompting.
-            If m_Device <> DeviceType.ppdIxdara_Mx830 And m_Device <> DeviceType.ppdIxdara_Mx880 And _
-                        m_Device <> DeviceType.ppdIxdara_Mx850 And Device <> DeviceType.ppdIxdara_Mx870 And Device <> DeviceType.ppdIxdara_Mx860 Then Exit Sub
+            If m_Device <> DeviceType.ppdVerifone_Mx830 And m_Device <> DeviceType.ppdVerifone_Mx880 And _
+                        m_Device <> DeviceType.ppdVerifone_Mx850 And Device <> DeviceType.ppdVerifone_Mx870 And Device <> DeviceType.ppdVerifone_Mx860 Then Exit Sub
             If Not b_SignatureRequired Then Exit Sub
             ' Only a result of APPROVED, CAPTURED or STORED, in any letter case, leads to a
             ' signature request.

@@ -211,6 +211,53 @@ Partial Public Class Charge
     End Enum
 
     Delegate Sub ErrEventHandler()
+    Delegate Sub CancelEventHandler()
+    Delegate Sub CardSwipeEventHandler()
+
+    ''' <summary>
+    ''' The same numbers as Communications.CommType, since the code casts between the two.
+    ''' </summary>
+    Public Enum CommType
+        IP = 0
+        URL = 1
+        DIAL = 2
+        RetryURL = 3
+    End Enum
+
+    Private Const GEC_DEVICE_ERR As Integer = Errors.ERR_DEVICE_ERROR
+
+    Private Enum ErrorCodes
+        NO_ERROR = 0
+        ERR_INVALID_CC_NUMBER = 21
+    End Enum
+
+    Private Enum ActionType
+        STANDARD = objLog.ERRLOG
+    End Enum
+
+    Private Enum LogLevels
+        [Error] = objLog.ERRLOG
+        Informational = objLog.INFO
+        Debug = objLog.DEBUG
+    End Enum
+
+    Private Enum DebugLevels
+        Major = objLog.ERRLOG
+        Minor = objLog.INFO
+        Detailed = objLog.DEBUG
+    End Enum
+
+    ''' <summary>
+    ''' How PinPad.ResetPinPad shows its text.
+    ''' </summary>
+    Private Enum DisplayOptions
+        CenterDisplay = 0
+        Warning = 1
+    End Enum
+
+    Private Enum MxToneSet
+        TONESET_FAIL = 1
+    End Enum
 
     ''' <summary>
     ''' The fixed lengths total 64 characters (16+1+6+1+8+32). VBFixedString is honored by Visual
@@ -225,5 +272,26 @@ Partial Public Class Charge
         <VBFixedString(32)> Public Blank As String
     End Structure
 
+End Class
+
+''' <summary>
+''' Marks a Get* result as one the RiTA or PCCharge reply fills, with the prefix of its field.
+''' </summary>
+<AttributeUsage(AttributeTargets.Method Or AttributeTargets.Property)>
+Friend NotInheritable Class RitatokenAttribute
+    Inherits Attribute
+    Public ReadOnly Prefix As String
+    Public Sub New(ByVal prefix As String)
+        Me.Prefix = prefix
+    End Sub
+End Class
+
+<AttributeUsage(AttributeTargets.Method Or AttributeTargets.Property)>
+Friend NotInheritable Class PcctokenAttribute
+    Inherits Attribute
+    Public ReadOnly Prefix As String
+    Public Sub New(ByVal prefix As String)
+        Me.Prefix = prefix
+    End Sub
 End Class
 End Namespace

@@ -347,7 +347,7 @@ Friend Class Communications
                         Do
                             bytesRead = netStream.Read(recBuff, 0, recBuff.Length)
                             reply = reply & System.Text.Encoding.ASCII.GetString(recBuff, 0, bytesRead)
-                        Loop Until reply.EndsWith("." & vbCrLf)
+                        Loop Until reply.EndsWith("." & vbCrLf) OrElse bytesRead = 0
                     End If
                     objLog.LogText("Comm.TCP", ErrorLevel.Information, LogLevel.Verbose, "Bytes Read " & objTCPClient.ReceiveBufferSize & ". Closing socket")
 
@@ -428,7 +428,7 @@ Friend Class Communications
                         Do
                             bytesRead = stream.Read(recBuff, 0, recBuff.Length)
                             reply = reply & System.Text.Encoding.ASCII.GetString(recBuff, 0, bytesRead)
-                        Loop Until reply.EndsWith("." & vbCrLf)
+                        Loop Until reply.EndsWith("." & vbCrLf) OrElse bytesRead = 0
                     End If
                     objLog.LogText("Comm.SSL", ErrorLevel.Information, LogLevel.Verbose, "Bytes Read " & socket.ReceiveBufferSize & ". Closing socket")
 

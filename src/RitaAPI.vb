@@ -3466,10 +3466,7 @@ Class RitaAPI
 
         'Here is where you remove .. from message..
         If b_UseTIMPassthrough Then
-            Dim iIndex As Integer
-
-            iIndex = XMLStream.LastIndexOf(".")
-            XMLStream = XMLStream.Remove(iIndex, XMLStream.Length - iIndex)
+            XMLStream = Regex.Replace(XMLStream, "[\n\r.]*$", "")
         End If
 
         StrRead = New StringReader(XMLStream)
@@ -3664,10 +3661,7 @@ Class RitaAPI
 
         'Here is where you remove .. from message..
         If b_UseTIMPassthrough Then
-            Dim iIndex As Integer
-
-            iIndex = XMLStream.LastIndexOf(".")
-            XMLStream = XMLStream.Remove(iIndex, XMLStream.Length - iIndex)
+            XMLStream = Regex.Replace(XMLStream, "[\n\r.]*$", "")
         End If
 
         StrRead = New StringReader(XMLStream)

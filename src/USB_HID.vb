@@ -344,12 +344,12 @@ Friend Class USBInterface
             ' device index after the first connect does not change the device.
             If usbdevice Is Nothing Then
                 ' Get all attached HID devices
-                Dim devices As IDevice() = DeviceFactory.Enumerate(UInt16.Parse(usbVID), UInt16.Parse(usbPID))
+                Dim devices As Global.Hid.IDevice() = DeviceFactory.Enumerate(UInt16.Parse(usbVID), UInt16.Parse(usbPID))
                 If devices.Length < 1 Then
                     objLog.LogText("USBInterface:Connect", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "No devices found.")
                 Else
                     Dim winDevice As Win32Device = Nothing
-                    For Each dev As IDevice In devices
+                    For Each dev As Global.Hid.IDevice In devices
                         For Each winDevice In (CType(dev, Win32DeviceSet)).UnallocatedDevices
                             objLog.LogText("USBInterface:GetDeviceList", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "Found: " & winDevice.Name & ":" & CStr(CUInt(winDevice.VendorID)) & ":" & CStr(CUInt(winDevice.ProductID)))
                             usbdevice = winDevice
@@ -385,12 +385,12 @@ Friend Class USBInterface
 
         Try
             ' Get all attached HID devices
-            Dim devices As IDevice() = DeviceFactory.Enumerate()
+            Dim devices As Global.Hid.IDevice() = DeviceFactory.Enumerate()
             If devices.Length < 1 Then
                 objLog.LogText("USBInterface:GetDeviceList", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "No devices found.")
             Else
                 Dim winDevice As Win32Device = Nothing
-                For Each dev As IDevice In devices
+                For Each dev As Global.Hid.IDevice In devices
                     For Each winDevice In (CType(dev, Win32DeviceSet)).UnallocatedDevices
                         objLog.LogText("USBInterface:GetDeviceList", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "Found: " & winDevice.Name & ":" & CStr(CUInt(winDevice.VendorID)) & ":" & CStr(CUInt(winDevice.ProductID)))
                         ' The three ID lists stay parallel to deviceList by index. They are

@@ -50,6 +50,10 @@ Namespace SIM.DeviceHandler
             Throw New NotImplementedException("Method not supported by child class.")
         End Function
 
+        Friend MustOverride Function Initialize() As Result
+        Friend MustOverride Function ClosePort() As Result
+        Friend MustOverride Function Reset() As Result
+
     End Class
 
     Friend Class Result

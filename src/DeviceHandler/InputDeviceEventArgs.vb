@@ -22,6 +22,8 @@ Namespace SIM.DeviceHandler
 
         Function ActivateMSR(ByVal argList As Hashtable) As Result 'Interface function used to active the MSR
         Function DeactivateMSR(ByVal argList As Hashtable) As Result 'Interface function used to inactive the MSR
+        Property EnableManualRollOver() As Boolean
+        Property MaxSwipeAttempts() As Integer
 
         Enum MSRState 'Represent the state of the reader
             CON_MSR_STATE_INACTIVE

@@ -40,10 +40,10 @@ Friend Class Mx800Series
 #End Region
 #Region "->Event delegates"
 
-    Friend Event CardSwipe As IMSRSupport.CardSwipeEventHandler
-    Friend Event SwipeCancel As IMSRSupport.SwipeCancelEventHandler
-    Friend Event SwipeTimout As IMSRSupport.SwipeTimoutEventHandler
-    Friend Event SwipeError As IMSRSupport.SwipeErrorEventHandler
+    Friend Event CardSwipe As IMSRSupport.CardSwipeEventHandler Implements IMSRSupport.CardSwipe
+    Friend Event SwipeCancel As IMSRSupport.SwipeCancelEventHandler Implements IMSRSupport.SwipeCancel
+    Friend Event SwipeTimout As IMSRSupport.SwipeTimoutEventHandler Implements IMSRSupport.SwipeTimout
+    Friend Event SwipeError As IMSRSupport.SwipeErrorEventHandler Implements IMSRSupport.SwipeError
 
 #End Region
 #Region "->Private Variables"
@@ -381,7 +381,7 @@ Friend Class Mx800Series
 #End Region
 #Region "IMSRSupport Interface Methods"
 
-    Friend Property EnableManualRollOver() As Boolean
+    Friend Property EnableManualRollOver() As Boolean Implements IMSRSupport.EnableManualRollOver
         Get
             Return _EnableManualRollOver
         End Get
@@ -390,7 +390,7 @@ Friend Class Mx800Series
         End Set
     End Property
 
-    Friend Property MaxSwipeAttempts() As Integer
+    Friend Property MaxSwipeAttempts() As Integer Implements IMSRSupport.MaxSwipeAttempts
         Get
             Return _MaxSwipeAttempts
         End Get

@@ -506,7 +506,7 @@ Namespace SIM.DeviceHandler
         ''' <summary>
         ''' This method is not implemented for this device.
         ''' </summary>
-        Friend Property MaxSwipeAttempts() As Integer
+        Friend Property MaxSwipeAttempts() As Integer Implements IMSRSupport.MaxSwipeAttempts
             Get
                 Return 0
             End Get
