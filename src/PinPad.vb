@@ -3040,7 +3040,7 @@ Namespace SIM
                     Try
                         currentChar = Chr(SP.ReadChar)
                         mymsg.Append(currentChar)
-                        If Regex.IsMatch(mymsg.ToString(), "") Then
+                        If Regex.IsMatch(mymsg.ToString(), "[" & STX & SI & "][^" & ETX & SO & "]*[" & ETX & SO & "].") Then
                             Exit Do
                         End If
                     Catch ex As Exception

@@ -2655,7 +2655,7 @@ Friend Class Mx800Series
                     Throw New TimeoutException("IP read timeout. Timeout:" & TimeOut)
                 End If
 
-            Loop Until Regex.IsMatch(sb.ToString, "") Or sb.ToString.Equals(EOT)
+            Loop Until Regex.IsMatch(sb.ToString, SYN & ".+" & ETX) Or sb.ToString.Equals(EOT)
 
             objLog.LogText("Mx800Series.IP_DataReceived", 2, 2, "Full data packet recieved")
 
@@ -2771,7 +2771,7 @@ Friend Class Mx800Series
                     Throw New TimeoutException("Serial read timeout. Timeout:" & TimeOut)
                 End If
 
-            Loop Until Regex.IsMatch(sb.ToString, "") Or sb.ToString.Equals(EOT)
+            Loop Until Regex.IsMatch(sb.ToString, SYN & ".+" & ETX) Or sb.ToString.Equals(EOT)
 
             objLog.LogText("Mx800Series.SP_DataReceived", 2, 2, "Full data packet recieved")
 

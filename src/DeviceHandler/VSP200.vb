@@ -1002,7 +1002,7 @@ Namespace SIM.DeviceHandler
                         Throw New TimeoutException("Serial read timeout. Timeout:" & TimeOut)
                     End If
 
-                Loop Until Regex.IsMatch(memData.ToString, "") Or memData.ToString.Equals(ChrW(4))
+                Loop Until Regex.IsMatch(memData.ToString, "\x02.+\x03") Or memData.ToString.Equals(ChrW(4))
 
                 objLog.LogText("VSP200.SP_DataReceived", 2, 2, "Full data packet recieved")
 

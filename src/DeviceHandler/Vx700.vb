@@ -1177,7 +1177,7 @@ Namespace SIM.DeviceHandler
                     If Now > dTimeOut Then
                         Throw New TimeoutException("Serial read timeout. Timeout:" & TimeOut)
                     End If
-                Loop Until Regex.IsMatch(sData.ToString, "")
+                Loop Until Regex.IsMatch(sData.ToString, "\x02.+\x03.{1}")
 
                 objLog.LogText("Vx700.SP_DataReceived", 2, 2, "Full data packet recieved")
 
