@@ -15,8 +15,8 @@ Namespace SIM
 ''' </summary>
 ''' <remarks>
 ''' Request: XML_REQUEST holding one element per request property that is set (not empty), named
-''' after the property in upper case (ACTION, CARD, EXPDATE, AMOUNT, TROUTD, USER, TRACK, PINBLOCK,
-''' KSN ...), in the order of RequestFields. Reply: XML_REQUEST/RESPONSE holding one element per
+''' after the property in upper case (ACTION, AMOUNT, TROUTD, USER ...; card data under the names
+''' of MaskedNames: ACCT_NUM, EXP_DATE, TRACK_DATA, PIN_BLOCK ...), in the order of RequestFields. Reply: XML_REQUEST/RESPONSE holding one element per
 ''' Resp property, named after the property without "Resp" in upper case (RESULT, AUTH, TROUTD,
 ''' REFERENCE, BATCHNUM, GIFTCARDBALANCE ...). A key-load reply has COMMAND "CMD_MAC" and
 ''' INTERACDATA "TPK=..;TAK=..;MACBLOCK=..;MACDATA=..", which ParseOMCResponse splits.
@@ -46,6 +46,14 @@ Namespace SIM
 Class PCChargeAPI
 
     ' The request properties in the order BuildPCCXML writes them.
+    ''' <summary>
+    ''' Card data goes out under the element names objLog.MaskRequest masks in the logs and in
+    ''' GetXMLRequest.
+    ''' </summary>
+    Private Shared ReadOnly MaskedNames As New Dictionary(Of String, String) From {
+        {"Card", "ACCT_NUM"}, {"ExpDate", "EXP_DATE"}, {"Track", "TRACK_DATA"}, {"PinBlock", "PIN_BLOCK"},
+        {"UserPW", "USER_PW"}, {"KSN", "KEY_SERIAL_NUMBER"}, {"MACBlock", "MAC_BLOCK"}}
+
     Private Shared ReadOnly RequestFields() As String = Split("Action User UserPW MerchantNumber Processor " &
         "Card ExpDate Track Member Manual CardPresent Amount Cashback Surcharge GratuityAmount " &
         "EstGratuityAmount TaxAmt TaxExempt TroutD Ticket Reference AuthCode Force Offline PinBlock KSN " &
@@ -679,7 +687,7 @@ Class PCChargeAPI
                 ' WriteElementString escapes the value text.
                 For Each sName As String In RequestFields
                     sValue = CStr(CallByName(Me, sName, CallType.Get))
-                    If Not String.IsNullOrEmpty(sValue) Then .WriteElementString(sName.ToUpperInvariant, sValue)
+                    If Not String.IsNullOrEmpty(sValue) Then .WriteElementString(If(MaskedNames.ContainsKey(sName), MaskedNames(sName), sName.ToUpperInvariant), sValue)
                 Next
                 .WriteEndElement()
                 .Flush()

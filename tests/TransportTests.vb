@@ -1,6 +1,7 @@
 ''' <summary>The payment host stand-in, started once in this process for every test that needs it.</summary>
 Friend Module TestHost
-    Public ReadOnly Host As SIMHost.Host = SIMHost.Host.Start({"--rita", "0", "--http", "0", "--http2", "0", "--bin", "0", "--dial", "0"})
+    Public ReadOnly PccFolder As String = Path.Combine(Path.GetTempPath(), "sim-pcc-" & Diagnostics.Process.GetCurrentProcess().Id)
+    Public ReadOnly Host As SIMHost.Host = SIMHost.Host.Start({"--rita", "0", "--http", "0", "--http2", "0", "--bin", "0", "--dial", "0", "--pcc", "0", "--pcc-dir", PccFolder})
 
     Public Function Url(ByVal name As String) As String
         Return "http://127.0.0.1:" & Host.Port(name) & "/ipcharge"

@@ -2,7 +2,7 @@
 ' over TCP (src/Communications.vb TCPTransaction), IPCharge over HTTP (URLPost, URLPostRetry), the Bin
 ' Manager (src/BinManager.vb) and the IPCharge dial-in line behind the SaxComm8 modem
 ' (src/BELTERIX/SIM/Modem.vb). Listens on 127.0.0.1 only; every listener answers from one Ledger.
-'   mono SIMHost.exe [--rita PORT] [--http PORT] [--http2 PORT] [--bin PORT] [--dial PORT] [--http-offline] [--verbose]
+'   mono SIMHost.exe [--rita PORT] [--http PORT] [--http2 PORT] [--bin PORT] [--dial PORT] [--pcc PORT] [--pcc-dir DIR] [--http-offline] [--verbose]
 Namespace SIMHost
 
     Public Class Host
@@ -37,7 +37,7 @@ Namespace SIMHost
                 h = Start(args)
             Catch ex As Exception
                 Console.Error.WriteLine("SIMHost: " & ex.Message)
-                Console.Error.WriteLine("usage: mono SIMHost.exe [--rita PORT] [--http PORT] [--http2 PORT] [--bin PORT] [--dial PORT] [--http-offline] [--verbose]")
+                Console.Error.WriteLine("usage: mono SIMHost.exe [--rita PORT] [--http PORT] [--http2 PORT] [--bin PORT] [--dial PORT] [--pcc PORT] [--pcc-dir DIR] [--http-offline] [--verbose]")
                 Environment.Exit(2)
                 Return
             End Try
@@ -64,6 +64,10 @@ Namespace SIMHost
                             If i + 1 >= args.Length Then Throw New ArgumentException("--" & name & " needs a port")
                             i += 1
                             h.Listen(name, Integer.Parse(args(i), CultureInfo.InvariantCulture))
+                        Case "pcc", "pcc-dir"
+                            If i + 1 >= args.Length Then Throw New ArgumentException("--" & name & " needs a value")
+                            i += 1
+                            If name = "pcc" Then h.m_Ports(name) = PCChargeHost.StartTcp(Integer.Parse(args(i), CultureInfo.InvariantCulture)) Else PCChargeHost.StartFileDrop(args(i))
                         Case Else
                             Throw New ArgumentException("unknown option " & args(i))
                     End Select
@@ -83,6 +87,7 @@ Namespace SIMHost
 
         Public Sub [Stop]()
             m_Stopping = True
+            PCChargeHost.Stop()
             For Each l In m_Listeners
                 l.Stop()
             Next
