@@ -1228,6 +1228,11 @@ Namespace SIM
                     objLog.LogText(Me.GetType.Name & ".ConfirmTransData", LogSeverity.info, 2, "Exit")
                     Return True
                 End If
+                If b_cancelled Then
+                    g_ErrorCode = 34
+                    g_ErrorDesc = INFO_CUST_CANC
+                    Return False
+                End If
 
                 Application.DoEvents()
             Loop Until Now > TransConfirmTimeout
@@ -1527,7 +1532,7 @@ Namespace SIM
                 End If
 
                 Application.DoEvents()
-            Loop Until Now > timeoutAt
+            Loop Until Now > timeoutAt Or b_cancelled
             objLog.LogText(Me.GetType.Name & ".PerformInteracRequest", LogSeverity.info, 2, "Exit")
             b_TransConfirmed = False
             Return False
@@ -1782,6 +1787,8 @@ Namespace SIM
                         res = objMx800Series.GetAccountType(vals)
                         If res.ResultStatus = DeviceHandler.Result.RStatus.TRANSACTION_CANCELED Then
                             res.ResultText = "CANCELED"
+                        ElseIf res.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_EOT Then
+                            RaiseEvent Cancel()
                         ElseIf res.ResultStatus = DeviceHandler.Result.RStatus.TIMEOUT Then
                             res.ResultText = "TIMEOUT"
                         End If

@@ -333,6 +333,7 @@ Friend Class Mx800Series
                 objLog.LogText("Mx800Series.Reset", 2, 2, "CancelAsync")
                 bgTimer.CancelAsync()
             End If
+            If CommType = PinPad.MxCommType.IP AndAlso MXIP.MonitorBuffer.IsBusy Then MXIP.MonitorBuffer.CancelAsync()
 
             Dim reqData As String = Nothing
             Dim msg As String = Nothing
@@ -1429,7 +1430,7 @@ Friend Class Mx800Series
                     If result.b Then
                         objLog.LogText("Mx800Series.GetCashBack", 2, 2, "Parse event data...")
                         result = ParseXEVTResponse(result.ResultText)
-                        result = New Result(result.ResultText.Trim.Equals("2"))
+                        result = New Result(result.b AndAlso result.ResultText.Trim.Equals("2"))
                     Else
                         objLog.LogText("Mx800Series.GetCashBack", 2, 2, "Error reading form event...")
                     End If
@@ -1475,7 +1476,7 @@ Friend Class Mx800Series
                             End If
                         End If
 
-                        If result.ResultStatus = Result.RStatus.RECIEVED_EOT Or result.ResultStatus = Result.RStatus.TRANSACTION_CANCELED Then
+                        If result.ResultStatus = Result.RStatus.RECIEVED_EOT Or result.ResultStatus = Result.RStatus.TRANSACTION_CANCELED Or result.ResultStatus = Result.RStatus.TIMEOUT Then
                             Exit Do
                         End If
 
@@ -2888,6 +2889,7 @@ Friend Class Mx800Series
 
                 Thread.Sleep(100)
             Loop
+            If bgTimer.CancellationPending Then e.Cancel = True
 
         Catch ex As Exception
             objLog.LogText("Mx800Series.bgTimer_DoWork", 0, 0, ex.Message)
