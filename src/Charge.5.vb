@@ -561,17 +561,13 @@ Partial Public Class Charge
                                         .TimeOut = m_SwipeTimeout.ToString
                                     End If
                                     .DeviceName = m_OPOSMSRName
-                                    ' On the OPOS path, Process ends here whether activation
-                                    ' succeeds or fails. Nothing below runs and no request is sent
-                                    ' in this call. The swipe data comes back through the OPOS
-                                    ' object's events.
+                                    ' The swipe data comes back through the OPOS object's
+                                    ' events, which the wait below watches for.
                                     If Not .ActivateMSR(Nothing).Result Then
                                         objLog.LogText("Charge.RequestCardSwipe", 2, 2, "Request card swipe failed")
                                         g_ErrorCode = 20
                                         g_ErrorDesc = "Device Error"
                                         Return False
-                                    Else
-                                        Return True
                                     End If
                                 End With
 

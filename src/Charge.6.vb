@@ -604,7 +604,8 @@ Partial Public Class Charge
     Private Sub USBHID_USBError() Handles USBHID.USBError, OPOSMsr.SwipeError
         objLog.LogText("USBError", 0, 0, "Error Event Fired.  Error: " & g_ErrorCode & ", ErrorDesc: " & g_ErrorDesc)
         If IsInitialized Then PinPad.ResetPinPad(m_DisplayString, MxToneSet.TONESET_FAIL)
-
+        ' Process stops waiting for a card and keeps the reader's error code.
+        b_SwipeReadError = True
         Payment_Status = Payment_State.Idle
         RaiseEvent Err()
     End Sub

@@ -244,7 +244,7 @@ Partial Public Class Charge
                 Else
                     ' Val gives 0 for empty or non-numeric text, so an absent or zero cashback is
                     ' cleared to empty.
-                    If Val(m_Cashback) <= 0 Then
+                    If Val(m_CustomerCashBack) <= 0 Then
                         m_Cashback = String.Empty
                     Else
                         m_EnteredCashback = Convert.ToDouble(m_CustomerCashBack)

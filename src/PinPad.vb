@@ -1010,6 +1010,7 @@ Namespace SIM
                                             Case Asc(EOT)
                                                 g_ErrorCode = 34
                                                 g_ErrorDesc = INFO_CUST_CANC
+                                                b_cancelled = True
                                                 objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, "Customer hit cancel or clear button")
                                             Case Asc(ACK)
                                                 'Got the ack
@@ -1276,7 +1277,7 @@ Namespace SIM
 
                 Select Case m_Device
                     Case DeviceType.ppdVerifone_VSP200
-                        objVSP200.Reset()
+                        RtnVal = objVSP200.Reset().b
 
                     Case DeviceType.ppdVerifone_1000, DeviceType.ppdVerifone_2000, DeviceType.ppdVerifone_SC5000, DeviceType.ppdVerifone_Vx810, DeviceType.ppdVerifone_Vx810_Duet
                         With SP
@@ -1624,6 +1625,11 @@ Namespace SIM
                     End If
 
                     RtnVal = ActivateMSR()
+
+                Case DeviceType.ppdVerifone_Vx810, DeviceType.ppdVerifone_Vx810_Duet
+                    ' These pads send a swipe unasked; the prompt is all they need, as in Process.
+                    ChangeDisplay("Slide card")
+                    RtnVal = True
 
             End Select
             objLog.LogText(Me.GetType.Name & ".RequestCardSwipe", LogSeverity.info, 2, "Exit")

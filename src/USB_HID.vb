@@ -113,6 +113,9 @@ Namespace SIM
             objLog.LogText("USB_HID.RequestCardSwipe", LOG_DEBUG_ERROR, Log.TraceLevel.TraceErrors, g_ErrorDesc)
             objLog.LogText("USB_HID.RequestCardSwipe", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "Exit")
             RaiseEvent USBError()
+        Finally
+            ' usbBuffer is Shared: a handler left attached would take the next reader's swipe.
+            DisableUSBBufferEvent(AddressOf DataIncoming)
         End Try
     End Sub
 
@@ -474,8 +477,8 @@ Friend Class USBInterface
 
     Public Sub EnableUSBBufferEvent(ByVal eHandler As System.EventHandler)
         If b_BufferHasHandler = False Then
-            ' The flag is per instance while usbBuffer is Shared, so two instances can each attach
-            ' a handler and both receive every swipe.
+            ' The flag is per instance while usbBuffer is Shared, so RequestCardSwipe detaches
+            ' its handler when it is done.
             AddHandler USBInterface.usbBuffer.Changed, eHandler
             b_BufferHasHandler = True
         End If

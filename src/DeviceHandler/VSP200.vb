@@ -76,7 +76,7 @@ Namespace SIM.DeviceHandler
                                         "(?:" & _
                                         "(?<account>[^\x1C]*)" & _
                                         "\x1C" & _
-                                        "(?<exp>[^\x1C]*)" & _
+                                        "(?<exp>[^\x1C\x03]*)" & _
                                         "){0,1}"
 
                 'create match object
