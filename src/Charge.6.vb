@@ -554,13 +554,14 @@ Partial Public Class Charge
         RaiseEvent Cancel()
     End Sub
     Private Sub PinPad_CardSwipe() Handles PinPad.CardSwipe
-        ' The flag and card fields are set before CardSwipe is raised, so handlers can read them.
-        b_CardSwiped = True
+        ' The card fields are set before the flag, which Process may be polling on another thread,
+        ' and both before CardSwipe is raised, so handlers can read them.
         objLog.LogText("PinPadSwipe", 1, 1, "Card Swipe Event Fired. Setting Card Properties")
         m_Card = PinPad.GetCard
         m_Expdate = PinPad.GetExpDate
         m_Track = PinPad.GetTrackData
         m_Member = PinPad.GetMember
+        b_CardSwiped = True
         ' m_RFID is updated only on this path; USB and OPOS swipes leave its previous value.
         If PinPad.IsRFID = True Then m_RFID = "1" Else m_RFID = "0"
         RaiseEvent CardSwipe()

@@ -48,7 +48,6 @@ Partial Public Class Charge
                     Return False
                 End If
                 KeyPointer = RiTA.RespKeyPointer
-                MACData = RiTA.RespMACData
             End If
 
         Else
@@ -188,11 +187,7 @@ Partial Public Class Charge
                         objLog.LogText("Process", 1, 1, "******************************Transaction Complete******************************")
                         Return False
                     Else
-                        ' MACData from a key load done at the start of this method is kept, and
-                        ' the transaction reply's MACData is used only when no key load ran.
-                        If String.IsNullOrEmpty(MACData) Then
-                            MACData = RiTA.RespMACData
-                        End If
+                        MACData = RiTA.RespMACData
 
                         'Send MACData to device and write MACBlock to output xml
                         If Me.PinPad.PerformInteracRequest(CType(m_LanguageCode, PinPad.LanguageCode), CmdType, m_Amount, m_Card, MACData) Then
@@ -236,23 +231,10 @@ Partial Public Class Charge
                                         MACBlock = RiTAParams.RespMACBlock
                                         MACData = RiTAParams.RespMACData
 
-                                        ' The pointer file is overwritten before the device key
-                                        ' load is tried. If that load fails, DeviceExt.txt already
-                                        ' holds the new pointer.
-                                        If Not String.IsNullOrEmpty(RiTAParams.RespKeyPointer) Then
-                                            'Write Key Pointer to a text file so the system knows it exists upon the next transaction response
-                                            objLog.LogText("ProCD", 2, 2, "Writing Key Pointer to config file")
-                                            ' CreateText replaces any existing file, so only the
-                                            ' latest pointer is kept.
-                                            Dim KPointerWriter As StreamWriter = File.CreateText("DeviceExt.txt")
-                                            KPointerWriter.WriteLine(RiTA.RespKeyPointer)
-                                            KPointerWriter.Close()
-                                        End If
-
                                         'Check KeyLoad variables
                                         If Not String.IsNullOrEmpty(MACData) And Not String.IsNullOrEmpty(MACBlock) And Not String.IsNullOrEmpty(TPK) And Not String.IsNullOrEmpty(TAK) Then
 
-                                            If Not Me.PinPad.KeyLoadRequest(CType(m_LanguageCode, PinPad.LanguageCode), MACBlock, TPK, TAK, MACData) Then
+                                            If Not (Me.PinPad.KeyLoadRequest(CType(m_LanguageCode, PinPad.LanguageCode), MACBlock, TPK, TAK, MACData) AndAlso PinPad.GetKeyLoadResponseCode = "00") Then
 
                                                 'KeyLoad from within transaction failed.. now check debit response
                                                 If RiTAParams.RespResult.ToUpper() = "CAPTURED" Then
@@ -290,6 +272,17 @@ Partial Public Class Charge
                                                 End If
 
                                             Else
+                                                ' The pointer file is written only once the pad has the
+                                                ' new keys, so a failed load leaves the old pointer.
+                                                If Not String.IsNullOrEmpty(RiTAParams.RespKeyPointer) Then
+                                                    'Write Key Pointer to a text file so the system knows it exists upon the next transaction response
+                                                    objLog.LogText("ProCD", 2, 2, "Writing Key Pointer to config file")
+                                                    ' CreateText replaces any existing file, so only the
+                                                    ' latest pointer is kept.
+                                                    Dim KPointerWriter As StreamWriter = File.CreateText("DeviceExt.txt")
+                                                    KPointerWriter.WriteLine(RiTA.RespKeyPointer)
+                                                    KPointerWriter.Close()
+                                                End If
                                                 'Keyload from within transaction was successful display PinPad Response message
                                                 Me.PinPad.DisplayAuthResponse(GetResult, String.Empty)
                                                 objLog.LogText("Process", 1, 1, "******************************Transaction Complete******************************")
@@ -461,12 +454,14 @@ Partial Public Class Charge
                                     MACBlock = RiTA.RespMACBlock
                                     MACData = RiTA.RespMACData
 
-                                    If .KeyLoadRequest(CType(m_LanguageCode, PinPad.LanguageCode), MACBlock, TPK, TAK, MACData) Then
+                                    If .KeyLoadRequest(CType(m_LanguageCode, PinPad.LanguageCode), MACBlock, TPK, TAK, MACData) AndAlso .GetKeyLoadResponseCode = "00" Then
                                         KPointerWriter = File.CreateText("DeviceExt.txt")
                                         KPointerWriter.WriteLine(RiTA.RespKeyPointer)
                                         KPointerWriter.Close()
                                         Return True
                                     Else
+                                        g_ErrorCode = 38
+                                        g_ErrorDesc = "The PIN pad did not load the keys"
                                         objLog.LogText("KeyLoadReq", 0, 0, g_ErrorDesc)
                                         Return False
                                     End If
@@ -643,6 +638,8 @@ Partial Public Class Charge
 
                                     If PinPad.GetKeyLoadResponseCode <> "00" Then
                                         KeyLoadSuccess = False
+                                        g_ErrorCode = 38
+                                        g_ErrorDesc = "The PIN pad did not load the keys"
                                     Else
                                         KeyLoadSuccess = True
                                     End If

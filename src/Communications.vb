@@ -241,7 +241,7 @@ Friend Class Communications
                 INXFile = m_Path & m_UserID & ".INX"
                 objLog.LogText("Comm.File", ErrorLevel.Information, LogLevel.Verbose, ">>>Request: " & objLog.MaskRequest(Data.Replace(vbCrLf, "")))
             Else
-                xml = "<XML_FILE><IMC_RESP>" & Format(Data, "00") & "</IMC_RESP></XML_FILE>"
+                xml = "<XML_FILE><IMC_RESP>" & Data.PadLeft(2, "0"c) & "</IMC_RESP></XML_FILE>"
                 TRNFile = m_Path & KSN & ".trn"
                 INXFile = m_Path & KSN & ".IMC"
             End If

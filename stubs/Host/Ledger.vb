@@ -125,7 +125,7 @@ Namespace SIMHost
             k.Tak = Hex("TAK|" & ksn & "|" & k.Pointer).Substring(0, 32)
             k.Tpk = Hex("TPK|" & ksn & "|" & k.Pointer).Substring(0, 32)
             k.MacData = "KEYLOAD" & k.Pointer & Right("0000000000000000" & ksn, 16)
-            k.MacBlock = Hex(k.Tak & k.MacData).Substring(0, 8)
+            k.MacBlock = Mac(k.Tak, k.MacData)
             Keys(k.Pointer) = k
             Return k
         End Function
@@ -225,6 +225,25 @@ Namespace SIMHost
 
         Public Shared Function Money(d As Decimal) As String
             Return d.ToString("0.00", CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>The SC5x pad's MAC (stubs/Components/SC5x.vb): CBC-MAC under the hex key (DES or
+        ''' triple DES) of the latin-1 text zero-padded to 8 bytes, zero IV, first 4 bytes as hex.</summary>
+        Public Shared Function Mac(keyHex As String, data As String) As String
+            Dim key(keyHex.Length \ 2 - 1) As Byte
+            For i = 0 To key.Length - 1
+                key(i) = Convert.ToByte(keyHex.Substring(i * 2, 2), 16)
+            Next
+            Dim bytes As Byte() = Encoding.GetEncoding(28591).GetBytes(data)
+            Dim alg As System.Security.Cryptography.SymmetricAlgorithm = System.Security.Cryptography.TripleDES.Create()
+            If key.Length = 8 Then alg = System.Security.Cryptography.DES.Create()
+            alg.Mode = System.Security.Cryptography.CipherMode.CBC
+            alg.Padding = System.Security.Cryptography.PaddingMode.Zeros
+            alg.IV = New Byte(7) {}
+            alg.Key = key
+            Dim c As Byte() = alg.CreateEncryptor().TransformFinalBlock(bytes, 0, bytes.Length)
+            If c.Length = 0 Then c = alg.CreateEncryptor().TransformFinalBlock(New Byte(7) {}, 0, 8)
+            Return BitConverter.ToString(c, c.Length - 8, 4).Replace("-", "")
         End Function
 
         ''' <summary>Upper-case hex SHA-1 of the text.</summary>

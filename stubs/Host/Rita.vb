@@ -467,9 +467,16 @@ Namespace SIMHost
             t.Pending = True
             If orig IsNot Nothing Then t.RefTroutD = orig.TroutD
             Report(t, "MAC UPDATE PENDING")
-            Add("MAC_DATA", t.TroutD.ToString("000000") & CLng(amt * 100D).ToString("00000000") & Right(card, 4))
+            Add("MAC_DATA", MacData(t))
         End Sub
 
+        ''' <summary>What the pad MACs for a pending transaction: TROUTD, amount in cents, last 4 digits.</summary>
+        Private Shared Function MacData(t As Tran) As String
+            Return t.TroutD.ToString("000000") & CLng(t.Amount * 100D).ToString("00000000") & Right(t.Card, 4)
+        End Function
+
+        ''' <summary>Second leg: MAC_BLOCK must be the MAC of the pending MAC_DATA under the TAK of the key
+        ''' set in use (as the SC5x pad computes it), else the transaction is declined with MAC ERROR.</summary>
         Private Sub DoMacUpdate()
             Dim t As Tran = m_L.Find(F("TROUTD"))
             If t Is Nothing OrElse Not t.Pending Then Fail("NO PENDING TRANSACTION FOR TROUTD " & F("TROUTD")) : Exit Sub
@@ -477,7 +484,12 @@ Namespace SIMHost
             If t.Command <> "VOID" AndAlso F("PIN_BLOCK") = "" Then Fail("MISSING PIN_BLOCK") : Exit Sub
             t.Pending = False
             Dim why As String = ""
-            If t.Command = "VOID" Then
+            Dim k As KeySet = Nothing
+            If Not m_L.Keys.TryGetValue(F("KEY_POINTER"), k) Then k = m_L.CurrentKeys(F("KEY_SERIAL_NUMBER"))
+            If k IsNot Nothing AndAlso Not F("MAC_BLOCK").Equals(Ledger.Mac(k.Tak, MacData(t)), StringComparison.OrdinalIgnoreCase) Then
+                why = "MAC ERROR"
+                t.Result = "DECLINED"
+            ElseIf t.Command = "VOID" Then
                 Dim o As Tran = m_L.Find(t.RefTroutD.ToString())
                 If o Is Nothing OrElse o.Result <> "CAPTURED" OrElse o.Settled Then why = "NOTHING TO VOID" Else VoidTran(o)
                 t.Result = If(why = "", "VOIDED", "DECLINED")
