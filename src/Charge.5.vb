@@ -279,6 +279,7 @@ Partial Public Class Charge
                         .DCCExponent = m_DCCExponent
                         .DCCRate = m_DCCRate
                         .DCCCustomerAmount = m_DCCCustomerAmount
+                        .Modifier = m_Modifier
                         .SaleType = m_SaleType
                         .OtherName = m_OtherName
                         .CustomerCountry = m_CustomerCountry

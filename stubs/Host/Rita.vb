@@ -209,7 +209,16 @@ Namespace SIMHost
                 If forced Then t.AuthCode = F("AUTH_CODE")
             End If
             Report(t, If(why = "", "APPROVAL", why))
-            If why = "" Then Dcc(card, amt)
+            If why = "" Then Dcc(card, amt) : Loyalty(amt)
+        End Sub
+
+        ''' <summary>Loyalty of an approved sale with LTY_TOKEN_ID: token and STORE_ID come back with a
+        ''' reward of 1% of the amount.</summary>
+        Private Sub Loyalty(amt As Decimal)
+            If F("LTY_TOKEN_ID") = "" Then Exit Sub
+            Add("LTY_TOKEN_ID", F("LTY_TOKEN_ID"))
+            Add("STORE_ID", F("STORE_ID"))
+            Add("REWARD_AMOUNT", Ledger.Money(Math.Round(amt / 100D, 2)))
         End Sub
 
         ''' <summary>DCC fields of a sale with DCC_IND, from the rate table.</summary>
