@@ -45,6 +45,30 @@ Public Class ServiceJobTests
     End Sub
 
     <Fact>
+    Public Sub BatchInquiryAndSettleOverPCCharge()
+        Dim c As New Charge
+        c.PaymentEngine = Charge.PaymentSoftware.PCCharge
+        c.CommMethod = Charge.CommType.IP
+        c.IPAddress = "127.0.0.1" : c.Port = CStr(TestHost.Host.Port("pcc"))
+        c.UserID = "pos1" : c.MerchantNumber = "M1" : c.Processor = "FDC" : c.Timeout = 10
+        Run(c, Charge.Command.Credit_Sale, "4111111111111111", "12.50")
+        Run(c, Charge.Command.Batch_Inquiry)
+        Assert.Equal("OPEN", c.GetBatchStatus())
+        Dim count = c.GetBatchCount(), balance = c.GetBatchBalance(), batch = c.GetBatchNumber()
+        Assert.True(CInt(count) >= 1 AndAlso CDec(balance) >= 12.5D)
+        Run(c, Charge.Command.Batch_Settle)
+        Assert.Equal("SETTLED", c.GetBatchResult())
+        Assert.Equal("CLOSED", c.GetBatchStatus())
+        Assert.Equal(count, c.GetBatchCount())
+        Assert.Equal(balance, c.GetBatchBalance())
+        Assert.Equal(batch, c.GetBatchInternalSettlementNumber())
+        Assert.Equal("1", c.GetNumberOfBatches())
+        Run(c, Charge.Command.Batch_Inquiry)
+        Assert.Equal("0", c.GetBatchCount())
+        Assert.Equal(CStr(CInt(batch) + 1), c.GetBatchNumber())
+    End Sub
+
+    <Fact>
     Public Sub GiftActivateAddValueBalanceAndRedeem()
         Const card = "6035710000000018"
         Assert.Equal("25.00", Run(Nothing, Charge.Command.Gift_Activate, card, "25.00").GetAvailBalance())
