@@ -99,9 +99,9 @@ Partial Public Class Charge
 
         'UPGRADE_WARNING: Couldn't resolve default property of object Len(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
         If Len(CardNumber) = 0 Then
-            ' An empty argument falls back to Card. The argument is not trimmed before this test,
-            ' so an all-space argument trims to empty and fails below.
-            strCardNumber = Trim(Card)
+            ' An empty argument falls back to the card set on the object. The argument is not
+            ' trimmed before this test, so an all-space argument trims to empty and fails below.
+            strCardNumber = Trim(m_Card)
         Else
             strCardNumber = Trim(CardNumber)
         End If

@@ -1440,10 +1440,9 @@ CardReady:
                     m_TIMAttempts = 5
                 End If
                 ' Send is tried up to m_TIMAttempts times until it returns something other than
-                ' "0". For example, 3 gives z = 2 and i runs 0 to 2, three sends. With 0 or fewer
-                ' attempts, z is -1, nothing is sent and myTrace stays empty, which the response
-                ' check below treats as a failure.
-                z = m_TIMAttempts - 1
+                ' "0". For example, 3 gives z = 2 and i runs 0 to 2, three sends. Unset or below 1
+                ' still sends once.
+                z = Math.Max(Val(m_TIMAttempts), 1) - 1
                 For i = 0 To z
                     myTrace = Comm.Send(xml)
                     If myTrace <> "0" Then

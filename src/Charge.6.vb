@@ -100,7 +100,7 @@ Partial Public Class Charge
             response = Comm.Send(XMLStream)
             objLog.LogText("Charge.Process()", 2, 2, "Engine Transaction Time: " & (Now - sendStart).ToString)
 
-            ' DoRetryURL decides only from b_RetryURL and g_ErrorCode = 20, not from the reply.
+            ' DoRetryURL retries when b_RetryURL is on and the send failed ("0", g_ErrorCode 20).
             ' When retry is off it also sets status Idle and logs completion before dial backup or
             ' parsing run.
             If DoRetryURL(response) Then
@@ -408,8 +408,8 @@ Partial Public Class Charge
     End Function
 
     ''' <summary>
-    ''' Returns True when dial backup is on and either g_ErrorCode is 30 or the reply carries
-    ''' RESULT_CODE 990099. Any exception returns False.
+    ''' Returns True when dial backup is on and either the send failed ("0" with g_ErrorCode 20)
+    ''' or the reply carries RESULT_CODE 990099. Any exception returns False.
     ''' </summary>
     Private Function DoDialBackup(ByVal response As String) As Boolean
         Dim toReturn As Boolean = False
@@ -422,12 +422,12 @@ Partial Public Class Charge
         Try
             '-- Check to see if DialBackup property is set to True.
             If b_UseDialBackup Then
-                If g_ErrorCode = 30 Then
+                If response = "0" And g_ErrorCode = 20 Then
                     toReturn = True
                 Else
                     doc = New XmlDocument
                     ' A reply that is not XML, such as "0", makes LoadXml throw; the catch returns
-                    ' False, so for such replies only error code 30 leads to dial.
+                    ' False, so for such replies only error code 20 leads to dial.
                     doc.LoadXml(response)
                     node = doc.SelectSingleNode("//RESPONSE//RESULT_CODE")
                     nodeRespText = doc.SelectSingleNode("//RESPONSE//RESPONSE_TEXT")
@@ -460,7 +460,7 @@ Partial Public Class Charge
         Try
             '-- Check to see if RetryURL property is set to True.
             If b_RetryURL Then
-                If g_ErrorCode = 20 Then
+                If response = "0" And g_ErrorCode = 20 Then
                     toReturn = True
                 End If
             Else

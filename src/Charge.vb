@@ -308,8 +308,8 @@ Partial Public Class Charge
     Private m_USBDeviceIndex As Integer
     Private m_OPOSMSRName As String
     'XML Support
-    Private m_XMLRequest As String
-    Private m_XMLResponse As String
+    Private m_XMLRequest As String = String.Empty
+    Private m_XMLResponse As String = String.Empty
     Private m_LoggingLevel As Integer
     Private m_MaxLogSize As Integer
     'Loss Prevention
