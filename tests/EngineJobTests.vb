@@ -39,6 +39,7 @@ Public Class EngineJobTests
         c.ClearProps() : c.Action = Charge.Command.Credit_Void : c.TroutD = sale
         Assert.True(c.Process())
         Assert.Equal("VOIDED", c.GetResult())
+        c.ClearProps()
         Assert.True(Run(c, Charge.Command.Credit_Return, "4111111111111111", "2.50"))
         Assert.Equal("CAPTURED", c.GetResult())
         c.ClearProps()
