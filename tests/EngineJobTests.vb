@@ -53,6 +53,41 @@ Public Class EngineJobTests
     End Sub
 
     <Fact>
+    Public Sub PCChargeOverTcpSaleVoidReturnPreAuthPostAuthDecline()
+        Dim c = ChargeTests.NewCharge()
+        c.PaymentEngine = Charge.PaymentSoftware.PCCharge
+        c.CommMethod = Charge.CommType.IP
+        c.IPAddress = "127.0.0.1" : c.Port = CStr(TestHost.Host.Port("pcc"))
+        c.MerchantNumber = "M1" : c.Processor = "FDC"
+        Assert.True(Run(c, Charge.Command.Credit_Sale, "4111111111111111", "12.50"))
+        Assert.Equal("CAPTURED", c.GetResult())
+        Assert.NotEqual("", c.GetAuthCode())
+        Assert.NotEqual("", c.GetReference())
+        Assert.Equal("M1", c.GetMerchant())
+        Assert.Equal("", c.GetCTroutD())
+        Dim sale = c.GetTroutD()
+        c.ClearProps() : c.Action = Charge.Command.Credit_Void : c.TroutD = sale
+        Assert.True(c.Process())
+        Assert.Equal("VOIDED", c.GetResult())
+        c.ClearProps()
+        Assert.True(Run(c, Charge.Command.Credit_Return, "4111111111111111", "2.50"))
+        Assert.Equal("CAPTURED", c.GetResult())
+        c.ClearProps()
+        Assert.True(Run(c, Charge.Command.Credit_Pre_Auth, "4111111111111111", "20.00"))
+        Assert.Equal("APPROVED", c.GetResult())
+        Dim auth = c.GetTroutD()
+        c.ClearProps() : c.Action = Charge.Command.Credit_Post_Auth : c.TroutD = auth : c.Amount = "18.00"
+        Assert.True(c.Process())
+        Assert.Equal("CAPTURED", c.GetResult())
+        c.ClearProps()
+        Assert.True(Run(c, Charge.Command.Credit_Sale, "4111111111111112", "12.50"))
+        Assert.Equal("DECLINED", c.GetResult())
+        c.CommMethod = Charge.CommType.URL
+        Assert.False(c.Process())
+        Assert.Equal(24, c.ErrorCode)
+    End Sub
+
+    <Fact>
     Public Sub TimPassthroughSendsOnceWhenAttemptsAreUnset()
         Dim c = Rita(True)
         Assert.True(Run(c, Charge.Command.Credit_Sale, "4111111111111111", "1.50"))
