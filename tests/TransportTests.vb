@@ -111,6 +111,37 @@ Public Class TransportTests
     End Sub
 
     <Fact>
+    Public Sub DialReplyWhoseLrcIsALineFeedIsTaken()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        Dim peer As New Threading.Thread(
+            Sub()
+                Using client = listener.AcceptTcpClient(), s = client.GetStream()
+                    Dim latin1 = Text.Encoding.GetEncoding(28591)
+                    s.WriteByte(5)
+                    Dim buf(8191) As Byte, got = ""
+                    Do Until got.Contains(ChrW(3)) : got &= latin1.GetString(buf, 0, s.Read(buf, 0, buf.Length)) : Loop
+                    Threading.Thread.Sleep(300)
+                    s.WriteByte(6)
+                    ' One character before ETX, chosen so that the frame's LRC is a line feed.
+                    Dim head = ChrW(2) & "HTTP/1.1 200 OK" & vbCrLf & vbCrLf & "<RESPONSE><RESULT>CAPTURED</RESULT></RESPONSE>"
+                    Dim frame = head & ChrW(AscW(BELTERIX.Utils.StringUtils.GetLRC(head & ChrW(3))) Xor 10) & ChrW(3)
+                    Dim bytes = latin1.GetBytes(frame & vbLf)
+                    s.Write(bytes, 0, bytes.Length)
+                    Threading.Thread.Sleep(3000)
+                End Using
+            End Sub)
+        peer.IsBackground = True
+        peer.Start()
+        Dim c As New Communications
+        c.PaymentEngine = Communications.PaymentSoftware.IPCharge : c.CommMethod = Communications.CommType.DIAL
+        c.URL = "https://ipcharge.example.com/ipcharge" : c.Modem = "SIM TAPI Modem" : c.DialupPhoneNumber = "127.0.0.1:" & port : c.DialAttempts = "1"
+        Assert.Contains("CAPTURED", c.Send("<TRANSACTION><COMMAND>SALE</COMMAND></TRANSACTION>"))
+        listener.Stop()
+    End Sub
+
+    <Fact>
     Public Sub BinManagerTellsDebitFromOther()
         Dim bin As New BinManager
         bin.IPAddress = "127.0.0.1" : bin.Port = CStr(TestHost.Host.Port("bin"))

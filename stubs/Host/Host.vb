@@ -269,16 +269,11 @@ Namespace SIMHost
             Loop
         End Sub
 
-        ''' <summary>STX + HTTP 200 reply + ETX + LRC. Trailing spaces are added to the XML while the LRC
-        ''' would be white space, which Modem's frame match (.) or its Trim would lose.</summary>
+        ''' <summary>STX + HTTP 200 reply + ETX + LRC.</summary>
         Private Shared Function DialFrame(xml As String) As String
-            Do
-                Dim f As String = STX & "HTTP/1.1 200 OK" & vbCrLf & "Content-Type: text/xml" & vbCrLf &
-                    "Content-Length: " & xml.Length & vbCrLf & vbCrLf & xml & ETX
-                Dim l As Char = Lrc(f)
-                If Not Char.IsWhiteSpace(l) Then Return f & l
-                xml &= " "
-            Loop
+            Dim f As String = STX & "HTTP/1.1 200 OK" & vbCrLf & "Content-Type: text/xml" & vbCrLf &
+                "Content-Length: " & xml.Length & vbCrLf & vbCrLf & xml & ETX
+            Return f & Lrc(f)
         End Function
 
         ''' <summary>XOR of every character after the first (STX) through the end, as PinPad.GetLrc.</summary>

@@ -195,14 +195,14 @@ Friend Class Modem
                                 response += tapiComm.Input()
                                 If Not response Is Nothing Then
                                     ' A frame is STX, at least one non-ETX character, ETX, then
-                                    ' exactly one trailing character taken as the LRC. The match
+                                    ' exactly one trailing character, of any value, taken as the LRC. The match
                                     ' waits until that LRC character has also arrived.
-                                    match = Regex.IsMatch(response, "(?<Response>" & ControlChars.Stx & "[^" & ControlChars.Etx & "]+" & ControlChars.Etx & ")(?<LRC>.{1})")
+                                    match = Regex.IsMatch(response, "(?<Response>" & ControlChars.Stx & "[^" & ControlChars.Etx & "]+" & ControlChars.Etx & ")(?<LRC>[\s\S])")
                                 End If
                             End While
 
                             'get response
-                            Dim r As System.Text.RegularExpressions.Match = Regex.Match(response, "(?<Response>" & ControlChars.Stx & "[^" & ControlChars.Etx & "]+" & ControlChars.Etx & ")(?<LRC>.{1})")
+                            Dim r As System.Text.RegularExpressions.Match = Regex.Match(response, "(?<Response>" & ControlChars.Stx & "[^" & ControlChars.Etx & "]+" & ControlChars.Etx & ")(?<LRC>[\s\S])")
 
                             If r Is Nothing Then
                                 Throw New ApplicationException("Unable to parse response.")
@@ -211,7 +211,7 @@ Friend Class Modem
                             Dim rSection As String = r.Groups("Response").Value
                             Dim lrc As String = r.Groups("LRC").Value
                             'test response for LRC error
-                            If Not StringUtils.GetLRC(rSection.Trim).Equals(lrc.Trim) Then
+                            If Not StringUtils.GetLRC(rSection).Equals(lrc) Then
                                 'LRC Error
                                 response = ""
                                 match = False
