@@ -642,6 +642,7 @@ Partial Public Class Charge
                                         g_ErrorDesc = "The PIN pad did not load the keys"
                                     Else
                                         KeyLoadSuccess = True
+                                        MarkInitFile(m_KSN)
                                     End If
 
                                     ' Unlike the first check, a reply carrying only the RESPONSE
@@ -767,6 +768,29 @@ Partial Public Class Charge
             FileClose(fileHandle)
         End Try
     End Function
+
+    ''' <summary>
+    ''' After a key load, the serial's record in GSARDebitMsg.txt is marked initialised, so later
+    ''' sales skip the key load.
+    ''' </summary>
+    Private Sub MarkInitFile(ByVal CSN As String)
+        Dim fileHandle As Integer = FreeFile()
+        Dim CurrentMsg As GSARDebitMsg
+        Try
+            FileOpen(fileHandle, m_Path & "GSARDebitMsg.txt", OpenMode.Random, OpenAccess.ReadWrite, OpenShare.Shared, 64)
+            For LoopCount As Long = 1 To CType(LOF(fileHandle) / 64, Long)
+                FileGet(fileHandle, CurrentMsg, LoopCount)
+                If CurrentMsg.ChipSerialNum.Trim() = CSN.Trim() Then
+                    CurrentMsg.KSNInitialized = "1"
+                    FilePut(fileHandle, CurrentMsg, LoopCount)
+                End If
+            Next
+        Catch ex As Exception
+            objLog.LogText("ProToPE", 0, 0, "Failed to update GSARDebitMSG file: " & ex.Message)
+        Finally
+            FileClose(fileHandle)
+        End Try
+    End Sub
 #End Region
 
 #Region "Build MACdata String for Debit Sale"

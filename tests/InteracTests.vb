@@ -107,6 +107,8 @@ Public Class InteracTests
                   Assert.Equal("CAPTURED", sale.GetResult())
                   Assert.Contains("<AMOUNT>12.50</AMOUNT>", sale.GetXMLRequest())
                   Assert.Contains("<GRATUITYAMOUNT>2.50</GRATUITYAMOUNT>", sale.GetXMLRequest())
+                  ' The key load before the first sale marks the pad's record initialised (KSNInitialized, 24th byte).
+                  Assert.Equal("1", File.ReadAllText(Path.Combine(TestHost.PccFolder, "GSARDebitMsg.txt")).Substring(23, 1))
                   Assert.Equal("CAPTURED", Run(NewCharge(True), Charge.Command.Debit_Return, "5.00").GetResult())
                   Assert.Equal("VOIDED", Run(NewCharge(True), Charge.Command.Debit_Void, "10.00", sale.GetTroutD()).GetResult())
               End Sub)
