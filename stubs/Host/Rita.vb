@@ -209,7 +209,16 @@ Namespace SIMHost
                 If forced Then t.AuthCode = F("AUTH_CODE")
             End If
             Report(t, If(why = "", "APPROVAL", why))
-            If why = "" Then Dcc(card, amt)
+            If why = "" Then Dcc(card, amt) : Loyalty(amt)
+        End Sub
+
+        ''' <summary>Loyalty of an approved sale with LTY_TOKEN_ID: token and STORE_ID come back with a
+        ''' reward of 1% of the amount.</summary>
+        Private Sub Loyalty(amt As Decimal)
+            If F("LTY_TOKEN_ID") = "" Then Exit Sub
+            Add("LTY_TOKEN_ID", F("LTY_TOKEN_ID"))
+            Add("STORE_ID", F("STORE_ID"))
+            Add("REWARD_AMOUNT", Ledger.Money(Math.Round(amt / 100D, 2)))
         End Sub
 
         ''' <summary>DCC fields of a sale with DCC_IND, from the rate table.</summary>
@@ -467,9 +476,16 @@ Namespace SIMHost
             t.Pending = True
             If orig IsNot Nothing Then t.RefTroutD = orig.TroutD
             Report(t, "MAC UPDATE PENDING")
-            Add("MAC_DATA", t.TroutD.ToString("000000") & CLng(amt * 100D).ToString("00000000") & Right(card, 4))
+            Add("MAC_DATA", MacData(t))
         End Sub
 
+        ''' <summary>What the pad MACs for a pending transaction: TROUTD, amount in cents, last 4 digits.</summary>
+        Private Shared Function MacData(t As Tran) As String
+            Return t.TroutD.ToString("000000") & CLng(t.Amount * 100D).ToString("00000000") & Right(t.Card, 4)
+        End Function
+
+        ''' <summary>Second leg: MAC_BLOCK must be the MAC of the pending MAC_DATA under the TAK of the key
+        ''' set in use (as the SC5x pad computes it), else the transaction is declined with MAC ERROR.</summary>
         Private Sub DoMacUpdate()
             Dim t As Tran = m_L.Find(F("TROUTD"))
             If t Is Nothing OrElse Not t.Pending Then Fail("NO PENDING TRANSACTION FOR TROUTD " & F("TROUTD")) : Exit Sub
@@ -477,7 +493,12 @@ Namespace SIMHost
             If t.Command <> "VOID" AndAlso F("PIN_BLOCK") = "" Then Fail("MISSING PIN_BLOCK") : Exit Sub
             t.Pending = False
             Dim why As String = ""
-            If t.Command = "VOID" Then
+            Dim k As KeySet = Nothing
+            If Not m_L.Keys.TryGetValue(F("KEY_POINTER"), k) Then k = m_L.CurrentKeys(F("KEY_SERIAL_NUMBER"))
+            If k IsNot Nothing AndAlso Not F("MAC_BLOCK").Equals(Ledger.Mac(k.Tak, MacData(t)), StringComparison.OrdinalIgnoreCase) Then
+                why = "MAC ERROR"
+                t.Result = "DECLINED"
+            ElseIf t.Command = "VOID" Then
                 Dim o As Tran = m_L.Find(t.RefTroutD.ToString())
                 If o Is Nothing OrElse o.Result <> "CAPTURED" OrElse o.Settled Then why = "NOTHING TO VOID" Else VoidTran(o)
                 t.Result = If(why = "", "VOIDED", "DECLINED")
