@@ -44,8 +44,6 @@ Public Class SerialPadJobTests
             m_Pump.Dispose()
             Charge.Shutdown()
             Sim.Stop()
-            ' The stand-in's reader polls 200 ms; a port opened before it ends could take its file number.
-            Threading.Thread.Sleep(300)
             m_Socat.Kill()
             m_Socat.WaitForExit()
             Directory.Delete(m_Dir, True)

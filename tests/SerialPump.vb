@@ -22,8 +22,12 @@ Friend Class SerialPump
 
     Private Sub Run()
         Dim args = Activator.CreateInstance(GetType(SerialDataReceivedEventArgs), BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {SerialData.Chars}, Nothing)
+        Dim found As New List(Of SerialPort), nextScan As Date
         Do Until m_Stopped
-            For Each port In Ports(m_Root, 3)
+            ' The ports are looked up once a second, so the 20 ms polls allocate nothing: Mono restarts
+            ' a serial read's timeout after each garbage collection.
+            If Now >= nextScan Then found = New List(Of SerialPort)(Ports(m_Root, 3)) : nextScan = Now.AddSeconds(1)
+            For Each port In found
                 Try
                     If port.IsOpen AndAlso port.BytesToRead > 0 Then Raise.Invoke(port, {args})
                 Catch ex As Exception

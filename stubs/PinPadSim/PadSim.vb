@@ -43,6 +43,7 @@ Namespace PinPadSim
         Private m_Listener As TcpListener
         Private m_Client As TcpClient
         Private m_Port As SerialPort
+        Private m_SerialReader As Thread
         Private m_Out As Stream
         Private m_In As New BlockingCollection(Of Integer)
         Private m_Pushback As Integer = -1
@@ -94,7 +95,7 @@ Namespace PinPadSim
                     .m_Port.ReadTimeout = 200
                     .m_Port.Open()
                     .m_Out = .m_Port.BaseStream
-                    .Spawn(AddressOf .SerialReadLoop)
+                    .m_SerialReader = .Spawn(AddressOf .SerialReadLoop)
                 Else
                     Throw New ArgumentException("--tcp PORT or --serial PATH is required")
                 End If
@@ -109,6 +110,8 @@ Namespace PinPadSim
             Try
                 If m_Listener IsNot Nothing Then m_Listener.Stop()
                 If m_Client IsNot Nothing Then m_Client.Close()
+                ' The reader ends within its 200 ms poll; only then is the port's file number freed.
+                If m_SerialReader IsNot Nothing Then m_SerialReader.Join()
                 If m_Port IsNot Nothing Then m_Port.Close()
             Catch ex As Exception
             End Try
@@ -122,11 +125,11 @@ Namespace PinPadSim
         End Function
 
 #Region "Transport"
-        Private Sub Spawn(work As ThreadStart)
-            Dim t As New Thread(work)
-            t.IsBackground = True
-            t.Start()
-        End Sub
+        Private Function Spawn(work As ThreadStart) As Thread
+            Spawn = New Thread(work)
+            Spawn.IsBackground = True
+            Spawn.Start()
+        End Function
 
         Private Sub AcceptLoop()
             Do While m_Running
