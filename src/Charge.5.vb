@@ -279,6 +279,7 @@ Partial Public Class Charge
                         .DCCExponent = m_DCCExponent
                         .DCCRate = m_DCCRate
                         .DCCCustomerAmount = m_DCCCustomerAmount
+                        .Modifier = m_Modifier
                         .SaleType = m_SaleType
                         .OtherName = m_OtherName
                         .CustomerCountry = m_CustomerCountry
@@ -561,17 +562,13 @@ Partial Public Class Charge
                                         .TimeOut = m_SwipeTimeout.ToString
                                     End If
                                     .DeviceName = m_OPOSMSRName
-                                    ' On the OPOS path, Process ends here whether activation
-                                    ' succeeds or fails. Nothing below runs and no request is sent
-                                    ' in this call. The swipe data comes back through the OPOS
-                                    ' object's events.
+                                    ' The swipe data comes back through the OPOS object's
+                                    ' events, which the wait below watches for.
                                     If Not .ActivateMSR(Nothing).Result Then
                                         objLog.LogText("Charge.RequestCardSwipe", 2, 2, "Request card swipe failed")
                                         g_ErrorCode = 20
                                         g_ErrorDesc = "Device Error"
                                         Return False
-                                    Else
-                                        Return True
                                     End If
                                 End With
 
@@ -1440,10 +1437,9 @@ CardReady:
                     m_TIMAttempts = 5
                 End If
                 ' Send is tried up to m_TIMAttempts times until it returns something other than
-                ' "0". For example, 3 gives z = 2 and i runs 0 to 2, three sends. With 0 or fewer
-                ' attempts, z is -1, nothing is sent and myTrace stays empty, which the response
-                ' check below treats as a failure.
-                z = m_TIMAttempts - 1
+                ' "0". For example, 3 gives z = 2 and i runs 0 to 2, three sends. Unset or below 1
+                ' still sends once.
+                z = Math.Max(Val(m_TIMAttempts), 1) - 1
                 For i = 0 To z
                     myTrace = Comm.Send(xml)
                     If myTrace <> "0" Then
