@@ -30,12 +30,15 @@ Public Class ServiceJobTests
         Assert.False(c.Process())
         Assert.Equal(22, c.ErrorCode)
 
+        ' Other tests share the stand-in's books, so whatever they left open is settled first.
+        Run(RitaCharge(), Charge.Command.Batch_Settle)
         Run(RitaCharge(), Charge.Command.Credit_Sale, "4111111111111111", "20.00")
         c = Run(RitaCharge(), Charge.Command.Batch_Inquiry)
         Assert.Equal("OK", c.GetBatchResult())
         Assert.Equal("1", c.GetBatchStatus())
         Dim count = c.GetBatchCount(), balance = c.GetBatchBalance()
-        Assert.True(CInt(count) >= 1 AndAlso CDec(balance) >= 20D)
+        Assert.Equal("1", count)
+        Assert.Equal("20.00", balance)
         ' STX seq FS status FS code FS result, GS blocks (RS seq FS result FS code FS text FS FS count FS balance ...), GS exceptions, ETX
         c = Run(RitaCharge(), Charge.Command.Batch_Settle)
         Assert.Matches("^\x02\d+\x1CSUCCESS\x1C2\x1CSETTLED\x1D1\x1E\d+\x1CSETTLED\x1C2\x1C[^\x1C]*\x1C\x1C" & count & "\x1C" & Regex.Escape(balance) & "\x1C", c.GetSettlementDetails())
@@ -51,11 +54,14 @@ Public Class ServiceJobTests
         c.CommMethod = Charge.CommType.IP
         c.IPAddress = "127.0.0.1" : c.Port = CStr(TestHost.Host.Port("pcc"))
         c.UserID = "pos1" : c.MerchantNumber = "M1" : c.Processor = "FDC" : c.Timeout = 10
+        ' Other tests share the stand-in's books, so whatever they left open is settled first.
+        Run(c, Charge.Command.Batch_Settle)
         Run(c, Charge.Command.Credit_Sale, "4111111111111111", "12.50")
         Run(c, Charge.Command.Batch_Inquiry)
         Assert.Equal("OPEN", c.GetBatchStatus())
         Dim count = c.GetBatchCount(), balance = c.GetBatchBalance(), batch = c.GetBatchNumber()
-        Assert.True(CInt(count) >= 1 AndAlso CDec(balance) >= 12.5D)
+        Assert.Equal("1", count)
+        Assert.Equal(12.5D, CDec(balance))
         Run(c, Charge.Command.Batch_Settle)
         Assert.Equal("SETTLED", c.GetBatchResult())
         Assert.Equal("CLOSED", c.GetBatchStatus())
