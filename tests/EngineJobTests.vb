@@ -35,6 +35,11 @@ Public Class EngineJobTests
         Dim c = Rita(False)
         Assert.True(Run(c, Charge.Command.Credit_Sale, "4111111111111111", "12.50"))
         Assert.Equal("CAPTURED", c.GetResult())
+        Assert.Equal(VoidReturnAuthAndCompletion(c, "5454545454545454", Charge.Command.Credit_Completion), c.GetTroutD())
+    End Sub
+
+    ''' <summary>Voids the sale just made, then runs a return, a pre-auth and its completion.</summary>
+    Private Shared Function VoidReturnAuthAndCompletion(ByVal c As Charge, ByVal preAuthCard As String, ByVal completion As Charge.Command) As String
         Dim sale = c.GetTroutD()
         c.ClearProps() : c.Action = Charge.Command.Credit_Void : c.TroutD = sale
         Assert.True(c.Process())
@@ -43,14 +48,14 @@ Public Class EngineJobTests
         Assert.True(Run(c, Charge.Command.Credit_Return, "4111111111111111", "2.50"))
         Assert.Equal("CAPTURED", c.GetResult())
         c.ClearProps()
-        Assert.True(Run(c, Charge.Command.Credit_Pre_Auth, "5454545454545454", "20.00"))
+        Assert.True(Run(c, Charge.Command.Credit_Pre_Auth, preAuthCard, "20.00"))
         Assert.Equal("APPROVED", c.GetResult())
         Dim auth = c.GetTroutD()
-        c.ClearProps() : c.Action = Charge.Command.Credit_Completion : c.TroutD = auth : c.Amount = "18.00"
+        c.ClearProps() : c.Action = completion : c.TroutD = auth : c.Amount = "18.00"
         Assert.True(c.Process())
         Assert.Equal("CAPTURED", c.GetResult())
-        Assert.Equal(auth, c.GetTroutD())
-    End Sub
+        Return auth
+    End Function
 
     <Fact>
     Public Sub PCChargeOverTcpSaleVoidReturnPreAuthPostAuthDecline()
@@ -65,20 +70,7 @@ Public Class EngineJobTests
         Assert.NotEqual("", c.GetReference())
         Assert.Equal("M1", c.GetMerchant())
         Assert.Equal("", c.GetCTroutD())
-        Dim sale = c.GetTroutD()
-        c.ClearProps() : c.Action = Charge.Command.Credit_Void : c.TroutD = sale
-        Assert.True(c.Process())
-        Assert.Equal("VOIDED", c.GetResult())
-        c.ClearProps()
-        Assert.True(Run(c, Charge.Command.Credit_Return, "4111111111111111", "2.50"))
-        Assert.Equal("CAPTURED", c.GetResult())
-        c.ClearProps()
-        Assert.True(Run(c, Charge.Command.Credit_Pre_Auth, "4111111111111111", "20.00"))
-        Assert.Equal("APPROVED", c.GetResult())
-        Dim auth = c.GetTroutD()
-        c.ClearProps() : c.Action = Charge.Command.Credit_Post_Auth : c.TroutD = auth : c.Amount = "18.00"
-        Assert.True(c.Process())
-        Assert.Equal("CAPTURED", c.GetResult())
+        VoidReturnAuthAndCompletion(c, "4111111111111111", Charge.Command.Credit_Post_Auth)
         c.ClearProps()
         Assert.True(Run(c, Charge.Command.Credit_Sale, "4111111111111112", "12.50"))
         Assert.Equal("DECLINED", c.GetResult())
