@@ -274,6 +274,10 @@ Partial Public Class Charge
                         Comm.DialupPhoneNumber = m_DialupPhoneNumber
                         Comm.DialAttempts = m_DialAttempts
                         Comm.DialRedialPause = m_DialRedialPause
+                    ElseIf b_RetryURL Then
+                        Comm.RetryURL = True
+                        Comm.SecondaryURL = m_SecondaryURL
+                        Comm.URLAttempts = m_URLAttempts
                     End If
                 Case CommType.DIAL
                     Comm.URL = m_URL
@@ -324,8 +328,6 @@ Partial Public Class Charge
                     retries = CInt(CDbl(m_URLAttempts) - 2)     '-- Determine how many retries to be attempted.
                 End If
 
-                ' Comm.SecondaryURL is not assigned in this method, so this test sees whatever
-                ' value Comm already holds.
                 If Comm.SecondaryURL = String.Empty Then
                     '-- In this case, the retry will always be to the Primary URL.  All attempts will be to URL.  There are xx retry attempts.
                     For i As Integer = 0 To retries

@@ -533,7 +533,7 @@ Partial Public Class Charge
             End If
 
             'We want to capture what the customer actually hit
-            If .GetTipAmount <> String.Empty And .GetTipAmount.Length > 1 Then
+            If .GetTipAmount <> String.Empty AndAlso .GetTipAmount.Length > 1 Then
                 ' The pad reports the tip as digits in cents, so a point goes before the last two
                 ' digits: "150" becomes "1.50" and "05" becomes ".05". A single digit fails the
                 ' length check and leaves the previous tip in place.
@@ -541,7 +541,7 @@ Partial Public Class Charge
                 m_EnteredTipAmount = m_GratuityAmount
             End If
             'We want to capture what the customer actually hit
-            If .GetCashBackAmount <> String.Empty And .GetCashBackAmount.Length > 1 Then
+            If .GetCashBackAmount <> String.Empty AndAlso .GetCashBackAmount.Length > 1 Then
                 ' This uses the same cents-to-decimal step as the tip, so "2000" becomes "20.00".
                 ' It overwrites the cashback taken earlier with what the customer confirmed on the
                 ' pad.

@@ -311,7 +311,7 @@ Partial Public Class Charge
     Private m_XMLRequest As String = String.Empty
     Private m_XMLResponse As String = String.Empty
     Private m_LoggingLevel As Integer
-    Private m_MaxLogSize As Integer
+    Private m_MaxLogSize As Integer = 3
     'Loss Prevention
     Private m_LP_BusinessDate As String
     Private m_LP_MasterResellerID As String

@@ -931,7 +931,7 @@ Namespace SIM
                                 .Add("AMOUNT", m_Amount)
                                 .Add("ACCOUNT", m_Card)
                             End With
-                            objVx700.TimeOut = "30000"
+                            objVx700.TimeOut = "30"
 
                             Dim res As DeviceHandler.Result = objVx700.GetPin(vals)
                             If res.b Then

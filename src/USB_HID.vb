@@ -36,6 +36,7 @@ Namespace SIM
                 ' Clear also resets b_cancelled, so a Shutdown made before this call does not
                 ' cancel the new wait.
                 Clear()
+                If m_DeviceList Is Nothing Then GetDeviceList()
                 objLog.LogText("USB_HID.RequestCardSwipe", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "USB DEVICE: " & m_DeviceList(m_USBDevlceListIndex).ToString)
                 usbVID = m_VendorIDList.Item(m_USBDevlceListIndex).ToString
                 usbPID = m_ProductIDList.Item(m_USBDevlceListIndex).ToString

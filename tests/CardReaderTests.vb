@@ -75,18 +75,19 @@ Public Class CardReaderTests
         AddHandler c.CardSwipe, Sub() swipes += 1
         AddHandler c.Err, Sub() errors += 1
         c.Device = Charge.DeviceType.ppdNONE
-        Assert.Equal("USB Swipe Reader (HID)", c.GetUSBDeviceListAsString())
         c.UseUSBCardReader = True : c.USBDeviceIndex = 0 : c.SwipeTimeout = 2
         Try
+            ' The caller has not listed the devices first.
             Swipe("SIM_HID_SWIPE", Stripe)
+            Assert.True(Sale(c))
+            Assert.Equal("CAPTURED", c.GetResult())
+            Assert.Contains("<CARDHOLDER>DOE/JOHN</CARDHOLDER>", c.GetXMLRequest)
             Assert.True(c.RequestCardSwipe())
+            Assert.Equal(2, swipes)
             Assert.Equal("************1111", c.GetCard)
             Assert.Equal("1225", c.GetExpDate)
             Assert.Equal("DOE/JOHN", c.GetMember)
-            Assert.True(Sale(c))
-            Assert.Equal(2, swipes)
-            Assert.Equal("CAPTURED", c.GetResult())
-            Assert.Contains("<CARDHOLDER>DOE/JOHN</CARDHOLDER>", c.GetXMLRequest)
+            Assert.Equal("USB Swipe Reader (HID)", c.GetUSBDeviceListAsString())
             ' A bad read ends Process with the reader's error, not a swipe timeout.
             Swipe("SIM_HID_SWIPE", "no track here")
             Assert.False(Sale(c))

@@ -161,6 +161,12 @@ Public Class EngineJobTests
         Assert.True(c.ProcessConnectRequest(Setup))
         Assert.Matches("<RESULT>OK</RESULT>.*<DEVICEKEY>\*{32}</DEVICEKEY>", c.GetXMLResponse)
         Assert.True(String.IsNullOrEmpty(c.GetResult()))
+        ' With the primary down, RetryURL sends it on to the secondary.
+        Dim retry = ChargeTests.NewCharge()
+        retry.URL = ClosedUrl()
+        retry.RetryURL = True : retry.SecondaryURL = TestHost.Url("http2") : retry.URLAttempts = "2"
+        Assert.True(retry.ProcessConnectRequest(Setup))
+        Assert.Contains("<RESULT>OK</RESULT>", retry.GetXMLResponse)
         c.CommMethod = Charge.CommType.IP
         Assert.False(c.ProcessConnectRequest(Setup))
         Assert.Equal(25, c.ErrorCode)

@@ -42,7 +42,7 @@ Public Class InteracTests
         Finally
             Environment.CurrentDirectory = old
             Directory.Delete(dir, True)
-            For Each name In {"TRACK", "PIN", "KEYLOAD_CODE", "TIP", "SURCHARGE"}
+            For Each name In {"TRACK", "PIN", "KEYLOAD_CODE", "TIP", "SURCHARGE", "CONFIRM"}
                 Pad(name, Nothing)
             Next
         End Try
@@ -94,6 +94,12 @@ Public Class InteracTests
                   c.Action = Charge.Command.Debit_Sale : c.Amount = "4.00"
                   Assert.False(c.Process())
                   Assert.Equal(34, c.ErrorCode)
+                  ' With the tip prompt on, an amount refused on the pad leaves no tip: the sale ends False.
+                  Pad("SURCHARGE", Nothing) : Pad("CONFIRM", "N")
+                  c = NewCharge()
+                  c.PromptForTip = True
+                  c.Action = Charge.Command.Debit_Sale : c.Amount = "4.00"
+                  Assert.False(c.Process())
               End Sub)
     End Sub
 

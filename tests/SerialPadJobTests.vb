@@ -127,6 +127,14 @@ Public Class SerialPadJobTests
             Assert.False(p.Sale(Charge.Command.Debit_Sale, Track))
             Assert.Equal(34, p.Charge.ErrorCode)
         End Using
+        If family <> "vx700" Then Return
+        ' The cashier's cancel during a PIN that never comes returns once the pad's 30-second PIN wait ends.
+        Using p As New Pad(device, family, "--pin", "T")
+            Dim cancel = Threading.Tasks.Task.Delay(1000).ContinueWith(Function(t) p.Charge.CancelTransaction())
+            Dim sale = Threading.Tasks.Task.Run(Function() p.Sale(Charge.Command.Debit_Sale, Track))
+            Assert.True(sale.Wait(60000) AndAlso cancel.Wait(5000))
+            Assert.False(sale.Result)
+        End Using
     End Sub
 
     ''' <summary>J19: payment type (Vx810), cashback and amount confirmation inside Process; the customer

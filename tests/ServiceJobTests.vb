@@ -210,9 +210,10 @@ Public Class ServiceJobTests
         Dim logFile = Path.Combine(dir, "SIMEvent.log")
         For Each f In Directory.GetFiles(dir, "SIMEvent.log*") : File.Delete(f) : Next
         Dim c = ChargeTests.NewCharge()
-        c.LoggingLevel = 2 : c.MaxLogSize = 1
+        c.LoggingLevel = 2
         Run(c, Charge.Command.Credit_Sale, "4111111111111111", "4.00")
         Dim text = File.ReadAllText(logFile)
+        Assert.Contains("Transaction Complete", text)
         Assert.Contains("Transaction Type: Credit_Sale", text)
         Assert.Contains("<ACCT_NUM>411111******1111</ACCT_NUM>", text)
         Assert.DoesNotContain("4111111111111111", text)
