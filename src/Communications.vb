@@ -340,8 +340,11 @@ Friend Class Communications
 
                     ' Read the results until we're done or the socket times out.
                     If Not b_UseTIMPassthrough Then
-                        netStream.Read(recBuff, 0, objTCPClient.ReceiveBufferSize)
-                        reply = System.Text.Encoding.ASCII.GetString(recBuff)
+                        Dim bytesRead As Integer
+                        Do
+                            bytesRead = netStream.Read(recBuff, 0, recBuff.Length)
+                            reply = reply & System.Text.Encoding.ASCII.GetString(recBuff, 0, bytesRead)
+                        Loop Until bytesRead = 0
                     Else
                         Dim bytesRead As Integer
                         Do
@@ -421,8 +424,11 @@ Friend Class Communications
 
                     ' Read the results until we're done or the socket times out.
                     If Not b_UseTIMPassthrough Then
-                        stream.Read(recBuff, 0, socket.ReceiveBufferSize)
-                        reply = System.Text.Encoding.ASCII.GetString(recBuff)
+                        Dim bytesRead As Integer
+                        Do
+                            bytesRead = stream.Read(recBuff, 0, recBuff.Length)
+                            reply = reply & System.Text.Encoding.ASCII.GetString(recBuff, 0, bytesRead)
+                        Loop Until bytesRead = 0
                     Else
                         Dim bytesRead As Integer
                         Do
@@ -507,7 +513,7 @@ Friend Class Communications
             End If
 
             socketStream = New System.Net.Security.SslStream(socket.GetStream(), False, AddressOf ValidateServerCertificate, AddressOf SelectLocalCertificate)
-            socketStream.AuthenticateAsClient(m_IPAddress, Certificates, System.Security.Authentication.SslProtocols.Ssl3 Or System.Security.Authentication.SslProtocols.Tls Or System.Security.Authentication.SslProtocols.Tls11 Or System.Security.Authentication.SslProtocols.Tls12, False)
+            socketStream.AuthenticateAsClient(m_IPAddress, Certificates, System.Security.Authentication.SslProtocols.Tls12, False)
         Catch ex As Exception
             g_ErrorCode = 20
             g_ErrorDesc = ex.Message

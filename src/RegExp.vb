@@ -25,12 +25,12 @@ Namespace SIM
 
             ' Building the Regex parses the pattern, so an invalid szExpression throws
             ' ArgumentException here and a null one throws ArgumentNullException.
-            Dim objReg As New System.Text.RegularExpressions.Regex(szExpression, System.Text.RegularExpressions.RegexOptions.RightToLeft Or System.Text.RegularExpressions.RegexOptions.Multiline Or System.Text.RegularExpressions.RegexOptions.IgnorePatternWhitespace Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Dim objReg As New System.Text.RegularExpressions.Regex(szExpression, System.Text.RegularExpressions.RegexOptions.RightToLeft Or If(blnMultiLine, System.Text.RegularExpressions.RegexOptions.Multiline, System.Text.RegularExpressions.RegexOptions.None) Or If(blnIgnoreCase, System.Text.RegularExpressions.RegexOptions.IgnoreCase, System.Text.RegularExpressions.RegexOptions.None))
             Dim blnReturn As Boolean
 
             ' True when the pattern matches anywhere in szString; a null szString throws
             ' ArgumentNullException.
-            blnReturn = Text.RegularExpressions.Regex.IsMatch(szString, szExpression)
+            blnReturn = objReg.IsMatch(szString)
             objReg = Nothing
 
             'return status

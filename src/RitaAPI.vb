@@ -198,7 +198,7 @@ Class RitaAPI
 
     Private m_Modifier As String = String.Empty
     Private i_OtherNVPIndex As Integer = 0
-    Private b_UseTIMPassthrough As String
+    Private b_UseTIMPassthrough As Boolean
 
     Private m_RespTroutD As String
     Private m_RespCTroutD As String
@@ -3060,11 +3060,13 @@ Class RitaAPI
                 sNode = r.LocalName
 
 
-                If r.NodeType = XmlNodeType.Element Then
+                If r.NodeType = XmlNodeType.Element AndAlso Not r.IsEmptyElement Then
                     Select Case sNode
                         Case "TROUTD"
                             ' Each case steps one node forward onto the element's text and stores
-                            ' its Value. For an empty element the stored value is an empty string.
+                            ' its Value. For an element written open and closed with nothing between
+                            ' the stored value is an empty string; a self-closed one is skipped, as
+                            ' that step would land on the next element.
                             ' Only the first text node is taken, so a value split by a comment or
                             ' a CDATA section keeps only its first part.
                             r.Read()
@@ -3824,6 +3826,12 @@ Class RitaAPI
         m_RespBatchTraceID = String.Empty
         m_RespPaymentMedia = String.Empty
         m_RespBatchNum = String.Empty
+        m_RespBatchBalance = String.Empty
+        m_RespBatchCount = String.Empty
+        m_RespBatchTransSeqFirst = String.Empty
+        m_RespBatchTransSeqLast = String.Empty
+        m_RespErrorSeqNum = String.Empty
+        m_RespSettlementDetail = String.Empty
         m_RespPyRespCode = String.Empty
         m_RespAvailBalance = String.Empty
         m_RespApprovedAmount = String.Empty

@@ -143,6 +143,12 @@ Namespace SIM
 
                 logFileWriter.Close()
             Catch ex As Exception
+                ' A writer left open by a failed write is closed, so the next call can reopen the
+                ' file.
+                Try
+                    If logFileWriter IsNot Nothing Then logFileWriter.Close()
+                Catch
+                End Try
             End Try
         End Sub
 
@@ -228,12 +234,16 @@ Namespace SIM
                 ' Fallback for text that is not well-formed XML. The opening tag is 10 characters,
                 ' so +16 keeps the first 6 value characters and -4 keeps the last 4. For example,
                 ' with the tag at 5 and a 16-digit value, characters 21 to 26 become 6 asterisks.
+                ' A value shorter than 10 characters is masked whole.
                 If request.IndexOf("<ACCT_NUM>") > 0 Then
                     startIndex = request.IndexOf("<ACCT_NUM>")
                     endIndex = request.IndexOf("</ACCT_NUM>")
-                    fieldData = fieldData.PadLeft(endIndex - 4 - (startIndex + 16), "*"c)
-                    request = request.Remove(startIndex + 16, endIndex - 4 - (startIndex + 16))
-                    request = request.Insert(startIndex + 16, fieldData)
+                    If endIndex < 0 Then endIndex = request.Length
+                    Dim iHead As Integer = 16, iTail As Integer = 4
+                    If endIndex - (startIndex + 10) < 10 Then iHead = 10 : iTail = 0
+                    fieldData = fieldData.PadLeft(endIndex - iTail - (startIndex + iHead), "*"c)
+                    request = request.Remove(startIndex + iHead, endIndex - iTail - (startIndex + iHead))
+                    request = request.Insert(startIndex + iHead, fieldData)
                     fieldData = String.Empty
                     startIndex = 0
                     endIndex = 0
@@ -244,11 +254,12 @@ Namespace SIM
 
             ' Each string pass offsets by the length of the opening tag, here 13 for
             ' "<MERCHANTKEY>". fieldData is reset to empty so PadLeft builds a mask of exactly the
-            ' removed length.
+            ' removed length. A field with no closing tag is masked to the end of the text.
             If request.IndexOf("<MERCHANTKEY>") > 0 Then
 
                 startIndex = request.IndexOf("<MERCHANTKEY>")
                 endIndex = request.IndexOf("</MERCHANTKEY>")
+                If endIndex < 0 Then endIndex = request.Length
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 13), "*"c)
                 request = request.Remove(startIndex + 13, endIndex - (startIndex + 13))
                 request = request.Insert(startIndex + 13, fieldData)
@@ -262,6 +273,7 @@ Namespace SIM
 
                 startIndex = request.IndexOf("<PIN_BLOCK>")
                 endIndex = request.IndexOf("</PIN_BLOCK>")
+                If endIndex < 0 Then endIndex = request.Length
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 11), "*"c)
                 request = request.Remove(startIndex + 11, endIndex - (startIndex + 11))
                 request = request.Insert(startIndex + 11, fieldData)
@@ -276,6 +288,7 @@ Namespace SIM
 
                 startIndex = request.IndexOf("<EXP_MONTH>")
                 endIndex = request.IndexOf("</EXP_MONTH>")
+                If endIndex < 0 Then endIndex = request.Length
 
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 11), "*"c)
                 request = request.Remove(startIndex + 11, endIndex - (startIndex + 11))
@@ -290,6 +303,7 @@ Namespace SIM
 
                 startIndex = request.IndexOf("<USER_PW>")
                 endIndex = request.IndexOf("</USER_PW>")
+                If endIndex < 0 Then endIndex = request.Length
 
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 9), "*"c)
                 request = request.Remove(startIndex + 9, endIndex - (startIndex + 9))
@@ -303,6 +317,7 @@ Namespace SIM
 
                 startIndex = request.IndexOf("<EXP_YEAR>")
                 endIndex = request.IndexOf("</EXP_YEAR>")
+                If endIndex < 0 Then endIndex = request.Length
 
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 10), "*"c)
                 request = request.Remove(startIndex + 10, endIndex - (startIndex + 10))
@@ -316,6 +331,7 @@ Namespace SIM
 
                 startIndex = request.IndexOf("<EXP_DATE>")
                 endIndex = request.IndexOf("</EXP_DATE>")
+                If endIndex < 0 Then endIndex = request.Length
 
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 10), "*"c)
                 request = request.Remove(startIndex + 10, endIndex - (startIndex + 10))
@@ -329,6 +345,7 @@ Namespace SIM
 
                 startIndex = request.IndexOf("<KEY_SERIAL_NUM>")
                 endIndex = request.IndexOf("</KEY_SERIAL_NUM>")
+                If endIndex < 0 Then endIndex = request.Length
 
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 16), "*"c)
                 request = request.Remove(startIndex + 16, endIndex - (startIndex + 16))
@@ -343,6 +360,7 @@ Namespace SIM
 
                 startIndex = request.IndexOf("<KEY_SERIAL_NUMBER>")
                 endIndex = request.IndexOf("</KEY_SERIAL_NUMBER>")
+                If endIndex < 0 Then endIndex = request.Length
 
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 19), "*"c)
                 request = request.Remove(startIndex + 19, endIndex - (startIndex + 19))
@@ -359,6 +377,7 @@ Namespace SIM
                 ' From here on, the closing tag is searched from the opening tag's position rather
                 ' than from the start of the string.
                 endIndex = request.IndexOf("</TRACK_DATA>", startIndex)
+                If endIndex < 0 Then endIndex = request.Length
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 12), "*"c)
                 request = request.Remove(startIndex + 12, endIndex - (startIndex + 12))
                 request = request.Insert(startIndex + 12, fieldData)
@@ -370,6 +389,7 @@ Namespace SIM
             If request.IndexOf("<CVV2>") > 0 Then
                 startIndex = request.IndexOf("<CVV2>")
                 endIndex = request.IndexOf("</CVV2>", startIndex)
+                If endIndex < 0 Then endIndex = request.Length
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 6), "*"c)
                 request = request.Remove(startIndex + 6, endIndex - (startIndex + 6))
                 request = request.Insert(startIndex + 6, fieldData)
@@ -382,6 +402,7 @@ Namespace SIM
             If request.IndexOf("<MAC_DATA>") > 0 Then
                 startIndex = request.IndexOf("<MAC_DATA>")
                 endIndex = request.IndexOf("</MAC_DATA>", startIndex)
+                If endIndex < 0 Then endIndex = request.Length
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 10), "*"c)
                 request = request.Remove(startIndex + 10, endIndex - (startIndex + 10))
                 request = request.Insert(startIndex + 10, fieldData)
@@ -392,6 +413,7 @@ Namespace SIM
             If request.IndexOf("<MAC_BLOCK>") > 0 Then
                 startIndex = request.IndexOf("<MAC_BLOCK>")
                 endIndex = request.IndexOf("</MAC_BLOCK>", startIndex)
+                If endIndex < 0 Then endIndex = request.Length
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 11), "*"c)
                 request = request.Remove(startIndex + 11, endIndex - (startIndex + 11))
                 request = request.Insert(startIndex + 11, fieldData)
@@ -403,6 +425,7 @@ Namespace SIM
             If request.IndexOf("<KEY_POINTER>") > 0 Then
                 startIndex = request.IndexOf("<KEY_POINTER>")
                 endIndex = request.IndexOf("</KEY_POINTER>", startIndex)
+                If endIndex < 0 Then endIndex = request.Length
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 13), "*"c)
                 request = request.Remove(startIndex + 13, endIndex - (startIndex + 13))
                 request = request.Insert(startIndex + 13, fieldData)
@@ -414,6 +437,7 @@ Namespace SIM
             If request.IndexOf("<TAK>") > 0 Then
                 startIndex = request.IndexOf("<TAK>")
                 endIndex = request.IndexOf("</TAK>", startIndex)
+                If endIndex < 0 Then endIndex = request.Length
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 5), "*"c)
                 request = request.Remove(startIndex + 5, endIndex - (startIndex + 5))
                 request = request.Insert(startIndex + 5, fieldData)
@@ -425,6 +449,7 @@ Namespace SIM
             If request.IndexOf("<TPK>") > 0 Then
                 startIndex = request.IndexOf("<TPK>")
                 endIndex = request.IndexOf("</TPK>", startIndex)
+                If endIndex < 0 Then endIndex = request.Length
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 5), "*"c)
                 request = request.Remove(startIndex + 5, endIndex - (startIndex + 5))
                 request = request.Insert(startIndex + 5, fieldData)
@@ -438,6 +463,7 @@ Namespace SIM
             If request.IndexOf("<DEVICEKEY>") > 0 Then
                 startIndex = request.IndexOf("<DEVICEKEY>")
                 endIndex = request.IndexOf("</DEVICEKEY>", startIndex)
+                If endIndex < 0 Then endIndex = request.Length
                 fieldData = fieldData.PadLeft(endIndex - (startIndex + 11), "*"c)
                 request = request.Remove(startIndex + 11, endIndex - (startIndex + 11))
                 request = request.Insert(startIndex + 11, fieldData)

@@ -51,6 +51,21 @@ Public Class LeafTests
         Assert.Single(Directory.GetFiles(dir, "SIMEvent.log.2*"))
         Assert.DoesNotContain("first entry", File.ReadAllText(logFile))
     End Sub
+
+    <Fact>
+    Public Sub MaskRequestMasksFieldsWithNoClosingTag()
+        Assert.Equal("<TRANSACTION><MERCHANTKEY>******", objLog.MaskRequest("<TRANSACTION><MERCHANTKEY>ABCDEF"))
+        Assert.Equal("<TRANSACTION><ACCT_NUM>411111******1111", objLog.MaskRequest("<TRANSACTION><ACCT_NUM>4111111111111111"))
+    End Sub
+
+    <Fact>
+    Public Sub RegExpTestAppliesItsOptions()
+        Dim re As New RegExp
+        Assert.True(re.Test("SALE", "sale"))
+        Assert.False(re.Test("SALE", "sale", False))
+        Assert.True(re.Test("SALE" & vbLf & "VOID", "^VOID$"))
+        Assert.False(re.Test("SALE" & vbLf & "VOID", "^VOID$", True, True, False))
+    End Sub
 End Class
 
 Public Class SIMDataMissingTests

@@ -25,7 +25,7 @@ Public Class TransportTests
         rita.CommandType = "CREDIT"
         rita.UserID = "user" : rita.UserPW = "pw" : rita.ClientID = "100010001"
         rita.Card = card : rita.ExpDate = "1230" : rita.Amount = amount
-        rita.UseTIMPassthrough = False
+        ' UseTIMPassthrough is left unset: plain messages are the default.
         Return rita
     End Function
 
@@ -63,6 +63,39 @@ Public Class TransportTests
         Assert.EndsWith("." & vbCrLf, reply)
         Assert.True(rita.ParseRitaXML(reply))
         Assert.Equal("CAPTURED", rita.RespResult)
+        ' A check's bank account is shorter than a card number; masking it for the log must not fail the send.
+        Dim check = Sale("12345678", "4.00")
+        check.CommandType = "CHECK" : check.ABANum = "011000015" : check.CheckNum = "101"
+        check.UseTIMPassthrough = True
+        Assert.True(check.ParseRitaXML(c.Send(check.BuildRitaXML())))
+        Assert.Equal("CAPTURED", check.RespResult)
+    End Sub
+
+    <Fact>
+    Public Sub ReplyInPiecesIsReadToTheEnd()
+        ' The reply comes in two writes and the connection closes; in passthrough without the sentinel.
+        For Each tim In {False, True}
+            Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            listener.Start()
+            Dim peer As New Threading.Thread(
+                Sub()
+                    Using client = listener.AcceptTcpClient(), s = client.GetStream()
+                        Dim buf(8191) As Byte
+                        s.Read(buf, 0, buf.Length)
+                        For Each piece In {"<RESPONSE><RESULT>CAPT", "URED</RESULT></RESPONSE>"}
+                            s.Write(Text.Encoding.ASCII.GetBytes(piece), 0, piece.Length)
+                            Threading.Thread.Sleep(200)
+                        Next
+                    End Using
+                End Sub)
+            peer.IsBackground = True
+            peer.Start()
+            Dim c = Comm(Communications.CommType.IP)
+            c.Port = CStr(CType(listener.LocalEndpoint, Net.IPEndPoint).Port)
+            c.UseTIMPassthrough = tim
+            Assert.Equal("<RESPONSE><RESULT>CAPTURED</RESULT></RESPONSE>", c.Send("<TRANSACTION><COMMAND>SALE</COMMAND></TRANSACTION>"))
+            listener.Stop()
+        Next
     End Sub
 
     <Fact>
@@ -106,6 +139,10 @@ Public Class TransportTests
         c.DialupPhoneNumber = "127.0.0.1:" & TestHost.Host.Port("dial")
         c.DialAttempts = "1"
         Assert.Contains("SIM TAPI Modem", CType(c.GetTAPIDeviceList(), Object()))
+        Assert.True(rita.ParseRitaXML(c.Send(rita.BuildRitaXML())))
+        Assert.Equal("CAPTURED", rita.RespResult)
+        ' An address URL still gives the request line its path and the Host header its host.
+        c.URL = "http://127.0.0.1:8443/ipcharge"
         Assert.True(rita.ParseRitaXML(c.Send(rita.BuildRitaXML())))
         Assert.Equal("CAPTURED", rita.RespResult)
     End Sub

@@ -215,7 +215,8 @@ Namespace SIMHost
         End Sub
 
         ''' <summary>The dial-in line as Modem.ProcessIPCMessage sees it through the SaxComm8 stand-in:
-        ''' ENQ on connect; each STX frame ETX LRC gets NAK (bad LRC) or ACK, then the framed HTTP reply,
+        ''' ENQ on connect; each STX frame ETX LRC gets NAK (bad LRC) or ACK, then the framed HTTP reply
+        ''' (400 when the request line has no path or the Host header is empty),
         ''' resent on NAK (3 sends at most); EOT or a close ends the call.</summary>
         Private Sub ServeDial(s As NetworkStream)
             Send(s, ENQ)
@@ -244,8 +245,12 @@ Namespace SIMHost
                             Send(s, ACK)
                             Dim http As String = frame.Substring(1, frame.Length - 2)
                             Dim sep As Integer = http.IndexOf(vbCrLf & vbCrLf)
-                            Dim rep As String = Rita.Answer(If(sep < 0, http, http.Substring(sep + 4)))
-                            pending = DialFrame(rep)
+                            Dim head As String = If(sep < 0, http, http.Substring(0, sep))
+                            If Regex.IsMatch(head, "^POST /\S* HTTP/1\.1\r\n") AndAlso Header(head, "Host") <> "" Then
+                                pending = DialFrame(Rita.Answer(If(sep < 0, http, http.Substring(sep + 4))))
+                            Else
+                                pending = DialFrame("POST with a path and a Host header only", "400 Bad Request")
+                            End If
                             Log("dial", frame & sum, pending)
                             sends = 1
                             Send(s, pending)
@@ -269,9 +274,9 @@ Namespace SIMHost
             Loop
         End Sub
 
-        ''' <summary>STX + HTTP 200 reply + ETX + LRC.</summary>
-        Private Shared Function DialFrame(xml As String) As String
-            Dim f As String = STX & "HTTP/1.1 200 OK" & vbCrLf & "Content-Type: text/xml" & vbCrLf &
+        ''' <summary>STX + HTTP reply (200 unless told) + ETX + LRC.</summary>
+        Private Shared Function DialFrame(xml As String, Optional status As String = "200 OK") As String
+            Dim f As String = STX & "HTTP/1.1 " & status & vbCrLf & "Content-Type: text/xml" & vbCrLf &
                 "Content-Length: " & xml.Length & vbCrLf & vbCrLf & xml & ETX
             Return f & Lrc(f)
         End Function

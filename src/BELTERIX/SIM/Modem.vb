@@ -40,9 +40,9 @@ Friend Class Modem
         Try
             Dim m As System.Text.RegularExpressions.Match
             m = Regex.Match(URL, _
-                        "^(?#Protocol)(?:(?:ht|f)tp(?:s?)\:\/\/|~\/|\/)?(?#Username:Password)(?:\w+:\w+@)?(?<Domain>(?#Subdomains)(?:(?:[-\w]+\.)+(?#TopLevel Domains)(?:com|org|net|gov|mil|biz|info|mobi|name|aero|jobs|museum|travel|[a-z]{2}))(?#Port)(?::[\d]{1,5})?)(?<Path>(?#Directories)(?:(?:(?:\/(?:[-\w~!$+|.,=]|%[a-f\d]{2})+)+|\/)+|\?|#)?)(?#Query)(?:(?:\?(?:[-\w~!$+|.,*:]|%[a-f\d{2}])+=?(?:[-\w~!$+|.,*:=]|%[a-f\d]{2})*)(?:&(?:[-\w~!$+|.,*:]|%[a-f\d{2}])+=?(?:[-\w~!$+|.,*:=]|%[a-f\d]{2})*)*)*(?#Anchor)(?:#(?:[-\w~!$+|.,*:=]|%[a-f\d]{2})*)?$")
+                        "^(?#Protocol)(?:(?:ht|f)tp(?:s?)\:\/\/|~\/|\/)?(?#Username:Password)(?:\w+:\w+@)?(?<Domain>(?#Subdomains)(?:(?:[-\w]+\.)+(?#TopLevel Domains)(?:com|org|net|gov|mil|biz|info|mobi|name|aero|jobs|museum|travel|[a-z]{2})|(?#Address or other host)(?:[-\w]+\.)*[-\w]+)(?#Port)(?::[\d]{1,5})?)(?<Path>(?#Directories)(?:(?:(?:\/(?:[-\w~!$+|.,=]|%[a-f\d]{2})+)+|\/)+|\?|#)?)(?#Query)(?:(?:\?(?:[-\w~!$+|.,*:]|%[a-f\d{2}])+=?(?:[-\w~!$+|.,*:=]|%[a-f\d]{2})*)(?:&(?:[-\w~!$+|.,*:]|%[a-f\d{2}])+=?(?:[-\w~!$+|.,*:=]|%[a-f\d]{2})*)*)*(?#Anchor)(?:#(?:[-\w~!$+|.,*:=]|%[a-f\d]{2})*)?$")
             'based on http://regexlib.com/REDetails.aspx?regexp_id=501
-            If m Is Nothing Then
+            If Not m.Success Then
                 Throw New ApplicationException("Unable to parse URL.")
             End If
             ' The Domain group includes any port, for example host:443. Query and anchor are never
@@ -204,7 +204,7 @@ Friend Class Modem
                             'get response
                             Dim r As System.Text.RegularExpressions.Match = Regex.Match(response, "(?<Response>" & ControlChars.Stx & "[^" & ControlChars.Etx & "]+" & ControlChars.Etx & ")(?<LRC>[\s\S])")
 
-                            If r Is Nothing Then
+                            If Not r.Success Then
                                 Throw New ApplicationException("Unable to parse response.")
                             End If
 
