@@ -988,9 +988,9 @@ Partial Public Class Charge
 #Region "--- Validations ---"
 
     ''' <summary>
-    ''' Returns True when the amount holds only numeric characters, at most one current-culture
-    ''' decimal separator, and two digits right after the first ".". The amount is logged before any
-    ''' check.
+    ''' Returns True when the amount holds only numeric characters, at most one "." (the separator
+    ''' the host and Val read, whatever the culture), and two digits right after it when there is
+    ''' one. The amount is logged before any check.
     ''' </summary>
     Private Function VerifyAmountFormat(ByVal amount As String) As Boolean
 
@@ -998,11 +998,11 @@ Partial Public Class Charge
 
         Dim tempChar As Char
         Dim counter As Integer = 0
-        Dim sDecimalSeparator As String = NumberFormatInfo.CurrentInfo.NumberDecimalSeparator
+        Dim sDecimalSeparator As String = NumberFormatInfo.InvariantInfo.NumberDecimalSeparator
 
         Try
-            ' Any character that is neither numeric nor the first character of the culture decimal
-            ' separator fails at once. Char.IsNumber accepts every Unicode numeric character, not
+            ' Any character that is neither numeric nor the invariant decimal separator "." fails
+            ' at once. Char.IsNumber accepts every Unicode numeric character, not
             ' only 0 to 9.
             For Each tempChar In amount
                 If Not Char.IsNumber(tempChar) Then
@@ -1026,11 +1026,9 @@ Partial Public Class Charge
                 If counter > 0 Then Return False
             Next
 
-            ' The cents check looks for a literal "." rather than the culture separator tested
-            ' above. With no "." IndexOf returns -1, so the first two characters are checked
-            ' instead. For example, "1234" checks "12" and passes, while "5" makes Substring throw
-            ' and is rejected.
+            ' A whole amount with no "." has no cents to check, so "5" and "1234" both pass.
             Dim index As Int32 = amount.IndexOf(".")
+            If index < 0 Then Return True
 
             ' Exactly two characters after the first "." are checked, and anything after them is
             ' not. "12.34" checks "34" and "1.234" checks "23". For "12.3" or "12." fewer than two
@@ -1043,8 +1041,8 @@ Partial Public Class Charge
             Next
         Catch ex As Exception
             ' Only this path sets g_ErrorCode to 20 and fills g_ErrorDesc. A plain False return
-            ' leaves the earlier ErrorCode and ErrorDescription in place. An empty amount ends up
-            ' here from Substring, and a Nothing amount ends up here from the For Each.
+            ' leaves the earlier ErrorCode and ErrorDescription in place. A Nothing amount ends up
+            ' here from the For Each.
             g_ErrorCode = 20
             g_ErrorDesc = ex.Message
             objLog.LogText("VerifyAmt", 0, 0, "Exception: " & ex.Message)

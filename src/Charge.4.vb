@@ -195,8 +195,7 @@ Partial Public Class Charge
         TotalDigitSumResult = (10 * ((DoubleAddDoubleTotal + 9) \ 10)) - DoubleAddDoubleTotal
 
         ' if the check digit matches the checksum, verify the length
-        'UPGRADE_WARNING: Couldn't resolve default property of object Val(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-        If Val(Right(strCardNumber, 1)) = TotalDigitSumResult Then
+        If Right(strCardNumber, 1) = CStr(TotalDigitSumResult) Then
 
             ' Verify Length
             If ValidCardLength(xstrCardNumber) Then

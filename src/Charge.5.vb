@@ -1531,8 +1531,8 @@ CardReady:
                 Return False
             End If
 
-            ' Once a reply passes the check above, Process returns True. A parse failure below
-            ' only sets the error fields and writes the log; it does not change the return value.
+            ' Once a reply passes the check above, Process returns True unless parsing it below
+            ' fails.
             Process = True
             ' The raw reply is kept before parsing, so it is still available when parsing fails.
             m_XMLResponse = myTrace
@@ -1542,6 +1542,7 @@ CardReady:
                     g_ErrorCode = PCC.ErrorCode
                     g_ErrorDesc = PCC.ErrorDescription
                     objLog.LogText("Process", 0, 0, "Error Parsing PCC Response")
+                    Process = False
                 Else
                     objLog.LogText("Process", 1, 1, "Response is parsed.  Transaction Complete")
                     If m_PromptForSigCap = True Then
@@ -1551,6 +1552,7 @@ CardReady:
             Else
                 If RiTA.ParseRitaXML(myTrace) = False Then
                     objLog.LogText("Process", 0, 0, "Error Parsing RiTA/IPC Response")
+                    Process = False
                 Else
                     myTrace = myTrace.Replace(Chr(0), "")
                     objLog.LogText("Process", 1, 1, "Response is parsed.  Transaction Complete")

@@ -206,9 +206,8 @@ Partial Public Class Charge
             End If
 #End Region
 #Region "Parse Response"
-            ' retVal is already True, so a parse failure still returns True. The PCCharge branch
-            ' reports the failure through g_ErrorCode and g_ErrorDesc; the RiTA branch reports it
-            ' only in the log.
+            ' A parse failure sets retVal back to False. The PCCharge branch reports it through
+            ' g_ErrorCode and g_ErrorDesc; ParseRitaXML sets them itself.
             If m_PaymentEngine = PaymentSoftware.PCCharge Then
                 If PCC.ParsePCCXML(response) Then
                     objLog.LogText("Process", 1, 1, "Response is parsed.  Transaction Complete")
@@ -216,6 +215,7 @@ Partial Public Class Charge
                     g_ErrorCode = PCC.ErrorCode
                     g_ErrorDesc = PCC.ErrorDescription
                     objLog.LogText("Process", 0, 0, "Error Parsing PCC Response")
+                    retVal = False
                 End If
             Else
                 ' Set before parsing so ParseRitaXML sees the current passthrough setting.
@@ -225,6 +225,7 @@ Partial Public Class Charge
                     objLog.LogText("Process", 1, 1, "Response is parsed.  Transaction Complete")
                 Else
                     objLog.LogText("Process", 0, 0, "Error Parsing RiTA/IPC Response")
+                    retVal = False
                 End If
             End If
             objLog.LogText("Charge.Process()", 1, 1, "******************************Transaction Complete******************************")
@@ -393,9 +394,8 @@ Partial Public Class Charge
                 ' Unlike Process, NUL characters are removed before the reply is stored.
                 response = response.Replace(Chr(0), "")
                 m_XMLResponse = response
+                toReturn = True
             End If
-            ' Also reached after a failed send, so True only means no exception was thrown.
-            toReturn = True
         Catch ex As Exception
             response = Nothing
             toReturn = False

@@ -120,7 +120,7 @@ Partial Public Class Charge
                                 PCCParams.Action = "42"
                             Case Command.Debit_Void
                                 PCCParams.Action = "D1"
-                            Case Command.Credit_Void_Return
+                            Case Command.Debit_Void_Return
                                 PCCParams.Action = "D2"
                         End Select
                         If Me.PinPad.GetDebitType = "1" Then
@@ -221,7 +221,7 @@ Partial Public Class Charge
                             If Me.ProcessToPaymentEngine(False) Then
 
                                 'Check Debit response
-                                If RiTAParams.RespResult.ToUpper = "CAPTURED" Or RiTAParams.RespResult.ToUpper = "DECLINED" Or RiTAParams.RespResult = "VOIDED" Then
+                                If RiTAParams.RespResult.ToUpper = "CAPTURED" Or RiTAParams.RespResult.ToUpper = "DECLINED" Or RiTAParams.RespResult.ToUpper = "VOIDED" Then
 
                                     'MAC_UPDATE response was successful, now check if keyload was required 
                                     If KeyPointer <> RiTAParams.RespKeyPointer Then
@@ -242,9 +242,6 @@ Partial Public Class Charge
                                                     If MACReversal(GratuityAmount, CashbackAmt, Track, Amount, DebitType) = True Then
                                                         'MAC_REVERSAL performed return response to PinPad and check if keyload required
                                                         If RiTAParams.RespResult.ToUpper() = "VOIDED" Or RiTAParams.RespResult.ToUpper() = "DECLINED" Then
-                                                            ' When MACReversal returns False, or the key pointer
-                                                            ' did not change, no Return is reached here. The
-                                                            ' function then ends with the default value False.
                                                             If KeyPointer <> RiTAParams.RespKeyPointer Then
                                                                 TAK = RiTAParams.RespTAK
                                                                 TPK = RiTAParams.RespTPK
@@ -253,16 +250,23 @@ Partial Public Class Charge
                                                                 ' The result of this second device key load is not
                                                                 ' checked, and the response is displayed either way.
                                                                 Me.PinPad.KeyLoadRequest(CType(m_LanguageCode, PinPad.LanguageCode), MACBlock, TPK, TAK, MACData)
-                                                                Me.PinPad.DisplayAuthResponse(GetResult, String.Empty)
-                                                                objLog.LogText("Process", 1, 1, "******************************Transaction Complete******************************")
-                                                                Return True
                                                             End If
+                                                            Me.PinPad.DisplayAuthResponse(GetResult, String.Empty)
+                                                            objLog.LogText("Process", 1, 1, "******************************Transaction Complete******************************")
+                                                            Return True
                                                         Else
                                                             'MAC_REVERSAL TRANSACTION FAILED
                                                             objLog.LogText("ProCanDeb", 0, 0, "Reversal failed")
                                                             objLog.LogText("Process", 1, 1, "******************************Transaction Complete******************************")
                                                             Return True
                                                         End If
+                                                    Else
+                                                        g_ErrorCode = 37
+                                                        g_ErrorDesc = "Reversal failed when processing to the payment engine"
+                                                        If IsInitialized Then PinPad.ResetPinPad(m_DisplayString, 1)
+                                                        objLog.LogText("ProCanDeb", 0, 0, g_ErrorDesc)
+                                                        objLog.LogText("Process", 1, 1, "******************************Transaction Complete******************************")
+                                                        Return False
                                                     End If
                                                 Else
                                                     'Keyload from within transaction failed, not captured 
@@ -825,9 +829,8 @@ Partial Public Class Charge
             objLog.LogText("BuildMACData", 2, 2, "Device Display Amount : " & DeviceDisplayAmount)
             ' Example: amount "1250" becomes "00001250" and card "4506" is followed by 15 spaces.
             ' PadRight and PadLeft never truncate, so a longer card or amount shifts every later
-            ' field. If DeviceDisplayAmount is Nothing, PadLeft throws and the catch returns an
-            ' empty string.
-            MACData = m_MerchantNumber & OperID & m_Card.PadRight(19, " ") & DeviceDisplayAmount.PadLeft(8, "0") & m_GSARSeqNum & "*D"
+            ' field. An empty DeviceDisplayAmount gives m_Amount, as the pad is given.
+            MACData = m_MerchantNumber & OperID & m_Card.PadRight(19, " ") & If(DeviceDisplayAmount = String.Empty, m_Amount, DeviceDisplayAmount).PadLeft(8, "0") & m_GSARSeqNum & "*D"
 
         Catch ex As Exception
             g_ErrorCode = 20

@@ -43,7 +43,7 @@ Namespace SIM
 		''' <summary>
 		''' Builds a fixed layout: MID (12), TID (3), a 2-character command code, PAN (19), amount
 		''' (8), sequence (6), then "*D". With in-range values the result is 12+3+2+19+8+6+2 = 52
-		''' characters.
+		''' characters; a missing or invalid field gives an empty string.
 		''' </summary>
 		Public Overrides Function ToString() As String
 			Dim buf As New System.Text.StringBuilder
@@ -103,6 +103,7 @@ Namespace SIM
 				
 				buf.Append("*D")
 			Catch exp As Exception
+				Return String.Empty
 			End Try
 			Return buf.ToString
 		End Function
@@ -359,14 +360,16 @@ Namespace SIM
 		End Property
 		
         ''' <summary>
-        ''' Setting this also adds the cashback to Amount. For example, a 20.00 total with 10.00
-        ''' cashback gives Amount 30.00, while OriginalAmount stays 20.00.
+        ''' Setting this also adds the cashback to Amount, in place of any cashback set before. For
+        ''' example, a 20.00 total with 10.00 cashback gives Amount 30.00, while OriginalAmount stays
+        ''' 20.00.
         ''' </summary>
         Public Property CashBackAmount() As Decimal
             Get
                 Return _cashbackAmount
             End Get
             Set(ByVal set_value As Decimal)
+                _amount -= _cashbackAmount
                 _cashbackAmount = set_value
                 _amount += _cashbackAmount
             End Set
@@ -381,6 +384,7 @@ Namespace SIM
                 Return _tipAmount
             End Get
             Set(ByVal set_val As Decimal)
+                _amount -= _tipAmount
                 _tipAmount = set_val
                 ' increment _amount field, so that _amount = tipAmount + origAmount
                 _amount += _tipAmount

@@ -21,5 +21,18 @@ Public Class ChargeTests
         Assert.Equal("CAPTURED", c.GetResult())
         Assert.NotEqual("", c.GetAuthCode())
         Assert.NotEqual("", c.GetTroutD())
+        ' A whole amount passes, and so does "." under a culture that writes a comma: the host reads
+        ' "." whatever the culture, so there "12,50" is refused rather than sent.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            For Each amount In {"5", "12.50", "12,50"}
+                c.ClearProps() : c.Action = Charge.Command.Credit_Sale
+                c.Card = "4111111111111111" : c.ExpDate = "1230" : c.Amount = amount
+                Assert.Equal(amount <> "12,50", c.Process())
+                Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 End Class

@@ -167,6 +167,10 @@ Public Class EngineJobTests
         retry.RetryURL = True : retry.SecondaryURL = TestHost.Url("http2") : retry.URLAttempts = "2"
         Assert.True(retry.ProcessConnectRequest(Setup))
         Assert.Contains("<RESULT>OK</RESULT>", retry.GetXMLResponse)
+        ' With no host answering, the connect request fails.
+        Dim down = ChargeTests.NewCharge()
+        down.URL = ClosedUrl()
+        Assert.False(down.ProcessConnectRequest(Setup))
         c.CommMethod = Charge.CommType.IP
         Assert.False(c.ProcessConnectRequest(Setup))
         Assert.Equal(25, c.ErrorCode)

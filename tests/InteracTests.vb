@@ -60,6 +60,17 @@ Public Class InteracTests
                   Assert.Equal("VOIDED", Run(NewCharge(), Charge.Command.Debit_Void, "12.50", sale.GetTroutD()).GetResult())
                   Assert.NotEqual(first, Pointer())
                   Assert.Equal("CAPTURED", Run(NewCharge(), Charge.Command.Debit_Sale, "3.00").GetResult())
+                  ' The next rotation the pad refuses, while the host still knows the old pointer: the
+                  ' captured sale is reversed under the unchanged pointer, and that is the answer.
+                  Run(NewCharge(), Charge.Command.Debit_Sale, "4.00")
+                  Dim kept = Pointer()
+                  TestHost.Host.Ledger.KeepOldKeys = True : Pad("KEYLOAD_CODE", "01")
+                  Try
+                      Assert.Equal("VOIDED", Run(NewCharge(), Charge.Command.Debit_Sale, "6.00").GetResult())
+                  Finally
+                      TestHost.Host.Ledger.KeepOldKeys = False
+                  End Try
+                  Assert.Equal(kept, Pointer())
               End Sub)
     End Sub
 

@@ -82,6 +82,9 @@ Namespace SIMHost
         Public ReadOnly Tokens As New Dictionary(Of String, Integer)
         Public ReadOnly DeviceKeys As New Dictionary(Of String, String)
         Public ReadOnly Keys As New Dictionary(Of String, KeySet)
+        ''' <summary>When set, a new key set leaves the terminal's earlier ones in Keys, still found by
+        ''' their KEY_POINTER (as a host may until the terminal has taken the new keys).</summary>
+        Public KeepOldKeys As Boolean
         Public Last As Tran
         Private m_Seq As Integer = 1000
         Private m_BatchSeq As Integer = 0
@@ -119,7 +122,7 @@ Namespace SIMHost
         Public Function NewKeys(ksn As String) As KeySet
             m_KeyGen += 1
             For Each old In New List(Of KeySet)(Keys.Values)
-                If old.Ksn = ksn Then Keys.Remove(old.Pointer)
+                If old.Ksn = ksn AndAlso Not KeepOldKeys Then Keys.Remove(old.Pointer)
             Next
             Dim k As New KeySet With {.Ksn = ksn, .Pointer = m_KeyGen.ToString("0000")}
             k.Tak = Hex("TAK|" & ksn & "|" & k.Pointer).Substring(0, 32)
@@ -130,12 +133,13 @@ Namespace SIMHost
             Return k
         End Function
 
-        ''' <summary>The key set in force for a terminal ksn, or Nothing.</summary>
+        ''' <summary>The key set in force (the newest) for a terminal ksn, or Nothing.</summary>
         Public Function CurrentKeys(ksn As String) As KeySet
+            Dim found As KeySet = Nothing
             For Each k In Keys.Values
-                If k.Ksn = ksn Then Return k
+                If k.Ksn = ksn AndAlso (found Is Nothing OrElse String.CompareOrdinal(k.Pointer, found.Pointer) > 0) Then found = k
             Next
-            Return Nothing
+            Return found
         End Function
 
         ''' <summary>EBT purses of a card (0 food stamp, 1 cash benefits), opened on first sight.</summary>
