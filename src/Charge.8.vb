@@ -324,7 +324,7 @@ Partial Public Class Charge
                                     objLog.LogText("ProCanDeb", 0, 0, g_ErrorDesc)
                                     Me.PinPad.DisplayAuthResponse(GetResult, String.Empty)
                                     objLog.LogText("Process", 1, 1, "******************************Transaction Complete******************************")
-                                    Return True
+                                    Return False
                                 End If
                             Else
                                 g_ErrorCode = 37
