@@ -318,7 +318,7 @@ Namespace SIM
                 IdleMessage = m_IdleMessage
             End Get
             Set(ByVal Value)
-                m_IdleMessage = vNewValue
+                m_IdleMessage = Value
             End Set
         End Property
 
@@ -1327,6 +1327,7 @@ Namespace SIM
                     If TypeOf objPP1000SE Is DeviceHandler.IDeviceHandler Then
                         objPP1000SE.ClosePort()
                         g_Initialized = False
+                        RtnVal = True
                     Else
                         g_ErrorCode = 20
                         g_ErrorDesc = "Device Error"
@@ -1336,6 +1337,7 @@ Namespace SIM
                     If TypeOf objVx700 Is DeviceHandler.IDeviceHandler Then
                         objVx700.ClosePort()
                         g_Initialized = False
+                        RtnVal = True
                     Else
                         g_ErrorCode = 20
                         g_ErrorDesc = "Device Error"
@@ -1345,6 +1347,7 @@ Namespace SIM
                     If TypeOf objVSP200 Is DeviceHandler.IDeviceHandler Then
                         objVSP200.ClosePort()
                         g_Initialized = False
+                        RtnVal = True
                     Else
                         g_ErrorCode = 20
                         g_ErrorDesc = "Device Error"
@@ -1353,9 +1356,11 @@ Namespace SIM
                 Case DeviceType.ppdVerifone_2000, DeviceType.ppdVerifone_SC5000, DeviceType.ppdVerifone_Vx810, DeviceType.ppdVerifone_Vx810_Duet
                     If SP.IsOpen Then SP.Close()
                     g_Initialized = False
+                    RtnVal = True
 
                 Case DeviceType.ppdVerifone_Vx810_Duet_Interac, DeviceType.ppdVerifone_Vx810_Interac, DeviceType.ppdVerifone_SC5000_Interac
                     SC5x.close()
+                    RtnVal = True
             End Select
             Return RtnVal
         End Function
@@ -1646,7 +1651,7 @@ Namespace SIM
                 Case DeviceType.ppdVerifone_Mx830, DeviceType.ppdVerifone_Mx850, DeviceType.ppdVerifone_MX870, DeviceType.ppdVerifone_MX860, DeviceType.ppdVerifone_Mx880, DeviceType.ppdVerifone_Mx760
                     Dim res As New DeviceHandler.Result(False)
                     Dim timeoutValue As String = String.Empty
-                    If String.IsNullOrEmpty(m_SignTimeOut) Then
+                    If m_SignTimeOut <= 0 Then
                         timeoutValue = "30"
                     Else
                         timeoutValue = m_SignTimeOut

@@ -16,7 +16,7 @@ Namespace SIM
     Private m_Expdate As String
     Public Event USBError()
     Public Event CardSwipe()
-    Private m_USBDevlceListIndex
+    Private m_USBDevlceListIndex As Integer = -1
     Public b_cancelled As Boolean
     Public Sub Shutdown()
         ' This is set first so that a waiting RequestCardSwipe returns on its next 100 ms poll.
@@ -390,6 +390,9 @@ Friend Class USBInterface
         Try
             ' Get all attached HID devices
             Dim devices As Global.Hid.IDevice() = DeviceFactory.Enumerate()
+            m_VendorIDList.Clear()
+            m_ProductIDList.Clear()
+            m_InputLength.Clear()
             If devices.Length < 1 Then
                 objLog.LogText("USBInterface:GetDeviceList", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "No devices found.")
             Else
@@ -397,8 +400,8 @@ Friend Class USBInterface
                 For Each dev As Global.Hid.IDevice In devices
                     For Each winDevice In (CType(dev, Win32DeviceSet)).UnallocatedDevices
                         objLog.LogText("USBInterface:GetDeviceList", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "Found: " & winDevice.Name & ":" & CStr(CUInt(winDevice.VendorID)) & ":" & CStr(CUInt(winDevice.ProductID)))
-                        ' The three ID lists stay parallel to deviceList by index. They are
-                        ' appended to on each call, not reset.
+                        ' The three ID lists stay parallel to deviceList by index. Each call
+                        ' empties them first.
                         deviceList.Add(winDevice.Name)
                         m_VendorIDList.Add(winDevice.VendorID)
                         m_ProductIDList.Add(winDevice.ProductID)
@@ -461,7 +464,8 @@ Friend Class USBInterface
             Else
                 objLog.LogText("USBInterface.StartRead", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "Aborting read thread [" & dataReadingThread.ManagedThreadId & "]...")
                 dataReadingThread.Abort()
-                dataReadingThread.Join()
+                ' A thread blocked in the device read takes the abort only when the read returns.
+                dataReadingThread.Join(200)
                 objLog.LogText("USBInterface.StartRead", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "Deallocating thread [" & dataReadingThread.ManagedThreadId & "]...")
                 dataReadingThread = Nothing
             End If

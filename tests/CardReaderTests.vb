@@ -22,9 +22,13 @@ Public Class CardReaderTests
         Dim usb As New USB_HID, errors = 0, swipes = 0
         AddHandler usb.USBError, Sub() errors += 1
         AddHandler usb.CardSwipe, Sub() swipes += 1
-        Assert.Equal(New Object() {"USB Swipe Reader (HID)"}, usb.GetDeviceList())
-        usb.USBDeviceListIndex = 0
         Try
+            ' listed with a keyboard plugged in, then again once it is gone
+            Swipe("SIM_HID_KEYBOARD", "1")
+            Assert.Equal(New Object() {"USB Keyboard (HID)", "USB Swipe Reader (HID)"}, usb.GetDeviceList())
+            Swipe("SIM_HID_KEYBOARD", Nothing)
+            Assert.Equal(New Object() {"USB Swipe Reader (HID)"}, usb.GetDeviceList())
+            usb.USBDeviceListIndex = 0
             Swipe("SIM_HID_SWIPE", Stripe)
             usb.RequestCardSwipe(3)
             Assert.Equal(1, swipes)
@@ -36,11 +40,13 @@ Public Class CardReaderTests
             Assert.Equal(1, errors)
             Assert.Equal(20, g_ErrorCode)
             Swipe("SIM_HID_SWIPE", Nothing)
-            usb.RequestCardSwipe(2)
+            ' The read the timeout leaves behind cannot be aborted; the call still returns.
+            Assert.True(Threading.Tasks.Task.Run(Sub() usb.RequestCardSwipe(2)).Wait(10000))
             Assert.Equal(2, errors)
             Assert.Equal(36, g_ErrorCode)
         Finally
             Swipe("SIM_HID_SWIPE", Nothing)
+            Swipe("SIM_HID_KEYBOARD", Nothing)
         End Try
     End Sub
 

@@ -214,6 +214,13 @@ Public Class MxPadJobTests
             Assert.True(Sale(c, Charge.Command.Credit_Sale, "8.00"))
             Assert.Contains("<CUSTOMER_ZIP>12345</CUSTOMER_ZIP>", Sent(c))
             Assert.Contains("<CVV2>123</CVV2>", Sent(c))
+            ' gift the one type enabled: no prompt, the sale goes as gift
+            c.ClearProps()
+            c.PromptForZip = False : c.PromptForCVV = False
+            c.PromptForPaymentType = True : c.EnableCredit = False : c.EnableDebit = False : c.EnableGift = True
+            c.Track = Track2
+            Sale(c, Charge.Command.Credit_Sale, "6.00")
+            Assert.Contains("<PAYMENT_TYPE>GIFT</PAYMENT_TYPE>", Sent(c))
         End Using
     End Sub
 
@@ -240,6 +247,16 @@ Public Class MxPadJobTests
                 Assert.Equal(0, c.ErrorCode)
                 Assert.DoesNotContain("CASHBACK", Sent(c))
             Next
+        End Using
+        ' the pad lacks the cashback entry form: the sale goes on without cashback
+        Using r As New Rig(False, "--keys", "Y", "--no-form", "RETR830")
+            Dim c = r.C
+            c.InitalizePinPad()
+            c.Track = Track2 : c.PromptForCashback = True : c.CashBackLimit = "50"
+            Dim run = Threading.Tasks.Task.Run(Function() Sale(c, Charge.Command.Debit_Sale, "7.00"))
+            Assert.True(run.Wait(30000))
+            Assert.True(run.Result)
+            Assert.DoesNotContain("CASHBACK", Sent(c))
         End Using
     End Sub
 

@@ -7,7 +7,7 @@ Public Class SerialPadJobTests
         Implements IDisposable
         Public ReadOnly Charge As Charge
         Public ReadOnly Sim As PinPadSim.PadSim
-        Public Swipes, Cancels As Integer
+        Public Swipes, Cancels, Errs As Integer
         Private ReadOnly m_Socat As Diagnostics.Process
         Private ReadOnly m_Dir As String
         Private ReadOnly m_Pump As SerialPump
@@ -26,6 +26,7 @@ Public Class SerialPadJobTests
             Charge.Baud = "9600" : Charge.DataBits = "8" : Charge.Parity = "N"
             AddHandler Charge.CardSwipe, Sub() Swipes += 1
             AddHandler Charge.Cancel, Sub() Cancels += 1
+            AddHandler Charge.Err, Sub() Errs += 1
             m_Pump = New SerialPump(Charge)
             Assert.True(Charge.InitalizePinPad())
         End Sub
@@ -98,6 +99,16 @@ Public Class SerialPadJobTests
         Using p As New Pad(device, family, "--no-swipe")
             Assert.False(p.Sale(Charge.Command.Credit_Sale))
             Assert.Equal(36, p.Charge.ErrorCode)
+        End Using
+        If family <> "vsp200" Then Return
+        ' a card without track 1: the VSP200 reports it with code 01
+        Using p As New Pad(device, family, "--track1", "")
+            Assert.True(p.Charge.RequestCardSwipe())
+            Dim deadline = Now.AddSeconds(3)
+            Do Until p.Swipes = 1 OrElse Now > deadline : Threading.Thread.Sleep(50) : Loop
+            Assert.Equal("************1111", p.Charge.GetCard)
+            Assert.True(p.Sale(Charge.Command.Credit_Sale))
+            Assert.Equal("CAPTURED", p.Charge.GetResult())
         End Using
     End Sub
 
@@ -178,6 +189,9 @@ Public Class SerialPadJobTests
             Assert.False(p.Sale(Charge.Command.Credit_Sale))
             Assert.Equal(34, p.Charge.ErrorCode)
             Assert.Equal(1, p.Cancels)
+            ' the swipe wait ended with the cancel: no timeout comes after it
+            Threading.Thread.Sleep(3000)
+            Assert.Equal(0, p.Errs)
         End Using
     End Sub
 

@@ -494,7 +494,7 @@ Friend Class Mx800Series
             End If
 
             If CommType = PinPad.MxCommType.IP AndAlso UseSSL Then
-                ShowForm("TXT_DISPLAY", Nothing)
+                ShowForm(_formNames("TXT_DISPLAY"), Nothing)
             End If
 
             Dim reqData As String = Nothing
@@ -826,6 +826,7 @@ Friend Class Mx800Series
 
             If paymentList.Count <= 1 Then
                 'Only one payment type so don't show the form, just set paymentType and return OK
+                If paymentList.Count = 1 Then paymentType = Linq.Enumerable.First(paymentList.Values)
                 result = New Result(True, Result.RStatus.OK, AccountEnumToString(paymentType))
                 objLog.LogText("Mx800Series.GetAccountType", 2, 2, "Only credit is enabled, so set to that.")
             Else
@@ -1476,7 +1477,7 @@ Friend Class Mx800Series
                             End If
                         End If
 
-                        If result.ResultStatus = Result.RStatus.RECIEVED_EOT Or result.ResultStatus = Result.RStatus.TRANSACTION_CANCELED Or result.ResultStatus = Result.RStatus.TIMEOUT Then
+                        If Not result.b Then
                             Exit Do
                         End If
 
@@ -1829,7 +1830,9 @@ Friend Class Mx800Series
         Dim result As New Result(False)
 
         If CommType = PinPad.MxCommType.Serial Then
-            result = GetSigDataSerial(5)
+            result = GetSigDataSerial(timeout)
+        Else
+            result = GetSigDataIP(timeout)
         End If
 
         _SendMessage.Invoke(ACK, True)
@@ -2849,6 +2852,7 @@ Friend Class Mx800Series
             Else
                 objLog.LogText("Mx800Series.SP_DataReceived", 2, 2, "Raise swipe event")
 
+                _deactivateMSRDelegate.EndInvoke(asyncDeact)
                 Reset()
                 SetDisplay("Thank You")
                 RaiseEvent CardSwipe(ht)

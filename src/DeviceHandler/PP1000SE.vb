@@ -69,7 +69,7 @@ Friend Class PP1000SE
                         End Select
 
                         'timeout
-                        ltimeOut = CStr(Int32.Parse(TimeOut) / 1000)
+                        ltimeOut = CStr(Int32.Parse(TimeOut) \ 1000)
 
                         msg = String.Concat(STX, "Z50", echo, (ltimeOut).PadLeft(3, "0"), ETX)
                         msg = BELTERIX.Utils.StringUtils.AddLRC(msg)
@@ -132,7 +132,7 @@ Friend Class PP1000SE
                         Dim ltimeOut As String = "0"
 
                         'timeout
-                        ltimeOut = CStr(Int32.Parse(TimeOut) / 1000)
+                        ltimeOut = CStr(Int32.Parse(TimeOut) \ 1000)
 
                         msg = String.Concat(STX, "Z42", (ltimeOut).PadLeft(3, "0"), ETX)
                         msg = BELTERIX.Utils.StringUtils.AddLRC(msg)

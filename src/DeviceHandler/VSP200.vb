@@ -751,7 +751,7 @@ Namespace SIM.DeviceHandler
                     ElseIf matchObj.Groups("code").Value.Equals("01") Then
 
                         'use track II pattern
-                        Dim matchObj2 As Match = Regex.Match(msg, trackpattern)
+                        Dim matchObj2 As Match = Regex.Match(matchObj.Groups("data").Value, trackpattern)
 
                         If matchObj2.Success Then
 

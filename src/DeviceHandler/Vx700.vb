@@ -1207,6 +1207,10 @@ Namespace SIM.DeviceHandler
                     If stValue.Item("RESULT") = "CANCEL" Then
                         ' Raise cancel event
                         objLog.LogText("Vx700.SP_DataReceived", 2, 2, "Raise cancel event")
+                        If bgTimer.IsBusy Then
+                            objLog.LogText("Vx700.SP_DataReceived", 2, 2, "CancelAsync")
+                            bgTimer.CancelAsync()
+                        End If
                         RaiseEvent SwipeCancel()
                     Else
                         ' Raise swipe event

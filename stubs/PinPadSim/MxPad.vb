@@ -25,7 +25,7 @@ Namespace PinPadSim
                     Accept() : SwipeLater()
                 Case "XIFM"
                     Accept()
-                    m_Form = If(FormKind(f(1)) Is Nothing, Nothing, f(1))
+                    m_Form = If(FormKind(f(1)) Is Nothing OrElse Array.IndexOf(NoForms, f(1).ToUpper) >= 0, Nothing, f(1))
                     m_Props.Clear()
                     Send("XIFM" & FS & If(m_Form Is Nothing, "0", "1"))
                 Case "XSPV"

@@ -14,6 +14,7 @@
 '     --cancel          press cancel instead of swiping
 '     --no-swipe        never swipe (swipe timeouts)
 '     --unit-id ID      device serial number (default 123-456-789)
+'     --no-form F1,...  MX forms the pad does not hold (showing one fails)
 '     --delay MS        customer think time before each answer (default 300; PIN on family pinpad >= 3000)
 '     --quiet           no traffic log on stdout
 '   In --pin, --keys and --signature, C means press cancel and T means give no answer (let it time out);
@@ -34,6 +35,7 @@ Namespace PinPadSim
         Protected Signature As String = "10,40;30,10;50,40;70,10;90,40"
         Protected CancelSwipe, NoSwipe As Boolean
         Protected UnitId As String = "123-456-789"
+        Protected NoForms As String() = {}
         Protected Delay As Integer = 300
         Private m_Quiet As Boolean
         Private m_Keys As New Queue(Of String)
@@ -84,6 +86,7 @@ Namespace PinPadSim
                 .CancelSwipe = a.ContainsKey("cancel")
                 .NoSwipe = a.ContainsKey("no-swipe")
                 If a.ContainsKey("unit-id") Then .UnitId = a("unit-id")
+                If a.ContainsKey("no-form") Then .NoForms = a("no-form").ToUpper.Split(","c)
                 If a.ContainsKey("delay") Then .Delay = CInt(a("delay"))
                 .m_Quiet = a.ContainsKey("quiet")
                 If a.ContainsKey("tcp") Then

@@ -1,5 +1,6 @@
 ' Stand-in for a Verifone VSP200 as DeviceHandler/VSP200.vb drives it over serial: 11 init, 72 cancel,
-' Q40 + Q1 reader on (unsolicited swipe 81.track2 FS track1), S00 reader off, S95 serial number,
+' Q40 + Q1 reader on (unsolicited swipe 81.track2 FS track1; 01.track2 for a card without track 1,
+' --track1 ""), S00 reader off, S95 serial number,
 ' S160 manual entry (00 account FS YYMM; 03 cancel).
 Namespace PinPadSim
 
@@ -27,7 +28,7 @@ Namespace PinPadSim
         End Sub
 
         Protected Overrides Sub Swipe()
-            If CancelSwipe Then Raw(EOT) Else Send("81." & Track2 & FS & Track1)
+            If CancelSwipe Then Raw(EOT) Else If Track1 = "" Then Send("01." & Track2) Else Send("81." & Track2 & FS & Track1)
         End Sub
 
     End Class
