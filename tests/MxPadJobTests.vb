@@ -132,6 +132,28 @@ Public Class MxPadJobTests
             Assert.Equal("CAPTURED", c.GetResult)
             Assert.Contains("<TRACK_DATA>" & Track2 & "</TRACK_DATA>", Sent(c))
         End Using
+        If serial Then Return
+        ' over SSL the reader is turned off with the model's display form shown
+        Dim dir = Path.Combine(Path.GetTempPath(), "padtls-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        For Each args In {"req -x509 -newkey rsa:2048 -nodes -subj /CN=SIMPAD -days 1 -keyout k.pem -out c.pem",
+                          "pkcs12 -export -in c.pem -inkey k.pem -out pad.pfx -passout pass: -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1"}
+            Dim p = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("openssl", args) With {.WorkingDirectory = dir, .UseShellExecute = False, .RedirectStandardError = True})
+            p.StandardError.ReadToEnd() : p.WaitForExit()
+        Next
+        Try
+            Using r As New Rig(False, "--tls", Path.Combine(dir, "pad.pfx"))
+                Dim c = r.C, swipes = 0
+                AddHandler c.CardSwipe, Sub() swipes += 1
+                c.MxSSL = True : c.MxSSLCertificate = "SIMPAD"
+                Assert.True(c.InitalizePinPad())
+                Assert.True(c.RequestCardSwipe())
+                Assert.True(WaitFor(Function() swipes = 1, 5))
+                Assert.DoesNotContain("XIFM" & FS & "TXT_DISPLAY", r.Sim.Received)
+            End Using
+        Finally
+            Directory.Delete(dir, True)
+        End Try
     End Sub
 
     <Theory, InlineData(False), InlineData(True)>

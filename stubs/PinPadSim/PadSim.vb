@@ -4,6 +4,7 @@
 '
 '   mono PinPadSim.exe --family mx|pp1000se|vsp200|vx700|pinpad (--tcp PORT | --serial PATH) [options]
 '     --tcp PORT        listen on 127.0.0.1:PORT (MX over IP; one host connection at a time, reconnects accepted)
+'     --tls PFX         over TCP, speak SSL with the certificate and key in the file PFX (no password)
 '     --serial PATH     open the pad's end of a socat pty pair (run under LD_PRELOAD=ptyioctl.so)
 '     --track T2        card track 2, sentinels optional (default ;4111111111111111=25121011234567890000?)
 '     --track1 T1       card track 1 (default built from track 2 and the name CUSTOMER/TEST)
@@ -43,6 +44,7 @@ Namespace PinPadSim
         Private m_Received As New List(Of String)
 
         Private m_Listener As TcpListener
+        Private m_Cert As Security.Cryptography.X509Certificates.X509Certificate2
         Private m_Client As TcpClient
         Private m_Port As SerialPort
         Private m_SerialReader As Thread
@@ -89,6 +91,7 @@ Namespace PinPadSim
                 If a.ContainsKey("no-form") Then .NoForms = a("no-form").ToUpper.Split(","c)
                 If a.ContainsKey("delay") Then .Delay = CInt(a("delay"))
                 .m_Quiet = a.ContainsKey("quiet")
+                If a.ContainsKey("tls") Then .m_Cert = New Security.Cryptography.X509Certificates.X509Certificate2(a("tls"), "")
                 If a.ContainsKey("tcp") Then
                     .m_Listener = New TcpListener(IPAddress.Loopback, CInt(a("tcp")))
                     .m_Listener.Start()
@@ -140,9 +143,15 @@ Namespace PinPadSim
                     Dim c As TcpClient = m_Listener.AcceptTcpClient()
                     If m_Client IsNot Nothing Then m_Client.Close()
                     m_Client = c
-                    m_Out = c.GetStream
+                    Dim s As Stream = c.GetStream
+                    If m_Cert IsNot Nothing Then
+                        Dim ssl As New Security.SslStream(s)
+                        ssl.AuthenticateAsServer(m_Cert)
+                        s = ssl
+                    End If
+                    m_Out = s
                     Log("host connected")
-                    Spawn(Sub() ReadLoop(c.GetStream))
+                    Spawn(Sub() ReadLoop(s))
                 Catch ex As Exception
                     Exit Do
                 End Try
