@@ -132,6 +132,28 @@ Public Class MxPadJobTests
             Assert.Equal("CAPTURED", c.GetResult)
             Assert.Contains("<TRACK_DATA>" & Track2 & "</TRACK_DATA>", Sent(c))
         End Using
+        If serial Then Return
+        ' over SSL the reader is turned off with the model's display form shown
+        Dim dir = Path.Combine(Path.GetTempPath(), "padtls-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        For Each args In {"req -x509 -newkey rsa:2048 -nodes -subj /CN=SIMPAD -days 1 -keyout k.pem -out c.pem",
+                          "pkcs12 -export -in c.pem -inkey k.pem -out pad.pfx -passout pass: -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1"}
+            Dim p = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("openssl", args) With {.WorkingDirectory = dir, .UseShellExecute = False, .RedirectStandardError = True})
+            p.StandardError.ReadToEnd() : p.WaitForExit()
+        Next
+        Try
+            Using r As New Rig(False, "--tls", Path.Combine(dir, "pad.pfx"))
+                Dim c = r.C, swipes = 0
+                AddHandler c.CardSwipe, Sub() swipes += 1
+                c.MxSSL = True : c.MxSSLCertificate = "SIMPAD"
+                Assert.True(c.InitalizePinPad())
+                Assert.True(c.RequestCardSwipe())
+                Assert.True(WaitFor(Function() swipes = 1, 5))
+                Assert.DoesNotContain("XIFM" & FS & "TXT_DISPLAY", r.Sim.Received)
+            End Using
+        Finally
+            Directory.Delete(dir, True)
+        End Try
     End Sub
 
     <Theory, InlineData(False), InlineData(True)>
@@ -214,6 +236,13 @@ Public Class MxPadJobTests
             Assert.True(Sale(c, Charge.Command.Credit_Sale, "8.00"))
             Assert.Contains("<CUSTOMER_ZIP>12345</CUSTOMER_ZIP>", Sent(c))
             Assert.Contains("<CVV2>123</CVV2>", Sent(c))
+            ' gift the one type enabled: no prompt, the sale goes as gift
+            c.ClearProps()
+            c.PromptForZip = False : c.PromptForCVV = False
+            c.PromptForPaymentType = True : c.EnableCredit = False : c.EnableDebit = False : c.EnableGift = True
+            c.Track = Track2
+            Sale(c, Charge.Command.Credit_Sale, "6.00")
+            Assert.Contains("<PAYMENT_TYPE>GIFT</PAYMENT_TYPE>", Sent(c))
         End Using
     End Sub
 
@@ -240,6 +269,16 @@ Public Class MxPadJobTests
                 Assert.Equal(0, c.ErrorCode)
                 Assert.DoesNotContain("CASHBACK", Sent(c))
             Next
+        End Using
+        ' the pad lacks the cashback entry form: the sale goes on without cashback
+        Using r As New Rig(False, "--keys", "Y", "--no-form", "RETR830")
+            Dim c = r.C
+            c.InitalizePinPad()
+            c.Track = Track2 : c.PromptForCashback = True : c.CashBackLimit = "50"
+            Dim run = Threading.Tasks.Task.Run(Function() Sale(c, Charge.Command.Debit_Sale, "7.00"))
+            Assert.True(run.Wait(30000))
+            Assert.True(run.Result)
+            Assert.DoesNotContain("CASHBACK", Sent(c))
         End Using
     End Sub
 
