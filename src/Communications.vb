@@ -339,19 +339,12 @@ Friend Class Communications
                     objLog.LogText("Comm.TCP", ErrorLevel.Information, LogLevel.Verbose, ">>>Request: " & objLog.MaskRequest(XMLStream.Replace(vbCrLf, "")))
 
                     ' Read the results until we're done or the socket times out.
-                    If Not b_UseTIMPassthrough Then
-                        Dim bytesRead As Integer
-                        Do
-                            bytesRead = netStream.Read(recBuff, 0, recBuff.Length)
-                            reply = reply & System.Text.Encoding.ASCII.GetString(recBuff, 0, bytesRead)
-                        Loop Until bytesRead = 0
-                    Else
-                        Dim bytesRead As Integer
-                        Do
-                            bytesRead = netStream.Read(recBuff, 0, recBuff.Length)
-                            reply = reply & System.Text.Encoding.ASCII.GetString(recBuff, 0, bytesRead)
-                        Loop Until reply.EndsWith("." & vbCrLf) OrElse bytesRead = 0
-                    End If
+                    ' A passthrough reply also ends at its "." CR LF sentinel.
+                    Dim bytesRead As Integer
+                    Do
+                        bytesRead = netStream.Read(recBuff, 0, recBuff.Length)
+                        reply = reply & System.Text.Encoding.ASCII.GetString(recBuff, 0, bytesRead)
+                    Loop Until (b_UseTIMPassthrough AndAlso reply.EndsWith("." & vbCrLf)) OrElse bytesRead = 0
                     objLog.LogText("Comm.TCP", ErrorLevel.Information, LogLevel.Verbose, "Bytes Read " & objTCPClient.ReceiveBufferSize & ". Closing socket")
 
                     reply = reply.Replace(vbNullChar, "")
@@ -423,19 +416,12 @@ Friend Class Communications
                     objLog.LogText("Comm.SSL", ErrorLevel.Information, LogLevel.Verbose, ">>>Request: " & objLog.MaskRequest(XMLStream.Replace(vbCrLf, "")))
 
                     ' Read the results until we're done or the socket times out.
-                    If Not b_UseTIMPassthrough Then
-                        Dim bytesRead As Integer
-                        Do
-                            bytesRead = stream.Read(recBuff, 0, recBuff.Length)
-                            reply = reply & System.Text.Encoding.ASCII.GetString(recBuff, 0, bytesRead)
-                        Loop Until bytesRead = 0
-                    Else
-                        Dim bytesRead As Integer
-                        Do
-                            bytesRead = stream.Read(recBuff, 0, recBuff.Length)
-                            reply = reply & System.Text.Encoding.ASCII.GetString(recBuff, 0, bytesRead)
-                        Loop Until reply.EndsWith("." & vbCrLf) OrElse bytesRead = 0
-                    End If
+                    ' A passthrough reply also ends at its "." CR LF sentinel.
+                    Dim bytesRead As Integer
+                    Do
+                        bytesRead = stream.Read(recBuff, 0, recBuff.Length)
+                        reply = reply & System.Text.Encoding.ASCII.GetString(recBuff, 0, bytesRead)
+                    Loop Until (b_UseTIMPassthrough AndAlso reply.EndsWith("." & vbCrLf)) OrElse bytesRead = 0
                     objLog.LogText("Comm.SSL", ErrorLevel.Information, LogLevel.Verbose, "Bytes Read " & socket.ReceiveBufferSize & ". Closing socket")
 
                     reply = reply.Replace(vbNullChar, "")
