@@ -325,7 +325,7 @@ Friend Class Communications
                 netStream.ReadTimeout = (m_Timeout * 1000)
 
                 If b_cancelled Then
-                    g_ErrorCode = 34
+                    g_ErrorCode = Errors.Process_Cancelled_by_User
                     g_ErrorDesc = INFO_CUST_CANC
                     objLog.LogText("Comm.TCP", ErrorLevel.Information, LogLevel.Verbose, "Transaction cancelled")
                     reply = "0"
@@ -404,7 +404,7 @@ Friend Class Communications
                 stream.ReadTimeout = m_Timeout * 1000
 
                 If b_cancelled Then
-                    g_ErrorCode = 34
+                    g_ErrorCode = Errors.Process_Cancelled_by_User
                     g_ErrorDesc = INFO_CUST_CANC
                     objLog.LogText("Comm.SSL", ErrorLevel.Information, LogLevel.Verbose, "Transaction cancelled")
                     reply = "0"
@@ -556,7 +556,7 @@ Friend Class Communications
             Dim CommStream As IO.Stream = CommWeb.GetRequestStream
 
             If b_cancelled Then
-                g_ErrorCode = 34
+                g_ErrorCode = Errors.Process_Cancelled_by_User
                 g_ErrorDesc = INFO_CUST_CANC
                 objLog.LogText("Comm.URL", ErrorLevel.Information, LogLevel.Verbose, "Transaction was cancelled")
                 Return "0"
@@ -604,7 +604,7 @@ Friend Class Communications
             Dim CommStream As IO.Stream = CommWeb.GetRequestStream
 
             If b_cancelled Then
-                g_ErrorCode = 34
+                g_ErrorCode = Errors.Process_Cancelled_by_User
                 g_ErrorDesc = INFO_CUST_CANC
                 objLog.LogText("Comm.RetryURL", ErrorLevel.Information, LogLevel.Verbose, "Transaction was cancelled")
                 Return "0"
@@ -649,7 +649,7 @@ Friend Class Communications
                 objLog.LogText("Comm.DialTAPI", ErrorLevel.Detail, LogLevel.Detail, "Dial attempts remaining: " & AttemptsLeft)
                 If MyModem.Connect(m_DialupPhoneNumber, m_Modem, True) Then
                     If b_cancelled Then
-                        g_ErrorCode = 34
+                        g_ErrorCode = Errors.Process_Cancelled_by_User
                         g_ErrorDesc = INFO_CUST_CANC
                         objLog.LogText("Comm.DialTAPI", ErrorLevel.Information, LogLevel.Verbose, "Transaction was cancelled")
                         DialReply = "0"
