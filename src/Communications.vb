@@ -219,7 +219,7 @@ Friend Class Communications
         Dim OMCFile As String
         Dim OUXFile As String
         Dim INXFile As String
-        Dim stemp As System.IO.StreamReader
+        Dim replyReader As System.IO.StreamReader
         Dim sReturnData As String = "0"
 
         TimeoutError = True
@@ -259,9 +259,9 @@ Friend Class Communications
                 If System.IO.File.Exists(OMCFile) Then
                     objLog.LogText("Comm.File", ErrorLevel.Detail, LogLevel.Detail, "OMC File found")
                     System.Threading.Thread.Sleep(50)
-                    stemp = System.IO.File.OpenText(OMCFile)
-                    sReturnData = stemp.ReadToEnd
-                    stemp.Close()
+                    replyReader = System.IO.File.OpenText(OMCFile)
+                    sReturnData = replyReader.ReadToEnd
+                    replyReader.Close()
                     System.IO.File.Delete(OMCFile)
                     TimeoutError = False
                     Exit While
@@ -270,10 +270,10 @@ Friend Class Communications
 
                     objLog.LogText("Comm.File", ErrorLevel.Detail, LogLevel.Detail, "OUX File found")
                     System.Threading.Thread.Sleep(50)
-                    stemp = System.IO.File.OpenText(OUXFile)
-                    sReturnData = stemp.ReadToEnd
+                    replyReader = System.IO.File.OpenText(OUXFile)
+                    sReturnData = replyReader.ReadToEnd
                     objLog.LogText("Comm.File", ErrorLevel.Information, LogLevel.Verbose, "<<<Response: " & Trim(objLog.MaskRequest(sReturnData.Replace(vbCrLf, ""))))
-                    stemp.Close()
+                    replyReader.Close()
                     System.IO.File.Delete(OUXFile)
                     TimeoutError = False
                     Exit While
