@@ -447,14 +447,12 @@ Friend Class Communications
         Catch ex As System.Net.Sockets.SocketException
             g_ErrorCode = 40
             g_ErrorDesc = ex.Message
-            Dim inner As Exception = ex.InnerException
             objLog.LogText("Comm.SSL", ErrorLevel.Error, LogLevel.Normal, "Exception: " & ex.Message)
 
             reply = "0"
         Catch ex As Exception
             g_ErrorCode = 20
             g_ErrorDesc = ex.Message
-            Dim inner As Exception = ex.InnerException
             objLog.LogText("Comm.SSL", ErrorLevel.Error, LogLevel.Normal, "Exception: " & ex.Message)
             reply = "0"
         End Try
@@ -492,9 +490,7 @@ Friend Class Communications
         Try
             ' Create and authenticate the SslStream that contains the local certificate and the certificates in the local store.
             Dim Certificates As New System.Security.Cryptography.X509Certificates.X509CertificateCollection
-            Dim ret As Boolean = False
-            ret = GetCertificates(Certificates)
-            If Not ret Then
+            If Not GetCertificates(Certificates) Then
                 Return False
             End If
 
