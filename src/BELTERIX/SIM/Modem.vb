@@ -108,7 +108,6 @@ Friend Class Modem
     Public Function ProcessIPCMessage(ByVal message As String) As String
         objLog.LogText("Modem.ProcessIPCMessage", LogType.Entering_Process, 2, "Entering Process")
         Dim bankResponse As String = ""
-        Dim rawMessage As String = message
         Dim expire As DateTime
         Dim match As Boolean
 
@@ -251,8 +250,8 @@ Friend Class Modem
 
                 ' Takes everything from the RESPONSE element up to, but not including, ETX. With
                 ' no match, Value is an empty string, so an empty bankResponse is returned.
-                Dim r0 As System.Text.RegularExpressions.Match = Regex.Match(response, "(?<Response><RESPONSE[^>]*>[^" & ControlChars.Etx & "]+)")
-                bankResponse = r0.Groups("Response").Value
+                Dim responseMatch As System.Text.RegularExpressions.Match = Regex.Match(response, "(?<Response><RESPONSE[^>]*>[^" & ControlChars.Etx & "]+)")
+                bankResponse = responseMatch.Groups("Response").Value
             Else
                 Throw New ApplicationException("Empty message string.")
             End If
