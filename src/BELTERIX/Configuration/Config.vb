@@ -15,17 +15,17 @@ Namespace SIM.BELTERIX.Configuration
         ''' True when a VFBrands element exists anywhere in the file. Its content is ignored.
         ''' </summary>
         Friend Shared Function isVFBrands() As Boolean
-            Dim ver As XmlNode = Nothing
+            Dim node As XmlNode = Nothing
 
             Try
                 Dim xmlDoc As New XmlDocument
                 xmlDoc.Load(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\\" & SIMDATAFILE)
-                ver = xmlDoc.SelectSingleNode("//VFBrands")
+                node = xmlDoc.SelectSingleNode("//VFBrands")
             Catch ex As Exception
                 objLog.LogText("Config.isVFBrands", objLog.ERRLOG, objLog.ERRLOG, ex.Message)
                 objLog.LogText("Config.isVFBrands", objLog.ERRLOG, objLog.ERRLOG, ex.StackTrace)
             End Try
-            Return Not ver Is Nothing
+            Return Not node Is Nothing
         End Function
 
         ''' <summary>
@@ -33,17 +33,17 @@ Namespace SIM.BELTERIX.Configuration
         ''' </summary>
         Friend Shared Function isNCR() As Boolean
             objLog.LogText("Config.isNCR", objLog.DEBUG, objLog.DEBUG, "Enter")
-            Dim ver As XmlNode = Nothing
+            Dim node As XmlNode = Nothing
 
             Try
                 Dim xmlDoc As New XmlDocument
                 xmlDoc.Load(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\\" & SIMDATAFILE)
-                ver = xmlDoc.SelectSingleNode("//NCR")
+                node = xmlDoc.SelectSingleNode("//NCR")
             Catch ex As Exception
                 objLog.LogText("Config.isNCR", objLog.ERRLOG, objLog.ERRLOG, ex.Message)
                 objLog.LogText("Config.isNCR", objLog.ERRLOG, objLog.ERRLOG, ex.StackTrace)
             End Try
-            If ver Is Nothing Then
+            If node Is Nothing Then
                 objLog.LogText("Config.isNCR", objLog.DEBUG, objLog.DEBUG, "NCR node not found.")
             Else
                 objLog.LogText("Config.isNCR", objLog.DEBUG, objLog.DEBUG, "NCR node found.")
@@ -51,7 +51,7 @@ Namespace SIM.BELTERIX.Configuration
             End If
 
             objLog.LogText("Config.isNCR", objLog.DEBUG, objLog.DEBUG, "Exit")
-            Return Not ver Is Nothing
+            Return Not node Is Nothing
         End Function
 
         ''' <summary>
@@ -60,26 +60,26 @@ Namespace SIM.BELTERIX.Configuration
         ''' </summary>
         Friend Shared Function NCRMSRName() As String
             objLog.LogText("Config.NCRMSRName", objLog.DEBUG, objLog.DEBUG, "Enter")
-            Dim ver As XmlNode = Nothing
+            Dim node As XmlNode = Nothing
             Dim msrName As String = String.Empty
 
             Try
                 Dim xmlDoc As New XmlDocument
                 xmlDoc.Load(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\\" & SIMDATAFILE)
-                ver = xmlDoc.SelectSingleNode("//NCR//MSR")
+                node = xmlDoc.SelectSingleNode("//NCR//MSR")
             Catch ex As Exception
                 objLog.LogText("Config.NCRMSRName", objLog.ERRLOG, objLog.ERRLOG, ex.Message)
                 objLog.LogText("Config.NCRMSRName", objLog.ERRLOG, objLog.ERRLOG, ex.StackTrace)
             End Try
-            If ver Is Nothing Then
+            If node Is Nothing Then
                 objLog.LogText("Config.NCRMSRName", objLog.DEBUG, objLog.DEBUG, "MSR node not found.")
             Else
                 objLog.LogText("Config.NCRMSRName", objLog.DEBUG, objLog.DEBUG, "MSR node found.")
             End If
-            If Not ver Is Nothing Then
-                ver = ver.Attributes.GetNamedItem("name")
-                If Not ver Is Nothing Then
-                    msrName = ver.InnerText
+            If Not node Is Nothing Then
+                node = node.Attributes.GetNamedItem("name")
+                If Not node Is Nothing Then
+                    msrName = node.InnerText
                 End If
             End If
             objLog.LogText("Config.NCRMSRName", objLog.DEBUG, objLog.DEBUG, "Exit")
