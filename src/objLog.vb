@@ -118,7 +118,7 @@ Namespace SIM
                         Exit Sub
                     Case 1
                         If level <= objLog.ERRLOG Then
-                            logFileWriter.WriteLine(Now & "" & Chr(9) & "[" & Thread.CurrentThread.ManagedThreadId & "]" & Chr(9) & logType & Chr(9) & procedure & Chr(9) & Chr(9) & [statement])
+                            logFileWriter.WriteLine(Now & "" & vbTab & "[" & Thread.CurrentThread.ManagedThreadId & "]" & vbTab & logType & vbTab & procedure & vbTab & vbTab & [statement])
                         Else
                             ' The writer is closed on every path so the next call can reopen the
                             ' file.
@@ -127,14 +127,14 @@ Namespace SIM
                         End If
                     Case 2
                         If level <= objLog.INFO Then
-                            logFileWriter.WriteLine(Now & "" & Chr(9) & "[" & Thread.CurrentThread.ManagedThreadId & "]" & Chr(9) & logType & Chr(9) & procedure & Chr(9) & Chr(9) & [statement])
+                            logFileWriter.WriteLine(Now & "" & vbTab & "[" & Thread.CurrentThread.ManagedThreadId & "]" & vbTab & logType & vbTab & procedure & vbTab & vbTab & [statement])
                         Else
                             logFileWriter.Close()
                             Exit Sub
                         End If
                     Case 3
                         If level <= objLog.DEBUG Then
-                            logFileWriter.WriteLine(Now & "" & Chr(9) & "[" & Thread.CurrentThread.ManagedThreadId & "]" & Chr(9) & logType & Chr(9) & procedure & Chr(9) & Chr(9) & [statement])
+                            logFileWriter.WriteLine(Now & "" & vbTab & "[" & Thread.CurrentThread.ManagedThreadId & "]" & vbTab & logType & vbTab & procedure & vbTab & vbTab & [statement])
                         Else
                             logFileWriter.Close()
                             Exit Sub
