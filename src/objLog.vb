@@ -162,7 +162,6 @@ Namespace SIM
             Dim startIndex As Integer = 0
             endIndex = 0
             Dim fieldData As String = String.Empty
-            Dim bankInfo As String
 
             Dim value As String = request
             Dim xmlVal As New System.Xml.XmlDocument
@@ -182,9 +181,7 @@ Namespace SIM
                 ' returns.
                 xmlList = xmlN.SelectNodes("//DEVICEKEY")
                 For Each xmlChildNode As System.Xml.XmlNode In xmlList
-                    bankInfo = xmlChildNode.InnerText
-
-                    xmlChildNode.InnerText = New String("*"c, bankInfo.Length)
+                    xmlChildNode.InnerText = New String("*"c, xmlChildNode.InnerText.Length)
                 Next
 
                 xmlList = xmlN.SelectNodes("//ACCT_NUM")
