@@ -3026,14 +3026,10 @@ Class RitaAPI
 
         Dim StrRead As New StringReader(XMLStream)
         Dim XMLTextReader As New XmlTextReader(StrRead)
-        Dim XMLReader As TextReader
-        XMLReader = TextReader.Synchronized(StrRead)
 
-        Dim iCount As Integer
         Dim r As System.Xml.XmlTextReader
         Dim sNode As String
 
-        iCount = 0
 
         ' This is reset before the routing, so a settle or DCC parse also leaves IsDuplicate
         ' False.
@@ -3395,7 +3391,6 @@ Class RitaAPI
     Private Function ParseSettleResults(XMLStream As String) As Boolean
         Dim StrRead As StringReader
         Dim XMLTextReader As XmlTextReader
-        Dim XMLReader As TextReader
 
         Dim sFrame As String = Chr(2)
         Dim sSRS As String = Chr(30)
@@ -3473,7 +3468,6 @@ Class RitaAPI
 
         StrRead = New StringReader(XMLStream)
         XMLTextReader = New XmlTextReader(StrRead)
-        XMLReader = TextReader.Synchronized(StrRead)
 
         iCount = 0
 
@@ -3627,7 +3621,6 @@ Class RitaAPI
     Private Function ParseDCCInquiryResults(XMLStream As String) As Boolean
         Dim StrRead As StringReader
         Dim XMLTextReader As XmlTextReader
-        Dim XMLReader As TextReader
 
         Dim sFrame As String = Chr(2)
         Dim sSRS As String = Chr(30)
@@ -3668,10 +3661,7 @@ Class RitaAPI
 
         StrRead = New StringReader(XMLStream)
         XMLTextReader = New XmlTextReader(StrRead)
-        XMLReader = TextReader.Synchronized(StrRead)
 
-        Dim iSettleExceptionSection As Integer
-        iSettleExceptionSection = 0
 
         Try
 
