@@ -219,7 +219,7 @@ Friend Class Communications
         Dim OMCFile As String
         Dim OUXFile As String
         Dim INXFile As String
-        Dim stemp As System.IO.StreamReader
+        Dim replyReader As System.IO.StreamReader
         Dim sReturnData As String = "0"
 
         TimeoutError = True
@@ -259,9 +259,9 @@ Friend Class Communications
                 If System.IO.File.Exists(OMCFile) Then
                     objLog.LogText("Comm.File", ErrorLevel.Detail, LogLevel.Detail, "OMC File found")
                     System.Threading.Thread.Sleep(50)
-                    stemp = System.IO.File.OpenText(OMCFile)
-                    sReturnData = stemp.ReadToEnd
-                    stemp.Close()
+                    replyReader = System.IO.File.OpenText(OMCFile)
+                    sReturnData = replyReader.ReadToEnd
+                    replyReader.Close()
                     System.IO.File.Delete(OMCFile)
                     TimeoutError = False
                     Exit While
@@ -270,10 +270,10 @@ Friend Class Communications
 
                     objLog.LogText("Comm.File", ErrorLevel.Detail, LogLevel.Detail, "OUX File found")
                     System.Threading.Thread.Sleep(50)
-                    stemp = System.IO.File.OpenText(OUXFile)
-                    sReturnData = stemp.ReadToEnd
+                    replyReader = System.IO.File.OpenText(OUXFile)
+                    sReturnData = replyReader.ReadToEnd
                     objLog.LogText("Comm.File", ErrorLevel.Information, LogLevel.Verbose, "<<<Response: " & Trim(objLog.MaskRequest(sReturnData.Replace(vbCrLf, ""))))
-                    stemp.Close()
+                    replyReader.Close()
                     System.IO.File.Delete(OUXFile)
                     TimeoutError = False
                     Exit While
@@ -325,7 +325,7 @@ Friend Class Communications
                 netStream.ReadTimeout = (m_Timeout * 1000)
 
                 If b_cancelled Then
-                    g_ErrorCode = 34
+                    g_ErrorCode = Errors.Process_Cancelled_by_User
                     g_ErrorDesc = INFO_CUST_CANC
                     objLog.LogText("Comm.TCP", ErrorLevel.Information, LogLevel.Verbose, "Transaction cancelled")
                     reply = "0"
@@ -404,7 +404,7 @@ Friend Class Communications
                 stream.ReadTimeout = m_Timeout * 1000
 
                 If b_cancelled Then
-                    g_ErrorCode = 34
+                    g_ErrorCode = Errors.Process_Cancelled_by_User
                     g_ErrorDesc = INFO_CUST_CANC
                     objLog.LogText("Comm.SSL", ErrorLevel.Information, LogLevel.Verbose, "Transaction cancelled")
                     reply = "0"
@@ -447,14 +447,12 @@ Friend Class Communications
         Catch ex As System.Net.Sockets.SocketException
             g_ErrorCode = 40
             g_ErrorDesc = ex.Message
-            Dim inner As Exception = ex.InnerException
             objLog.LogText("Comm.SSL", ErrorLevel.Error, LogLevel.Normal, "Exception: " & ex.Message)
 
             reply = "0"
         Catch ex As Exception
             g_ErrorCode = 20
             g_ErrorDesc = ex.Message
-            Dim inner As Exception = ex.InnerException
             objLog.LogText("Comm.SSL", ErrorLevel.Error, LogLevel.Normal, "Exception: " & ex.Message)
             reply = "0"
         End Try
@@ -492,9 +490,7 @@ Friend Class Communications
         Try
             ' Create and authenticate the SslStream that contains the local certificate and the certificates in the local store.
             Dim Certificates As New System.Security.Cryptography.X509Certificates.X509CertificateCollection
-            Dim ret As Boolean = False
-            ret = GetCertificates(Certificates)
-            If Not ret Then
+            If Not GetCertificates(Certificates) Then
                 Return False
             End If
 
@@ -556,7 +552,7 @@ Friend Class Communications
             Dim CommStream As IO.Stream = CommWeb.GetRequestStream
 
             If b_cancelled Then
-                g_ErrorCode = 34
+                g_ErrorCode = Errors.Process_Cancelled_by_User
                 g_ErrorDesc = INFO_CUST_CANC
                 objLog.LogText("Comm.URL", ErrorLevel.Information, LogLevel.Verbose, "Transaction was cancelled")
                 Return "0"
@@ -604,7 +600,7 @@ Friend Class Communications
             Dim CommStream As IO.Stream = CommWeb.GetRequestStream
 
             If b_cancelled Then
-                g_ErrorCode = 34
+                g_ErrorCode = Errors.Process_Cancelled_by_User
                 g_ErrorDesc = INFO_CUST_CANC
                 objLog.LogText("Comm.RetryURL", ErrorLevel.Information, LogLevel.Verbose, "Transaction was cancelled")
                 Return "0"
@@ -649,7 +645,7 @@ Friend Class Communications
                 objLog.LogText("Comm.DialTAPI", ErrorLevel.Detail, LogLevel.Detail, "Dial attempts remaining: " & AttemptsLeft)
                 If MyModem.Connect(m_DialupPhoneNumber, m_Modem, True) Then
                     If b_cancelled Then
-                        g_ErrorCode = 34
+                        g_ErrorCode = Errors.Process_Cancelled_by_User
                         g_ErrorDesc = INFO_CUST_CANC
                         objLog.LogText("Comm.DialTAPI", ErrorLevel.Information, LogLevel.Verbose, "Transaction was cancelled")
                         DialReply = "0"

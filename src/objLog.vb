@@ -118,7 +118,7 @@ Namespace SIM
                         Exit Sub
                     Case 1
                         If level <= objLog.ERRLOG Then
-                            logFileWriter.WriteLine(Now & "" & Chr(9) & "[" & Thread.CurrentThread.ManagedThreadId & "]" & Chr(9) & logType & Chr(9) & procedure & Chr(9) & Chr(9) & [statement])
+                            logFileWriter.WriteLine(Now & "" & vbTab & "[" & Thread.CurrentThread.ManagedThreadId & "]" & vbTab & logType & vbTab & procedure & vbTab & vbTab & [statement])
                         Else
                             ' The writer is closed on every path so the next call can reopen the
                             ' file.
@@ -127,14 +127,14 @@ Namespace SIM
                         End If
                     Case 2
                         If level <= objLog.INFO Then
-                            logFileWriter.WriteLine(Now & "" & Chr(9) & "[" & Thread.CurrentThread.ManagedThreadId & "]" & Chr(9) & logType & Chr(9) & procedure & Chr(9) & Chr(9) & [statement])
+                            logFileWriter.WriteLine(Now & "" & vbTab & "[" & Thread.CurrentThread.ManagedThreadId & "]" & vbTab & logType & vbTab & procedure & vbTab & vbTab & [statement])
                         Else
                             logFileWriter.Close()
                             Exit Sub
                         End If
                     Case 3
                         If level <= objLog.DEBUG Then
-                            logFileWriter.WriteLine(Now & "" & Chr(9) & "[" & Thread.CurrentThread.ManagedThreadId & "]" & Chr(9) & logType & Chr(9) & procedure & Chr(9) & Chr(9) & [statement])
+                            logFileWriter.WriteLine(Now & "" & vbTab & "[" & Thread.CurrentThread.ManagedThreadId & "]" & vbTab & logType & vbTab & procedure & vbTab & vbTab & [statement])
                         Else
                             logFileWriter.Close()
                             Exit Sub
@@ -162,7 +162,6 @@ Namespace SIM
             Dim startIndex As Integer = 0
             endIndex = 0
             Dim fieldData As String = String.Empty
-            Dim bankInfo As String
 
             Dim value As String = request
             Dim xmlVal As New System.Xml.XmlDocument
@@ -182,9 +181,7 @@ Namespace SIM
                 ' returns.
                 xmlList = xmlN.SelectNodes("//DEVICEKEY")
                 For Each xmlChildNode As System.Xml.XmlNode In xmlList
-                    bankInfo = xmlChildNode.InnerText
-
-                    xmlChildNode.InnerText = New String("*"c, bankInfo.Length)
+                    xmlChildNode.InnerText = New String("*"c, xmlChildNode.InnerText.Length)
                 Next
 
                 xmlList = xmlN.SelectNodes("//ACCT_NUM")
