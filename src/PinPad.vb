@@ -636,7 +636,7 @@ Namespace SIM
                         Else
                             objVSP200.TimeOut = CStr(CDbl(m_Timeout) * 1000)
                         End If
-                        RtnVal = objVSP200.Initialize.b
+                        RtnVal = objVSP200.Initialize.Result
 
                     Else
                         g_ErrorCode = 20
@@ -655,7 +655,7 @@ Namespace SIM
                         Else
                             objVx700.TimeOut = CStr(CDbl(m_Timeout) * 1000)
                         End If
-                        RtnVal = objVx700.Initialize.b
+                        RtnVal = objVx700.Initialize.Result
 
                     Else
                         g_ErrorCode = 20
@@ -674,7 +674,7 @@ Namespace SIM
                         Else
                             objPP1000SE.TimeOut = CStr(CDbl(m_Timeout) * 1000)
                         End If
-                        RtnVal = objPP1000SE.Initialize.b
+                        RtnVal = objPP1000SE.Initialize.Result
 
                     Else
                         g_ErrorCode = 20
@@ -790,7 +790,7 @@ Namespace SIM
                             End If
                         End With
 
-                        RtnVal = objMx800Series.Initialize.b
+                        RtnVal = objMx800Series.Initialize.Result
                     Else
                         g_ErrorCode = 20
                         g_ErrorDesc = "Device Error"
@@ -854,10 +854,10 @@ Namespace SIM
                             objMx800Series.TimeOut = pinTimeout
 
                             Dim res As DeviceHandler.Result = objMx800Series.GetPin(vals)
-                            If res.b Then
+                            If res.Result Then
                                 m_PinBlock = CStr(res.ReturnValues("PIN"))
                                 m_KSN = CStr(res.ReturnValues("KSN"))
-                                GotPin = res.b
+                                GotPin = res.Result
                             Else
                                 Select Case res.ResultStatus
                                     Case DeviceHandler.Result.RStatus.RECIEVED_EOT
@@ -891,10 +891,10 @@ Namespace SIM
                             objPP1000SE.TimeOut = "30000"
 
                             Dim res As DeviceHandler.Result = objPP1000SE.GetPin(vals)
-                            If res.b Then
-                                objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, res.b.ToString)
+                            If res.Result Then
+                                objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, res.Result.ToString)
                                 res = objPP1000SE.ParsePin(res.ResultText)
-                                If res.b Then
+                                If res.Result Then
                                     m_PinBlock = CStr(res.ReturnValues("PIN"))
                                     m_KSN = CStr(res.ReturnValues("KSN"))
                                 Else
@@ -903,7 +903,7 @@ Namespace SIM
                                     objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.ErrorSeverity, 0, "Pin entry failed")
                                     RaiseEvent PinError()
                                 End If
-                                GotPin = res.b
+                                GotPin = res.Result
                             Else
                                 Select Case res.ResultStatus
                                     Case DeviceHandler.Result.RStatus.RECIEVED_EOT
@@ -934,10 +934,10 @@ Namespace SIM
                             objVx700.TimeOut = "30"
 
                             Dim res As DeviceHandler.Result = objVx700.GetPin(vals)
-                            If res.b Then
-                                objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, res.b.ToString)
+                            If res.Result Then
+                                objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, res.Result.ToString)
                                 res = objVx700.ParsePin(res.ResultText)
-                                If res.b Then
+                                If res.Result Then
                                     m_PinBlock = CStr(res.ReturnValues("PIN"))
                                     m_KSN = CStr(res.ReturnValues("KSN"))
                                 Else
@@ -946,7 +946,7 @@ Namespace SIM
                                     objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.ErrorSeverity, 0, "Pin entry failed")
                                     RaiseEvent PinError()
                                 End If
-                                GotPin = res.b
+                                GotPin = res.Result
                             Else
                                 Select Case res.ResultStatus
                                     Case DeviceHandler.Result.RStatus.RECIEVED_EOT
@@ -1282,7 +1282,7 @@ Namespace SIM
 
                 Select Case m_Device
                     Case DeviceType.ppdVerifone_VSP200
-                        RtnVal = objVSP200.Reset().b
+                        RtnVal = objVSP200.Reset().Result
 
                     Case DeviceType.ppdVerifone_1000, DeviceType.ppdVerifone_2000, DeviceType.ppdVerifone_SC5000, DeviceType.ppdVerifone_Vx810, DeviceType.ppdVerifone_Vx810_Duet
                         With SP
@@ -1660,11 +1660,11 @@ Namespace SIM
                     objMx800Series.TimeOut = timeoutValue
 
                     res = objMx800Series.GetSignature(Nothing)
-                    If res.b Then
+                    If res.Result Then
                         M_SignatureData = res.ResultText
                     End If
 
-                    Return res.b
+                    Return res.Result
 
                 Case DeviceType.ppdVerifone_Vx810, DeviceType.ppdVerifone_Vx810_Duet
 
@@ -1703,13 +1703,13 @@ Namespace SIM
             Try
                 Select Case m_Device
                     Case DeviceType.ppdVerifone_Vx700
-                        RtnVal = objVx700.ActivateMSR(Nothing).b
+                        RtnVal = objVx700.ActivateMSR(Nothing).Result
                     Case DeviceType.ppdVerifone_VSP200
-                        RtnVal = objVSP200.ActivateMSR(Nothing).b
+                        RtnVal = objVSP200.ActivateMSR(Nothing).Result
                     Case DeviceType.ppdVerifone_Mx880, DeviceType.ppdVerifone_Mx830, DeviceType.ppdVerifone_Mx850, DeviceType.ppdVerifone_MX870, DeviceType.ppdVerifone_MX860, DeviceType.ppdVerifone_Mx760
                         Dim input As New Collections.Hashtable
                         input.Add("RESET_ATTEMPT_COUNT", Nothing)
-                        RtnVal = objMx800Series.ActivateMSR(input).b
+                        RtnVal = objMx800Series.ActivateMSR(input).Result
                 End Select
             Catch ex As Exception
                 objLog.LogText(Me.GetType.Name & ".ActivateMSR()", LogSeverity.ErrorSeverity, 0, ex.Message)
@@ -1735,7 +1735,7 @@ Namespace SIM
                             inputs.Add("PROMPT", "AMOUNT OK?")
                             inputs.Add("AMOUNT", amount)
                             res = objMx800Series.ConfirmAmount(inputs)
-                            Return res.b
+                            Return res.Result
                         Else
                             Return False
                         End If
@@ -1756,7 +1756,7 @@ Namespace SIM
                             inputs.Add("PROMPT", "AMOUNT OK?")
                             inputs.Add("AMOUNT", amount)
                             res = objPP1000SE.ConfirmAmount(inputs)
-                            Return res.b
+                            Return res.Result
                         Else
                             Return False
                         End If
@@ -2194,7 +2194,7 @@ Namespace SIM
                     cf_Cmd = StringUtils.AddLRC(STX & "Z501" & (CDbl(timeoutValue) / 1000).ToString & ETX)
                     timeRes = SendMessageWithReply(cf_Cmd, CInt(timeoutValue), True)
                     objLog.LogText(Me.GetType.Name & ".RequestCashBack810", LogSeverity.info, 2, "Request data: " & timeRes.ResultStatus.ToString)
-                    If timeRes.b Then
+                    If timeRes.Result Then
                         result = timeRes.ResultText
                         Dim regMatch As Match = Regex.Match(result, STX & "Z51(?<data>[^" & ETX & "]+)" & ETX)
                         objLog.LogText(Me.GetType.Name & ".RequestCashBack810", LogSeverity.info, 2, "Response OK: " & regMatch.Success.ToString)
@@ -2308,7 +2308,7 @@ Namespace SIM
 
                         Dim result As DeviceHandler.Result
                         result = objMx800Series.GetManualAccount(Nothing)
-                        If result.b Then
+                        If result.Result Then
                             Card = CStr(result.ReturnValues("ACCOUNT"))
                             Expdate = CStr(result.ReturnValues("EXPDATE"))
                         Else
@@ -2322,7 +2322,7 @@ Namespace SIM
                                 g_ErrorCode = 34
                                 g_ErrorDesc = INFO_CUST_CANC
                             End If
-                            Return result.b
+                            Return result.Result
                         End If
 
                         Return True
@@ -2342,7 +2342,7 @@ Namespace SIM
 
                         Dim result As DeviceHandler.Result
                         result = objVx700.GetManualAccount(Nothing)
-                        If result.b Then
+                        If result.Result Then
                             Card = CStr(result.ResultText)
 
                         Else
@@ -2354,10 +2354,10 @@ Namespace SIM
                                 g_ErrorDesc = INFO_CUST_CANC
                             End If
                             objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Exit")
-                            Return result.b
+                            Return result.Result
                         End If
                         result = objVx700.GetManualExpDate(Nothing)
-                        If result.b Then
+                        If result.Result Then
                             Expdate = CStr(result.ResultText)
 
                         Else
@@ -2369,7 +2369,7 @@ Namespace SIM
                                 g_ErrorDesc = INFO_CUST_CANC
                             End If
                             objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Exit")
-                            Return result.b
+                            Return result.Result
                         End If
                         Return True
                     Else
@@ -2389,7 +2389,7 @@ Namespace SIM
 
                         Dim result As DeviceHandler.Result
                         result = objVSP200.GetManualAccount(Nothing)
-                        If result.b Then
+                        If result.Result Then
                             Card = CStr(result.ReturnValues("ACCOUNT"))
                             Expdate = CStr(result.ReturnValues("EXP"))
                         Else
@@ -2404,7 +2404,7 @@ Namespace SIM
                                 g_ErrorDesc = INFO_CUST_CANC
                             End If
                             objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Exit")
-                            Return result.b
+                            Return result.Result
                         End If
 
                         Return True
@@ -2440,18 +2440,18 @@ Namespace SIM
                 SendSimpleMessage(HostString, 5, True) 'Get rid of any junk.
                 HostString = STX & "Z2" & [SUB] & "ENTER CARD" & ETX
                 HostString = StringUtils.AddLRC(HostString)
-                If SendSimpleMessage(HostString, 5, True).b Then
+                If SendSimpleMessage(HostString, 5, True).Result Then
                     HostString = STX & "Z500" & sc5_timeout.ToString("000") & ETX
                     HostString = StringUtils.AddLRC(HostString)
                     RtnVal = SendMessageWithReply(HostString, 60000, True)
 
-                    If RtnVal.b Then
+                    If RtnVal.Result Then
                         Dim regPattern As String = STX & "Z51(?<account>[\d]+)" & ETX & "."
                         If Regex.IsMatch(RtnVal.ResultText, regPattern) Then
                             Dim regMatch As Match = Regex.Match(RtnVal.ResultText, regPattern)
                             m_Card = regMatch.Groups("account").Value
                         Else
-                            RtnVal.b = False
+                            RtnVal.Result = False
                             g_ErrorCode = 29
                             g_ErrorDesc = ERR_CARDENT_FAILED
                             objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.ErrorSeverity, 0, "Card Entry failed. May have timeout")
@@ -2480,15 +2480,15 @@ Namespace SIM
                     objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.info, 2, "Error sending prompt.")
                 End If
 
-                objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch (Account)", LogSeverity.info, 2, "Return.Result" & RtnVal.b)
-                If RtnVal.b Then
+                objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch (Account)", LogSeverity.info, 2, "Return.Result" & RtnVal.Result)
+                If RtnVal.Result Then
                     HostString = STX & "Z2" & [SUB] & "ENTER EXPIR DATE" & ETX
                     HostString = StringUtils.AddLRC(HostString)
-                    If SendSimpleMessage(HostString, 5, True).b Then
+                    If SendSimpleMessage(HostString, 5, True).Result Then
                         HostString = STX & "Z500" & sc5_timeout.ToString("000") & ETX
                         HostString = StringUtils.AddLRC(HostString)
                         RtnVal = SendMessageWithReply(HostString, 60000, True)
-                        If RtnVal.b Then
+                        If RtnVal.Result Then
                             Dim regPattern As String = STX & "Z51(?<expiration>[^" & ETX & "]+)" & ETX & "."
                             If Regex.IsMatch(RtnVal.ResultText, regPattern) Then
                                 Dim regMatch As Match = Regex.Match(RtnVal.ResultText, regPattern)
@@ -2532,7 +2532,7 @@ Namespace SIM
                 b_DisableReceiveEvent = False
             End Try
             objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.info, 2, "Exit")
-            Return RtnVal.b
+            Return RtnVal.Result
         End Function
         Private Function SendMessageWithReply(ByVal msg As String, ByVal msgTimeout As Integer, ByVal discardBuffer As Boolean) As DeviceHandler.Result
             objLog.LogText(Me.GetType.Name & ".SendMessageWithReply", LogSeverity.info, 2, "Enter")
@@ -2545,7 +2545,7 @@ Namespace SIM
                     If discardBuffer Then .DiscardInBuffer()
                     Dim msgResult As DeviceHandler.Result = SendSimpleMessage(msg, 5, False)
 
-                    If msgResult.b Then
+                    If msgResult.Result Then
                         Dim timeoutTime As DateTime = Now.AddSeconds((msgTimeout / 1000))
                         Dim regPattern As String
                         Do
@@ -2554,19 +2554,19 @@ Namespace SIM
                                 regPattern = STX & ".+" & ETX & "."
                                 If Regex.IsMatch(message, regPattern) Then
                                     result.ResultText = message.ToString
-                                    result.b = True
+                                    result.Result = True
                                     result.ResultStatus = DeviceHandler.Result.RStatus.OK
                                     WriteToPort(ACK)
                                     Exit Do
                                 Else
                                     If message.Contains(NAK) Then
                                         result.ResultText = message.ToString
-                                        result.b = False
+                                        result.Result = False
                                         result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_NAK
                                         Exit Do
                                     ElseIf message.Contains(EOT) Then
                                         result.ResultText = message.ToString
-                                        result.b = False
+                                        result.Result = False
                                         result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_EOT
                                         Exit Do
                                     End If
@@ -2587,7 +2587,7 @@ Namespace SIM
             Catch ex As Exception
                 objLog.LogText(Me.GetType.Name & ".SendMessageWithReply", LogSeverity.ErrorSeverity, 0, ex.Message)
             End Try
-            objLog.LogText(Me.GetType.Name & ".SendMessageWithReply", LogSeverity.info, 2, "Return.Result: " & result.b)
+            objLog.LogText(Me.GetType.Name & ".SendMessageWithReply", LogSeverity.info, 2, "Return.Result: " & result.Result)
             objLog.LogText(Me.GetType.Name & ".SendMessageWithReply", LogSeverity.info, 2, "Exit")
 
             Return result
@@ -2614,7 +2614,7 @@ Namespace SIM
                                     Exit Do
                                 Case ACK
                                     result.ResultStatus = DeviceHandler.Result.RStatus.OK
-                                    result.b = True
+                                    result.Result = True
                                     Exit Do
                             End Select
                         Catch ex As TimeoutException
@@ -2632,7 +2632,7 @@ Namespace SIM
             Catch ex As Exception
                 objLog.LogText(Me.GetType.Name & ".SendSimpleMessage", LogSeverity.ErrorSeverity, 0, ex.Message)
             End Try
-            objLog.LogText(Me.GetType.Name & ".SendSimpleMessage", LogSeverity.info, 2, "Return.Result: " & result.b)
+            objLog.LogText(Me.GetType.Name & ".SendSimpleMessage", LogSeverity.info, 2, "Return.Result: " & result.Result)
             objLog.LogText(Me.GetType.Name & ".SendSimpleMessage", LogSeverity.info, 2, "Exit")
             Return result
         End Function

@@ -88,7 +88,7 @@ Namespace SIM.DeviceHandler
         ''' <summary>
         ''' Holds the defaultResult passed to the constructor until it is reassigned.
         ''' </summary>
-        Friend Property b() As Boolean
+        Friend Property Result() As Boolean
             Get
                 Return _Result
             End Get

@@ -112,8 +112,8 @@ Friend Class Mx800Series
             While attempts > 0
                 objLog.LogText("Mx800Series.GetPin", 2, 2, "Attempts Remaining:" & attempts.ToString)
                 result = _SendMessageWithReply.Invoke(msg, TimeOut, True)
-                objLog.LogText("Mx800Series.GetPin", 2, 2, "Attempt result: " & result.b)
-                If result.b Then
+                objLog.LogText("Mx800Series.GetPin", 2, 2, "Attempt result: " & result.Result)
+                If result.Result Then
                     Exit While
                 End If
                 attempts -= 1
@@ -161,11 +161,11 @@ Friend Class Mx800Series
             If Not match Is Nothing AndAlso match.Groups.Count >= 3 Then
                 ht.Add("KSN", match.Groups.Item("ksn").Value)
                 ht.Add("PIN", match.Groups.Item("pin").Value)
-                result.b = True
+                result.Result = True
                 result.ReturnValues = ht
 
             ElseIf Regex.IsMatch(msg, pattern_cancel) Then
-                result.b = False
+                result.Result = False
                 result.ResultStatus = Result.RStatus.RECIEVED_EOT
             End If
 
@@ -271,14 +271,14 @@ Friend Class Mx800Series
             While attempts > 0
                 objLog.LogText("Mx800Series." & FuncName, 2, 2, "Attempts Remaining:" & attempts.ToString)
                 result = _SendMessageWithReply.Invoke(msg, 5, True)
-                objLog.LogText("Mx800Series." & FuncName, 2, 2, "Attempt result: " & result.b)
-                If result.b Then
+                objLog.LogText("Mx800Series." & FuncName, 2, 2, "Attempt result: " & result.Result)
+                If result.Result Then
                     Exit While
                 End If
                 attempts -= 1
             End While
 
-            If result.b Then
+            If result.Result Then
                 pattern = "UNITID=(?<serialnum>[^/]*)/"
 
                 Dim resp As String = result.ResultText
@@ -286,7 +286,7 @@ Friend Class Mx800Series
 
                     result.ResultText = Regex.Match(resp, pattern).Groups.Item("serialnum").ToString.Trim.Replace("-", "")
                 Else
-                    result.b = False
+                    result.Result = False
                 End If
             End If
 
@@ -347,8 +347,8 @@ Friend Class Mx800Series
             While attempts > 0
                 objLog.LogText("Mx800Series." & FuncName, 2, 2, "Attempts Remaining:" & attempts.ToString)
                 result = _SendSimpleMessage(msg, 5, True)
-                objLog.LogText("Mx800Series." & FuncName, 2, 2, "Attempt result: " & result.b)
-                If result.b Then
+                objLog.LogText("Mx800Series." & FuncName, 2, 2, "Attempt result: " & result.Result)
+                If result.Result Then
                     Exit While
                 End If
                 attempts -= 1
@@ -361,8 +361,8 @@ Friend Class Mx800Series
             While attempts > 0
                 objLog.LogText("Mx800Series." & FuncName, 2, 2, "Attempts Remaining:" & attempts.ToString)
                 result = _SendMessageWithReply.Invoke(msg, 5, True)
-                objLog.LogText("Mx800Series." & FuncName, 2, 2, "Attempt result: " & result.b)
-                If result.b Then
+                objLog.LogText("Mx800Series." & FuncName, 2, 2, "Attempt result: " & result.Result)
+                If result.Result Then
                     Exit While
                 End If
                 attempts -= 1
@@ -425,8 +425,8 @@ Friend Class Mx800Series
                 While attempts > 0
                     objLog.LogText("Mx800Series." & FuncName, 2, 2, "(MSR On)Attempts Remaining:" & attempts.ToString)
                     result = _SendSimpleMessage.Invoke(msg, 5, True)
-                    objLog.LogText("Mx800Series." & FuncName, 2, 2, "(MSR On)Attempt result: " & result.b)
-                    If result.b Then
+                    objLog.LogText("Mx800Series." & FuncName, 2, 2, "(MSR On)Attempt result: " & result.Result)
+                    If result.Result Then
                         Exit While
                     End If
                     attempts -= 1
@@ -509,8 +509,8 @@ Friend Class Mx800Series
             While attempts > 0
                 objLog.LogText("Mx800Series." & FuncName, 2, 2, "(MSR Cancel)Attempts Remaining:" & attempts.ToString)
                 result = _SendSimpleMessage.Invoke(msg, 5, True)
-                objLog.LogText("Mx800Series." & FuncName, 2, 2, "(MSR Cancel)Attempt result: " & result.b)
-                If result.b Then
+                objLog.LogText("Mx800Series." & FuncName, 2, 2, "(MSR Cancel)Attempt result: " & result.Result)
+                If result.Result Then
                     Exit While
                 End If
                 attempts -= 1
@@ -645,8 +645,8 @@ Friend Class Mx800Series
             While attempts > 0
                 objLog.LogText("Mx800Series.SendParamRequest", 2, 2, "Attempts Remaining:" & attempts.ToString)
                 result = _SendSimpleMessage.Invoke(msg, 5, True)
-                objLog.LogText("Mx800Series.SendParamRequest", 2, 2, "Attempt result: " & result.b)
-                If result.b Then
+                objLog.LogText("Mx800Series.SendParamRequest", 2, 2, "Attempt result: " & result.Result)
+                If result.Result Then
                     Exit While
                 End If
                 attempts -= 1
@@ -673,7 +673,7 @@ Friend Class Mx800Series
             req = SYN + "S030000030000060" + ETX
             result = SendParamRequest(req, "SetSigCapParams")
 
-            If result.b Then
+            If result.Result Then
 
                 If _deviceModel = PinPad.DeviceType.ppdVerifone_MX860 Then
                     req = SYN + "S040011264712001" + ETX
@@ -709,17 +709,17 @@ Friend Class Mx800Series
 
             result = SetSigParams()
 
-            If result.b Then
+            If result.Result Then
 
                 objLog.LogText("Mx800Series.GetSignature", 2, 2, "Showing sig form...")
 
                 result = ShowForm(_formNames("SIGNATURE"), Nothing)
-                If result.b Then
+                If result.Result Then
                     objLog.LogText("Mx800Series.GetSignature", 2, 2, "Request sig data...")
 
                     result = _SendMessageWithReply.Invoke(AddLRC(SYN + "S00" + ETX), TimeOut, True)
 
-                    If result.b Then
+                    If result.Result Then
 
                         objLog.LogText("Mx800Series.GetSignature", 2, 2, "Received sig response header...")
                         match = Regex.Match(result.ResultText, "\x02S01(?<totalbytes>[\d]{5})(?<packetbytes>[\d]{4}).{5}\x03")
@@ -735,7 +735,7 @@ Friend Class Mx800Series
 
                                 Do
                                     result = _GetSigData.Invoke(5)
-                                    If result.b Then
+                                    If result.Result Then
                                         sigData.AddRange(CType(result.ReturnValues("SIGDATA"), Byte()))
                                         If result.ReturnValues("MOREDATA").ToString = "Y" Then
                                             Continue Do
@@ -857,14 +857,14 @@ Friend Class Mx800Series
 
                 objLog.LogText("Mx800Series.GetAccountType", 2, 2, "Show form...")
                 result = ShowForm(_formNames("PAY_TYPE"), formParams)
-                If result.b Then
+                If result.Result Then
                     objLog.LogText("Mx800Series.GetAccountType", 2, 2, "Read event data...")
                     result = _ReadEventData(TimeOut)
-                    If result.b Then
+                    If result.Result Then
                         objLog.LogText("Mx800Series.GetAccountType", 2, 2, "Parse event data...")
                         result = ParseXEVTResponse(result.ResultText)
                         objLog.LogText("Mx800Series.GetAccountType", 2, 2, "Parse response status: " & result.ResultStatus.ToString)
-                        If result.b Then
+                        If result.Result Then
                             objLog.LogText("Mx800Series.GetAccountType", 2, 2, "Selected key index: " & result.ResultText)
                             result.ResultText = AccountEnumToString(paymentList.Item(Val(result.ResultText)))
                             objLog.LogText("Mx800Series.GetAccountType", 2, 2, "Selected payment type: " & result.ResultText)
@@ -1033,14 +1033,14 @@ Friend Class Mx800Series
 
             objLog.LogText("Mx800Series.GetUserInput", 2, 2, "Show form...")
             result = ShowForm(_formNames("RET_DATA"), formParams)
-            If result.b Then
+            If result.Result Then
                 objLog.LogText("Mx800Series.GetUserInput", 2, 2, "Read event data...")
 
                 result = _ReadEventData(TimeOut)
-                If result.b Then
+                If result.Result Then
                     objLog.LogText("Mx800Series.GetUserInput", 2, 2, "Parse event data...")
                     result = ParseXEVTResponse(result.ResultText)
-                    If result.b Then
+                    If result.Result Then
                         result.ResultText = result.ResultText.Replace("_", "").Trim
                     End If
                 Else
@@ -1056,7 +1056,7 @@ Friend Class Mx800Series
             g_ErrorDesc = ex.Message
         End Try
 
-        objLog.LogText("Mx800Series.GetUserInput", 2, 2, "Result: " & result.b.ToString & ", " & result.ResultStatus.ToString)
+        objLog.LogText("Mx800Series.GetUserInput", 2, 2, "Result: " & result.Result.ToString & ", " & result.ResultStatus.ToString)
 
         objLog.LogText("Mx800Series.GetUserInput", 2, 2, "Exit")
 
@@ -1209,7 +1209,7 @@ Friend Class Mx800Series
                 End If 'account event OK
             End If 'Account form OK
 
-            If rAccount.b AndAlso rExpDate.b Then
+            If rAccount.Result AndAlso rExpDate.Result Then
                 result = New Result(True, Result.RStatus.OK)
                 result.ReturnValues = New Hashtable
                 result.ReturnValues.Add("ACCOUNT", rAccount.ResultText.Replace("-", "").Trim)
@@ -1264,8 +1264,8 @@ Friend Class Mx800Series
             While attempts > 0
                 objLog.LogText("Mx800Series.RequestManualCardVSP", 2, 2, "Attempts Remaining:" & attempts.ToString)
                 result = _SendMessageWithReply.Invoke(msg, TimeOut, True)
-                objLog.LogText("Mx800Series.RequestManualCardVSP", 2, 2, "Attempt result: " & result.b)
-                If result.b Then
+                objLog.LogText("Mx800Series.RequestManualCardVSP", 2, 2, "Attempt result: " & result.Result)
+                If result.Result Then
                     Exit While
                 End If
                 If result.ResultStatus = Result.RStatus.TRANSACTION_CANCELED Then
@@ -1274,7 +1274,7 @@ Friend Class Mx800Series
                 attempts -= 1
             End While
 
-            If result.b Then
+            If result.Result Then
                 Dim pattern As String = Nothing
                 Dim match As Match
                 Dim resp As String = result.ResultText
@@ -1296,18 +1296,18 @@ Friend Class Mx800Series
                         objLog.LogText("Mx800Series.RequestManualCardVSP", 2, 2, strData)
                         If strData.ToUpper.Contains("CANC") Then
                             result.ResultStatus = Result.RStatus.RECIEVED_EOT
-                            result.b = False
+                            result.Result = False
                         ElseIf strData.ToUpper.Contains("FAILURE") Then
                             result.ResultStatus = Result.RStatus.GENERAL_ERROR
-                            result.b = False
+                            result.Result = False
                         ElseIf strData.ToUpper.Contains("HTDES MODULE NOT INSTALLED") Then
                             'VSP disabled
                             result.ResultStatus = Result.RStatus.VSP_DISABLED
-                            result.b = False
+                            result.Result = False
                         ElseIf strData.ToUpper.Contains("HTDES ENCRYPTION OFF") Then
                             'VSP disabled
                             result.ResultStatus = Result.RStatus.VSP_DISABLED
-                            result.b = False
+                            result.Result = False
                         Else
                             result = New Result(False)
                         End If
@@ -1320,7 +1320,7 @@ Friend Class Mx800Series
                 Else
                     If String.IsNullOrEmpty(resp) Then
                         result.ResultStatus = Result.RStatus.TIMEOUT
-                        result.b = False
+                        result.Result = False
                         objLog.LogText("Mx800Series.RequestManualCardVSP", 2, 2, "No data present, assuming timeout.")
 
                     Else
@@ -1370,9 +1370,9 @@ Friend Class Mx800Series
             'SEND THE DATA
             objLog.LogText("Mx800Series.ConfirmAmount", 2, 2, "Display form...")
             result = ShowForm(_formNames("YES_NO"), formParams)
-            If result.b Then
+            If result.Result Then
                 result = _ReadEventData.Invoke(TimeOut)
-                If result.b Then
+                If result.Result Then
                     result = ParseXEVTResponse(result.ResultText)
                     result = New Result(result.ResultText.Trim.Equals("2"))
                 Else
@@ -1423,15 +1423,15 @@ Friend Class Mx800Series
                 objLog.LogText("Mx800Series.GetCashBack", 2, 2, "Show form...")
 
                 result = ShowForm(_formNames("YES_NO"), formParams)
-                If result.b Then
+                If result.Result Then
 
                     objLog.LogText("Mx800Series.GetCashBack", 2, 2, "Read event data...")
 
                     result = _ReadEventData.Invoke(TimeOut)
-                    If result.b Then
+                    If result.Result Then
                         objLog.LogText("Mx800Series.GetCashBack", 2, 2, "Parse event data...")
                         result = ParseXEVTResponse(result.ResultText)
-                        result = New Result(result.b AndAlso result.ResultText.Trim.Equals("2"))
+                        result = New Result(result.Result AndAlso result.ResultText.Trim.Equals("2"))
                     Else
                         objLog.LogText("Mx800Series.GetCashBack", 2, 2, "Error reading form event...")
                     End If
@@ -1440,10 +1440,10 @@ Friend Class Mx800Series
 
                 End If 'show form
 
-                If result.b Then
+                If result.Result Then
                     result = New Result(False)
                     Dim i As Integer = 0
-                    Do Until result.b
+                    Do Until result.Result
                         i += 1
                         objLog.LogText("Mx800Series.GetCashBack", 2, 2, "Getting cashback attempt: " & i.ToString)
 
@@ -1477,7 +1477,7 @@ Friend Class Mx800Series
                             End If
                         End If
 
-                        If Not result.b Then
+                        If Not result.Result Then
                             Exit Do
                         End If
 
@@ -1534,13 +1534,13 @@ Friend Class Mx800Series
                 End While
 
                 result = ShowForm(_formNames("PRE_CASHBACK"), formParams)
-                If result.b Then
+                If result.Result Then
                     result = _ReadEventData.Invoke(TimeOut)
-                    If result.b Then
+                    If result.Result Then
                         result = ParseXEVTResponse(result.ResultText)
 
                         Dim CBamt As String
-                        If result.b Then
+                        If result.Result Then
                             CBamt = CStr(cb.Item(Integer.Parse(result.ResultText)))
                             CBamt = Regex.Replace(CBamt, "[^0-9.]", "")
                         Else
@@ -1620,7 +1620,7 @@ Friend Class Mx800Series
             'SEND THE DATA
             objLog.LogText("Mx800Series.SetDisplay", 2, 2, "Display form...")
             result = ShowForm(_formNames("TXT_DISPLAY"), formParams)
-            If result.b Then
+            If result.Result Then
                 objLog.LogText("Mx800Series.SetDisplay", 2, 2, "Form displayed...")
             Else
                 objLog.LogText("Mx800Series.SetDisplay", 2, 2, "Error displaying form...")
@@ -1674,14 +1674,14 @@ Friend Class Mx800Series
                 While attempts > 0
                     objLog.LogText("Mx800Series.SetFormParams", 2, 2, "Attempts Remaining:" & attempts.ToString)
                     result = _SendMessageWithReply.Invoke(msg, 5, True)
-                    objLog.LogText("Mx800Series.SetFormParams", 2, 2, "Attempt result: " & result.b.ToString)
-                    If result.b Then
+                    objLog.LogText("Mx800Series.SetFormParams", 2, 2, "Attempt result: " & result.Result.ToString)
+                    If result.Result Then
                         Exit While
                     End If
                     attempts -= 1
                 End While
 
-                If result.b = False Then
+                If result.Result = False Then
                     Exit For
                 End If
 
@@ -1752,7 +1752,7 @@ Friend Class Mx800Series
             result = _SendMessageWithReply.Invoke(msg, TimeOut, True)
             objLog.LogText("Mx800Series.POSSendWithEvent", 2, 2, "Response status: " & CInt(result.ResultStatus))
 
-            If result.b Then
+            If result.Result Then
                 resp = result.ResultText
 
 
@@ -1802,7 +1802,7 @@ Friend Class Mx800Series
             result = _SendMessageWithReply.Invoke(msg, TimeOut, True)
             objLog.LogText("Mx800Series.POSSendAndReceive", 2, 2, "Response status: " & CInt(result.ResultStatus))
 
-            If result.b Then
+            If result.Result Then
                 resp = result.ResultText
             Else
                 resp = "-1"
@@ -1836,7 +1836,7 @@ Friend Class Mx800Series
         End If
 
         _SendMessage.Invoke(ACK, True)
-        If result.b Then
+        If result.Result Then
             resp = CType(result.ReturnValues("SIGDATA"), Byte())
         End If
 
@@ -1923,7 +1923,7 @@ Friend Class Mx800Series
                                 Dim sigData As Byte() = Encoding.Default.GetBytes(data.Substring(0, byteCount))
 
                                 result.ResultText = respData.ToString
-                                result.b = True
+                                result.Result = True
                                 result.ResultStatus = Result.RStatus.OK
                                 result.ReturnValues = New Hashtable
                                 result.ReturnValues.Add("SIGDATA", sigData)
@@ -2013,7 +2013,7 @@ Friend Class Mx800Series
                                 Dim sigData As Byte() = Encoding.Default.GetBytes(data.Substring(0, byteCount))
 
                                 result.ResultText = respData.ToString
-                                result.b = True
+                                result.Result = True
                                 result.ResultStatus = Result.RStatus.OK
                                 result.ReturnValues = New Hashtable
                                 result.ReturnValues.Add("SIGDATA", sigData)
@@ -2072,7 +2072,7 @@ Friend Class Mx800Series
 
                         If Regex.IsMatch(respData, SYN & ".+" & ETX) Then
                             result.ResultText = respData.ToString
-                            result.b = True
+                            result.Result = True
                             result.ResultStatus = Result.RStatus.OK
                             .Write(ACK, IPAddress, IPPort, timeout)
                             Exit Do
@@ -2081,7 +2081,7 @@ Friend Class Mx800Series
                         'NAK
                         If respData.Contains(NAK) Then
                             result.ResultText = respData.ToString
-                            result.b = False
+                            result.Result = False
                             result.ResultStatus = Result.RStatus.RECIEVED_NAK
                             Exit Do
                         End If
@@ -2089,7 +2089,7 @@ Friend Class Mx800Series
                         'EOT cancel
                         If respData.Contains(EOT) Then
                             result.ResultText = respData.ToString
-                            result.b = False
+                            result.Result = False
                             result.ResultStatus = Result.RStatus.RECIEVED_EOT
                             Exit Do
                         End If
@@ -2160,7 +2160,7 @@ Friend Class Mx800Series
 
                         If Regex.IsMatch(respData, SYN & ".+" & ETX) Then
                             result.ResultText = respData.ToString
-                            result.b = True
+                            result.Result = True
                             result.ResultStatus = Result.RStatus.OK
                             .Write(ACK)
                             Exit Do
@@ -2169,7 +2169,7 @@ Friend Class Mx800Series
                         'NAK
                         If respData.Contains(NAK) Then
                             result.ResultText = respData.ToString
-                            result.b = False
+                            result.Result = False
                             result.ResultStatus = Result.RStatus.RECIEVED_NAK
                             Exit Do
                         End If
@@ -2177,7 +2177,7 @@ Friend Class Mx800Series
                         'EOT cancel
                         If respData.Contains(EOT) Then
                             result.ResultText = respData.ToString
-                            result.b = False
+                            result.Result = False
                             result.ResultStatus = Result.RStatus.RECIEVED_EOT
                             Exit Do
                         End If
@@ -2243,7 +2243,7 @@ Friend Class Mx800Series
 
                 If discardBuffer Then .DiscardInBuffer()
                 .Write(msg, IPAddress, IPPort, TimeOut)
-                result.b = True
+                result.Result = True
 
             End With
 
@@ -2274,7 +2274,7 @@ Friend Class Mx800Series
                 End If
                 If discardBuffer Then .DiscardInBuffer()
                 .Write(msg)
-                result.b = True
+                result.Result = True
             End With
 
         Catch ex As Exception
@@ -2327,7 +2327,7 @@ Friend Class Mx800Series
                                 Exit Do
                             Case ACK
                                 result.ResultStatus = Result.RStatus.OK
-                                result.b = True
+                                result.Result = True
                                 Exit Do
 
                         End Select
@@ -2405,7 +2405,7 @@ Friend Class Mx800Series
                                     Exit Do
                                 Case ACK
                                     result.ResultStatus = Result.RStatus.OK
-                                    result.b = True
+                                    result.Result = True
                                     Exit Do
 
                             End Select
@@ -2457,7 +2457,7 @@ Friend Class Mx800Series
 
                 If discardBuffer Then .DiscardInBuffer()
 
-                If _SendSimpleMessage.Invoke(msg, 5, False).b = True Then
+                If _SendSimpleMessage.Invoke(msg, 5, False).Result = True Then
 
                     Dim timerEnd As System.DateTime = Now.AddSeconds(timeout)
 
@@ -2469,7 +2469,7 @@ Friend Class Mx800Series
 
                             If Regex.IsMatch(respData, SYN & ".+" & ETX) Then
                                 result.ResultText = respData.ToString
-                                result.b = True
+                                result.Result = True
                                 result.ResultStatus = Result.RStatus.OK
                                 .Write(ACK)
                                 Exit Do
@@ -2478,7 +2478,7 @@ Friend Class Mx800Series
                             'NAK
                             If respData.Contains(NAK) Then
                                 result.ResultText = respData.ToString
-                                result.b = False
+                                result.Result = False
                                 result.ResultStatus = Result.RStatus.RECIEVED_NAK
                                 Exit Do
                             End If
@@ -2486,7 +2486,7 @@ Friend Class Mx800Series
                             'EOT cancel
                             If respData.Contains(EOT) Then
                                 result.ResultText = respData.ToString
-                                result.b = False
+                                result.Result = False
                                 result.ResultStatus = Result.RStatus.RECIEVED_EOT
                                 Exit Do
                             End If
@@ -2546,7 +2546,7 @@ Friend Class Mx800Series
 
                 If discardBuffer Then .DiscardInBuffer()
 
-                If _SendSimpleMessage.Invoke(msg, 5, False).b = True Then
+                If _SendSimpleMessage.Invoke(msg, 5, False).Result = True Then
 
                     Dim timerEnd As System.DateTime = Now.AddSeconds(timeout)
 
@@ -2558,7 +2558,7 @@ Friend Class Mx800Series
 
                             If Regex.IsMatch(respData, SYN & ".+" & ETX) Then
                                 result.ResultText = respData.ToString
-                                result.b = True
+                                result.Result = True
                                 result.ResultStatus = Result.RStatus.OK
                                 .Write(ACK, IPAddress, IPPort, timeout)
                                 Exit Do
@@ -2567,7 +2567,7 @@ Friend Class Mx800Series
                             'NAK
                             If respData.Contains(NAK) Then
                                 result.ResultText = respData.ToString
-                                result.b = False
+                                result.Result = False
                                 result.ResultStatus = Result.RStatus.RECIEVED_NAK
                                 Exit Do
                             End If
@@ -2575,7 +2575,7 @@ Friend Class Mx800Series
                             'EOT cancel
                             If respData.Contains(EOT) Then
                                 result.ResultText = respData.ToString
-                                result.b = False
+                                result.Result = False
                                 result.ResultStatus = Result.RStatus.RECIEVED_EOT
                                 Exit Do
                             End If
@@ -2948,15 +2948,15 @@ Friend Class Mx800Series
             While attempts > 0
                 objLog.LogText("Mx800Series.ShowForm", 2, 2, "Attempts Remaining:" & attempts.ToString)
                 result = _SendMessageWithReply.Invoke(msg, 5, True)
-                objLog.LogText("Mx800Series.ShowForm", 2, 2, "Attempt result: " & result.b)
-                If result.b Then
+                objLog.LogText("Mx800Series.ShowForm", 2, 2, "Attempt result: " & result.Result)
+                If result.Result Then
                     Exit While
                 End If
                 attempts -= 1
             End While
 
             'param 1 indicates screen already displaying or new screen received and displayed
-            If result.b Then
+            If result.Result Then
 
                 Dim pattern As String
                 pattern = "XIFM[\x1C]1"
@@ -2967,7 +2967,7 @@ Friend Class Mx800Series
 
                     objLog.LogText("Mx800Series.ShowForm", 2, 2, "Setting form params...")
                     result = SetFormParams(paramList)
-                    If result.b Then
+                    If result.Result Then
 
                         reqData = SYN + "XSFM" + ETX
                         msg = AddLRC(reqData)
@@ -2976,15 +2976,15 @@ Friend Class Mx800Series
                         While attempts > 0
                             objLog.LogText("Mx800Series.ShowForm", 2, 2, "Attempts Remaining:" & attempts.ToString)
                             result = _SendMessageWithReply.Invoke(msg, 5, True)
-                            objLog.LogText("Mx800Series.ShowForm", 2, 2, "Attempt result: " & result.b)
-                            If result.b Then
+                            objLog.LogText("Mx800Series.ShowForm", 2, 2, "Attempt result: " & result.Result)
+                            If result.Result Then
                                 Exit While
                             End If
                             attempts -= 1
                         End While
 
 
-                        If result.b Then
+                        If result.Result Then
 
                             resp = result.ResultText
                             pattern = "XSFM[\x1C]1"
@@ -2993,18 +2993,18 @@ Friend Class Mx800Series
                                 objLog.LogText("Mx800Series.ShowForm", 2, 2, "Form shown...")
                             Else
                                 objLog.LogText("Mx800Series.ShowForm", 2, 2, "Unable to show form: " & result.ResultText)
-                                result.b = False
+                                result.Result = False
                             End If
                         End If
 
 
                     Else
                         objLog.LogText("Mx800Series.ShowForm", 2, 2, "Unable to set form params: " & result.ResultText)
-                        result.b = False
+                        result.Result = False
                     End If
                 Else
                     objLog.LogText("Mx800Series.ShowForm", 2, 2, "Unable to init form: " & result.ResultText)
-                    result.b = False
+                    result.Result = False
                 End If
 
             End If

@@ -49,7 +49,7 @@ Friend Class PP1000SE
             prompt = argList.Item("PROMPT")
         End If
         retVal = SetDisplay(prompt)
-        If retVal.b Then
+        If retVal.Result Then
             Try
                 With SP
                     If .IsOpen Then
@@ -77,14 +77,14 @@ Friend Class PP1000SE
                         While attempts > 0
                             objLog.LogText("PP1000SE.GetManualData", 2, 2, "Attempts Remaining:" & attempts.ToString)
                             retVal = SendMessageWithReply(msg, CInt(TimeOut), True)
-                            objLog.LogText("PP1000SE.GetManualData", 2, 2, "Attempt result: " & retVal.b)
-                            If retVal.b Then
+                            objLog.LogText("PP1000SE.GetManualData", 2, 2, "Attempt result: " & retVal.Result)
+                            If retVal.Result Then
 
                                 'get response
                                 Dim dataReq As String = ParseDataRequest(retVal.ResultText)
                                 If dataReq = "?" Then
                                     retVal.ResultStatus = Result.RStatus.TIMEOUT
-                                    retVal.b = False
+                                    retVal.Result = False
                                     Exit While
                                 Else
                                     retVal.ResultText = dataReq
@@ -123,7 +123,7 @@ Friend Class PP1000SE
             prompt = argList.Item("PROMPT")
         End If
         retVal = SetDisplay(prompt)
-        If retVal.b Then
+        If retVal.Result Then
             Try
                 With SP
                     If .IsOpen Then
@@ -140,14 +140,14 @@ Friend Class PP1000SE
                         While attempts > 0
                             objLog.LogText("PP1000SE.GetManualData", 2, 2, "Attempts Remaining:" & attempts.ToString)
                             retVal = SendMessageWithReply(msg, CInt(TimeOut), True)
-                            objLog.LogText("PP1000SE.GetManualData", 2, 2, "Attempt result: " & retVal.b)
-                            If retVal.b Then
+                            objLog.LogText("PP1000SE.GetManualData", 2, 2, "Attempt result: " & retVal.Result)
+                            If retVal.Result Then
 
                                 'get response
                                 Dim dataReq As String = ParseDataRequest(retVal.ResultText)
                                 If dataReq = "?" Then
                                     retVal.ResultStatus = Result.RStatus.TIMEOUT
-                                    retVal.b = False
+                                    retVal.Result = False
                                     Exit While
                                 Else
                                     retVal.ResultText = dataReq
@@ -330,8 +330,8 @@ Friend Class PP1000SE
                 While attempts > 0
                     objLog.LogText("PP1000SE.Initialize", 2, 2, "Attempts Remaining:" & attempts.ToString)
                     retVal = SendSimpleMessage(msg, 5, True)
-                    objLog.LogText("PP1000SE.Initialize", 2, 2, "Attempt result: " & retVal.b)
-                    If retVal.b Then
+                    objLog.LogText("PP1000SE.Initialize", 2, 2, "Attempt result: " & retVal.Result)
+                    If retVal.Result Then
                         Exit While
 
                     End If
@@ -364,8 +364,8 @@ Friend Class PP1000SE
                     While attempts > 0
                         objLog.LogText("PP1000SE.Cancel", 2, 2, "Attempts Remaining:" & attempts.ToString)
                         retVal = SendSimpleMessage(msg, 5, True)
-                        objLog.LogText("PP1000SE.Cancel", 2, 2, "Attempt result: " & retVal.b)
-                        If retVal.b Then
+                        objLog.LogText("PP1000SE.Cancel", 2, 2, "Attempt result: " & retVal.Result)
+                        If retVal.Result Then
                             Exit While
 
                         End If
@@ -401,8 +401,8 @@ Friend Class PP1000SE
                     While attempts > 0
                         objLog.LogText("PP1000SE.Reset", 2, 2, "Attempts Remaining:" & attempts.ToString)
                         retVal = SendSimpleMessage(msg, 5, True)
-                        objLog.LogText("PP1000SE.Reset", 2, 2, "Attempt result: " & retVal.b)
-                        If retVal.b Then
+                        objLog.LogText("PP1000SE.Reset", 2, 2, "Attempt result: " & retVal.Result)
+                        If retVal.Result Then
                             Exit While
                         End If
 
@@ -454,8 +454,8 @@ Friend Class PP1000SE
                     While attempts > 0
                         objLog.LogText("PP1000SE.GetPin", 2, 2, "Attempts Remaining:" & attempts.ToString)
                         retVal = SendMessageWithReply(msg, CInt(TimeOut), True)
-                        objLog.LogText("PP1000SE.GetPin", 2, 2, "Attempt result: " & retVal.b)
-                        If retVal.b Then
+                        objLog.LogText("PP1000SE.GetPin", 2, 2, "Attempt result: " & retVal.Result)
+                        If retVal.Result Then
                             Exit While
                         End If
 
@@ -486,7 +486,7 @@ Friend Class PP1000SE
             If Not matches Is Nothing AndAlso matches.Success AndAlso matches.Groups.Count >= 3 Then
                 retArgs.Add("KSN", matches.Groups("ksn").Value)
                 retArgs.Add("PIN", matches.Groups("pin").Value)
-                retVal.b = True
+                retVal.Result = True
                 retVal.ReturnValues = retArgs
             End If
 
@@ -520,8 +520,8 @@ Friend Class PP1000SE
                     While attempts > 0
                         objLog.LogText("PP1000SE.SetDisplay", 2, 2, "Attempts Remaining:" & attempts.ToString)
                         retVal = SendSimpleMessage(msg, 5, True)
-                        objLog.LogText("PP1000SE.SetDisplay", 2, 2, "Attempt result: " & retVal.b.ToString)
-                        If retVal.b Then
+                        objLog.LogText("PP1000SE.SetDisplay", 2, 2, "Attempt result: " & retVal.Result.ToString)
+                        If retVal.Result Then
                             Exit While
                         End If
                         'decrement
@@ -567,7 +567,7 @@ Friend Class PP1000SE
                                 Exit While
                             Case ACK
                                 retVal.ResultStatus = Result.RStatus.OK
-                                retVal.b = True
+                                retVal.Result = True
                                 Exit While
                         End Select
 
@@ -602,7 +602,7 @@ Friend Class PP1000SE
                 If discardBuffer Then
                     .DiscardInBuffer()
                 End If
-                If SendSimpleMessage(msg, 5, False).b Then
+                If SendSimpleMessage(msg, 5, False).Result Then
                     Dim numTOms As Date = Now.AddSeconds(timeout / 1000)
                     While (True)
                         Try
@@ -611,18 +611,18 @@ Friend Class PP1000SE
 
                             If Regex.IsMatch(resultData, STX & ".+" & ETX & ".{1}") Then
                                 retVal.ResultText = resultData.ToString
-                                retVal.b = True
+                                retVal.Result = True
                                 retVal.ResultStatus = Result.RStatus.OK
                                 .Write(ACK)
                                 Exit While
                             ElseIf resultData.Contains(NAK) Then
                                 retVal.ResultText = resultData.ToString
-                                retVal.b = False
+                                retVal.Result = False
                                 retVal.ResultStatus = Result.RStatus.RECIEVED_NAK
                                 Exit While
                             ElseIf resultData.Contains(EOT) Then
                                 retVal.ResultText = resultData.ToString
-                                retVal.b = False
+                                retVal.Result = False
                                 retVal.ResultStatus = Result.RStatus.RECIEVED_EOT
                                 Exit While
                             End If

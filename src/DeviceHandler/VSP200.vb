@@ -191,12 +191,12 @@ Namespace SIM.DeviceHandler
 
                             res = SendMessageWithReply(tmpStrCmd, TimeOut, True)
 
-                            objLog.LogText("VSP200.GetManualData", 2, 2, "Attempt result: " & res.b)
+                            objLog.LogText("VSP200.GetManualData", 2, 2, "Attempt result: " & res.Result)
 
-                            If res.b Then
+                            If res.Result Then
 
                                 'send DAT and response msgs
-                                res.b = ParseManualDataRequest(res)
+                                res.Result = ParseManualDataRequest(res)
 
                                 'break from loop
                                 Exit While
@@ -288,9 +288,9 @@ Namespace SIM.DeviceHandler
 
                         res = SendSimpleMessage(msg, 5, True)
 
-                        objLog.LogText("VSP200.Initialize", 2, 2, "Attempt result: " & res.b)
+                        objLog.LogText("VSP200.Initialize", 2, 2, "Attempt result: " & res.Result)
 
-                        If res.b Then Exit While
+                        If res.Result Then Exit While
                         attempts -= 1
 
                     End While
@@ -338,14 +338,14 @@ Namespace SIM.DeviceHandler
 
                             res = SendMessageWithReply(cmd, 5, True)
 
-                            objLog.LogText("VSP200.RequestDeviceID", 2, 2, "Attempt result: " & res.b)
+                            objLog.LogText("VSP200.RequestDeviceID", 2, 2, "Attempt result: " & res.Result)
 
-                            If res.b Then Exit While
+                            If res.Result Then Exit While
                             attempts -= 1
 
                         End While
 
-                        If res.b Then
+                        If res.Result Then
 
                             'build the pattern
                             Dim pattern As String = "" & _
@@ -360,7 +360,7 @@ Namespace SIM.DeviceHandler
                             If Regex.IsMatch(resMsg, pattern) Then
                                 res.ResultText = Regex.Match(resMsg, pattern).Groups("serialnum").ToString.Trim
                             Else
-                                res.b = False
+                                res.Result = False
                             End If
 
                         End If
@@ -446,9 +446,9 @@ Namespace SIM.DeviceHandler
 
                             res = SendSimpleMessage(msg, 2, True)
 
-                            objLog.LogText("VSP200.Reset", 2, 2, "Attempt result: " & res.b)
+                            objLog.LogText("VSP200.Reset", 2, 2, "Attempt result: " & res.Result)
 
-                            If res.b Then Exit While
+                            If res.Result Then Exit While
                             attempts -= 1
 
                         End While
@@ -548,9 +548,9 @@ Namespace SIM.DeviceHandler
 
                             res = SendSimpleMessage(msg, 5, True)
 
-                            objLog.LogText("VSP200.ActivateMSR", 2, 2, "(MSR On)Attempt result: " & res.b)
+                            objLog.LogText("VSP200.ActivateMSR", 2, 2, "(MSR On)Attempt result: " & res.Result)
 
-                            If res.b Then Exit While
+                            If res.Result Then Exit While
 
                             attempts -= 1
 
@@ -574,9 +574,9 @@ Namespace SIM.DeviceHandler
 
                                 res = SendSimpleMessage(msg, 5, True)
 
-                                objLog.LogText("VSP200.ActivateMSR", 2, 2, "(Display msg)Attempt result: " & res.b)
+                                objLog.LogText("VSP200.ActivateMSR", 2, 2, "(Display msg)Attempt result: " & res.Result)
 
-                                If res.b Then Exit While
+                                If res.Result Then Exit While
                                 attempts -= 1
 
                             End While
@@ -641,9 +641,9 @@ Namespace SIM.DeviceHandler
 
                             res = SendSimpleMessage(msg, 5, True)
 
-                            objLog.LogText("VSP200.DeactivateMSR", 2, 2, "(MSR Cancel)Attempt result: " & res.b)
+                            objLog.LogText("VSP200.DeactivateMSR", 2, 2, "(MSR Cancel)Attempt result: " & res.Result)
 
-                            If res.b Then Exit While
+                            If res.Result Then Exit While
                             attempts -= 1
 
                         End While
@@ -801,7 +801,7 @@ Namespace SIM.DeviceHandler
                     If Not .IsOpen Then .Open()
                     If discardBuffer Then .DiscardInBuffer()
                     .Write(msg)
-                    res.b = True
+                    res.Result = True
 
                 End With
             Catch ex As Exception
@@ -851,7 +851,7 @@ Namespace SIM.DeviceHandler
                                 Case ChrW(6)
 
                                     res.ResultStatus = Result.RStatus.OK
-                                    res.b = True
+                                    res.Result = True
                                     Exit Do
 
                             End Select
@@ -900,7 +900,7 @@ Namespace SIM.DeviceHandler
                     If discardBuffer Then .DiscardInBuffer() 'discard the in buffer
 
                     'send message and receive ACK
-                    If Not SendSimpleMessage(msg, 5, False).b Then
+                    If Not SendSimpleMessage(msg, 5, False).Result Then
                         '----- receiving ACK-----
 
                     Else
@@ -920,7 +920,7 @@ Namespace SIM.DeviceHandler
 
                                     'send ACK
                                     res.ResultText = temp.ToString
-                                    res.b = True
+                                    res.Result = True
                                     res.ResultStatus = Result.RStatus.OK
                                     .Write(ChrW(6))
                                     Exit Do
@@ -929,7 +929,7 @@ Namespace SIM.DeviceHandler
 
                                     'received NAK
                                     res.ResultText = temp.ToString
-                                    res.b = False
+                                    res.Result = False
                                     res.ResultStatus = Result.RStatus.RECIEVED_NAK
                                     Exit Do
 
@@ -937,7 +937,7 @@ Namespace SIM.DeviceHandler
 
                                     'received EOT
                                     res.ResultText = temp.ToString
-                                    res.b = False
+                                    res.Result = False
                                     res.ResultStatus = Result.RStatus.RECIEVED_EOT
                                     Exit Do
 

@@ -148,7 +148,7 @@ Namespace SIM.DeviceHandler
 
             rReply = SetDisplay(strDisplayText)
 
-            If rReply.b Then
+            If rReply.Result Then
 
                 Try
 
@@ -168,9 +168,9 @@ Namespace SIM.DeviceHandler
 
                                 rReply = SendMessageWithReply(strMsg, CInt(TimeOut), True)
 
-                                objLog.LogText("Vx700.GetManualData", 2, 2, "Attempt result: " & rReply.b.ToString())
+                                objLog.LogText("Vx700.GetManualData", 2, 2, "Attempt result: " & rReply.Result.ToString())
 
-                                If rReply.b Then
+                                If rReply.Result Then
 
                                     strData = ParseDataRequest(rReply.ResultText)
 
@@ -178,7 +178,7 @@ Namespace SIM.DeviceHandler
 
                                         rReply.ResultStatus = Result.RStatus.TIMEOUT
 
-                                        rReply.b = False
+                                        rReply.Result = False
 
                                     Else
 
@@ -363,9 +363,9 @@ Namespace SIM.DeviceHandler
 
                         rReply = SendSimpleMessage(strMsg, 5, True)
 
-                        objLog.LogText("Vx700.Initialize", 2, 2, "Attempt result: " & rReply.b.ToString())
+                        objLog.LogText("Vx700.Initialize", 2, 2, "Attempt result: " & rReply.Result.ToString())
 
-                        If rReply.b Then Exit Do
+                        If rReply.Result Then Exit Do
 
                         intAttempts -= 1
 
@@ -413,12 +413,12 @@ Namespace SIM.DeviceHandler
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.RequestDeviceID", 2, 2, "Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendMessageWithReply(strMsg, 5, True)
-                            objLog.LogText("Vx700.RequestDeviceID", 2, 2, "Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.RequestDeviceID", 2, 2, "Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
 
-                        If rReply.b Then
+                        If rReply.Result Then
                             'Expected reply: <SOH><Ver><x><PTID><ACK><Dev Serial Num><ExtenedData><CR>(<PTRANNUM><AcquirerID><TransID><TroutD>)  
 
                             ' Use Regex to parse 
@@ -429,7 +429,7 @@ Namespace SIM.DeviceHandler
                             If Regex.IsMatch(strMsgRecd, strPattern) Then
                                 rReply.ResultText = Regex.Match(strMsgRecd, strPattern).Groups("serialnum").ToString().Trim()
                             Else
-                                rReply.b = False
+                                rReply.Result = False
 
                             End If
 
@@ -514,9 +514,9 @@ Namespace SIM.DeviceHandler
 
                             rReply = SendSimpleMessage(strMsg, 2, True)
 
-                            objLog.LogText("Vx700.Reset", 2, 2, "Attempt result: " & rReply.b.ToString())
+                            objLog.LogText("Vx700.Reset", 2, 2, "Attempt result: " & rReply.Result.ToString())
 
-                            If rReply.b Then Exit Do
+                            If rReply.Result Then Exit Do
 
                             intAttempts -= 1
 
@@ -535,9 +535,9 @@ Namespace SIM.DeviceHandler
 
                             rReply = SendSimpleMessage(strMsg, 2, True)
 
-                            objLog.LogText("Vx700.Reset", 2, 2, "Attempt result: " & rReply.b.ToString())
+                            objLog.LogText("Vx700.Reset", 2, 2, "Attempt result: " & rReply.Result.ToString())
 
-                            If rReply.b Then Exit Do
+                            If rReply.Result Then Exit Do
 
                             intAttempts -= 1
 
@@ -616,8 +616,8 @@ Namespace SIM.DeviceHandler
                             objLog.LogText("Vx700.GetPin", 2, 2, "Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendMessageWithReply(strMsg, CInt(TimeOut), True)
 
-                            objLog.LogText("Vx700.GetPin", 2, 2, "Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.GetPin", 2, 2, "Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
                     Else
@@ -652,7 +652,7 @@ Namespace SIM.DeviceHandler
                 If m IsNot Nothing AndAlso m.Success AndAlso m.Groups.Count >= 3 Then
                     ht.Add("KSN", m.Groups("ksn").Value)
                     ht.Add("PIN", m.Groups("pin").Value)
-                    rReply.b = True
+                    rReply.Result = True
                     rReply.ReturnValues = ht
                 End If
             Catch ex As Exception
@@ -694,8 +694,8 @@ Namespace SIM.DeviceHandler
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.SetDisplay", 2, 2, "Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendSimpleMessage(strMsg, 5, True)
-                            objLog.LogText("Vx700.SetDisplay", 2, 2, "Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.SetDisplay", 2, 2, "Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
                     Else
@@ -784,8 +784,8 @@ Namespace SIM.DeviceHandler
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.ActivateMSR", 2, 2, "(Power On)Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendSimpleMessage(strMsg, 5, True)
-                            objLog.LogText("Vx700.ActivateMSR", 2, 2, "(Power On)Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.ActivateMSR", 2, 2, "(Power On)Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
 
@@ -797,8 +797,8 @@ Namespace SIM.DeviceHandler
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.ActivateMSR", 2, 2, "(MSR On)Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendSimpleMessage(strMsg, 5, True)
-                            objLog.LogText("Vx700.ActivateMSR", 2, 2, "(MSR On)Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.ActivateMSR", 2, 2, "(MSR On)Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
 
@@ -851,8 +851,8 @@ Namespace SIM.DeviceHandler
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.DeactivateMSR", 2, 2, "(MSR Cancel)Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendSimpleMessage(strMsg, 5, True)
-                            objLog.LogText("Vx700.DeactivateMSR", 2, 2, "(MSR Cancel)Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.DeactivateMSR", 2, 2, "(MSR Cancel)Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
 
@@ -864,8 +864,8 @@ Namespace SIM.DeviceHandler
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.DeactivateMSR", 2, 2, "(Power Off)Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendSimpleMessage(strMsg, 5, True)
-                            objLog.LogText("Vx700.DeactivateMSR", 2, 2, "(Power Off)Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.DeactivateMSR", 2, 2, "(Power Off)Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
 
@@ -1010,7 +1010,7 @@ Namespace SIM.DeviceHandler
                     If Not .IsOpen Then .Open()
                     If discardBuffer Then .DiscardInBuffer()
                     .Write(msg)
-                    rReply.b = True
+                    rReply.Result = True
                 End With
             Catch ex As Exception
                 objLog.LogText("Vx700.SendMessage", 0, 0, ex.Message)
@@ -1056,7 +1056,7 @@ Namespace SIM.DeviceHandler
                                     Exit Do
                                 Case Chr(6) ' ACK
                                     rReply.ResultStatus = Result.RStatus.OK
-                                    rReply.b = True
+                                    rReply.Result = True
                                     Exit Do
                             End Select
 
@@ -1102,7 +1102,7 @@ Namespace SIM.DeviceHandler
 
                     If discardBuffer Then .DiscardInBuffer()
 
-                    If SendSimpleMessage(msg, 5, False).b Then
+                    If SendSimpleMessage(msg, 5, False).Result Then
 
                         Dim dTimeOut As Date = Now.AddSeconds(timeout)
 
@@ -1112,18 +1112,18 @@ Namespace SIM.DeviceHandler
 
                                 If Regex.IsMatch(sReply, "\x02.+\x03.{1}") Then
                                     rReply.ResultText = sReply.ToString
-                                    rReply.b = True
+                                    rReply.Result = True
                                     rReply.ResultStatus = Result.RStatus.OK
                                     .Write(Chr(6)) ' Send ACK 
                                     Exit Do
                                 ElseIf sReply.Contains(Chr(21)) Then ' NAK
                                     rReply.ResultText = sReply.ToString
-                                    rReply.b = False
+                                    rReply.Result = False
                                     rReply.ResultStatus = Result.RStatus.RECIEVED_NAK
                                     Exit Do
                                 ElseIf sReply.Contains(Chr(&H4)) Then ' EOT
                                     rReply.ResultText = sReply.ToString
-                                    rReply.b = False
+                                    rReply.Result = False
                                     rReply.ResultStatus = Result.RStatus.RECIEVED_EOT
                                     Exit Do
                                 End If
