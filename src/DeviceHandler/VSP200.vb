@@ -179,9 +179,9 @@ Namespace SIM.DeviceHandler
                         '*  Expiration date always returned. So don't waste prompt and don't
                         '*  ask for expdate.
                         tmpStrCmd = "" & _
-                                        ChrW(2) & _
+                                        STX & _
                                         "S160" & _
-                                        ChrW(3)
+                                        ETX
 
                         tmpStrCmd = AddLRC(tmpStrCmd)
 
@@ -276,9 +276,9 @@ Namespace SIM.DeviceHandler
                     'create message
                     msg = Nothing
                     msg = "" & _
-                          ChrW(2) & _
+                          STX & _
                           "11" & _
-                          ChrW(3)
+                          ETX
                     msg = AddLRC(msg)
 
                     'send ENQ until success or attempts expire
@@ -327,9 +327,9 @@ Namespace SIM.DeviceHandler
 
                         'build command
                         cmd = "" & _
-                            ChrW(2) & _
+                            STX & _
                             "S95" & _
-                            ChrW(3)
+                            ETX
                         cmd = AddLRC(cmd)
 
                         While attempts > 0
@@ -432,9 +432,9 @@ Namespace SIM.DeviceHandler
                         _cancelMsgLoop = True
 
                         msg = "" & _
-                              ChrW(2) & _
+                              STX & _
                               "72" & _
-                              ChrW(3)
+                              ETX
                         msg = AddLRC(msg)
 
                         objLog.LogText("VSP200.Reset", 2, 2, "Attempting cancel request...")
@@ -535,9 +535,9 @@ Namespace SIM.DeviceHandler
 
                         'create command
                         msg = "" & _
-                                ChrW(2) & _
+                                STX & _
                                 "Q40" & _
-                                ChrW(3)
+                                ETX
 
                         msg = AddLRC(msg)
 
@@ -561,9 +561,9 @@ Namespace SIM.DeviceHandler
                         If res.ResultStatus = Result.RStatus.OK Then
 
                             msg = "" & _
-                                    ChrW(2) & _
+                                    STX & _
                                     "Q1" & _
-                                    ChrW(3)
+                                    ETX
 
                             msg = AddLRC(msg)
 
@@ -629,9 +629,9 @@ Namespace SIM.DeviceHandler
 
                         'build command message
                         msg = "" & _
-                                ChrW(2) & _
+                                STX & _
                                 "S00" & _
-                                ChrW(3)
+                                ETX
                         msg = AddLRC(msg)
 
                         'send message until success or attempts are exceeded
@@ -842,13 +842,13 @@ Namespace SIM.DeviceHandler
                             rec = .ReadChar  'read the next character from the buffer
                             Select Case ChrW(rec)   'match the char so we can take appropriate action
 
-                                Case ChrW(21)
+                                Case NAK
 
                                     res.ResultStatus = Result.RStatus.RECIEVED_NAK
 
                                     Exit Do
 
-                                Case ChrW(6)
+                                Case ACK
 
                                     res.ResultStatus = Result.RStatus.OK
                                     res.Result = True
@@ -922,10 +922,10 @@ Namespace SIM.DeviceHandler
                                     res.ResultText = temp.ToString
                                     res.Result = True
                                     res.ResultStatus = Result.RStatus.OK
-                                    .Write(ChrW(6))
+                                    .Write(ACK)
                                     Exit Do
 
-                                ElseIf temp.Contains(ChrW(21)) Then
+                                ElseIf temp.Contains(NAK) Then
 
                                     'received NAK
                                     res.ResultText = temp.ToString
@@ -933,7 +933,7 @@ Namespace SIM.DeviceHandler
                                     res.ResultStatus = Result.RStatus.RECIEVED_NAK
                                     Exit Do
 
-                                ElseIf temp.Contains(ChrW(4)) Then
+                                ElseIf temp.Contains(EOT) Then
 
                                     'received EOT
                                     res.ResultText = temp.ToString
@@ -1002,7 +1002,7 @@ Namespace SIM.DeviceHandler
                         Throw New TimeoutException("Serial read timeout. Timeout:" & TimeOut)
                     End If
 
-                Loop Until Regex.IsMatch(memData.ToString, "\x02.+\x03") Or memData.ToString.Equals(ChrW(4))
+                Loop Until Regex.IsMatch(memData.ToString, "\x02.+\x03") Or memData.ToString.Equals(EOT)
 
                 objLog.LogText("VSP200.SP_DataReceived", 2, 2, "Full data packet recieved")
 
@@ -1021,7 +1021,7 @@ Namespace SIM.DeviceHandler
             Dim swipeData As New Hashtable
 
             'send ack so that padid can receive another message after it has a received a msr track
-            SendMessage(ChrW(6), True)
+            SendMessage(ACK, True)
 
             objLog.LogText("VSP200.SP_DataReceived", 2, 2, "Parse swipe data")
 

@@ -158,7 +158,7 @@ Namespace SIM.DeviceHandler
 
                             Dim strMsg As String = Nothing
 
-                            strMsg = Chr(2) & "Z500" & TimeOut.PadLeft(3, "0") & Chr(3)
+                            strMsg = STX & "Z500" & TimeOut.PadLeft(3, "0") & ETX
 
                             strMsg = StringUtils.AddLRC(strMsg)
 
@@ -353,7 +353,7 @@ Namespace SIM.DeviceHandler
 
                     Dim strMsg As String = Nothing
 
-                    strMsg = Chr(2) & "11" & Chr(3)
+                    strMsg = STX & "11" & ETX
 
                     strMsg = StringUtils.AddLRC(strMsg)
 
@@ -407,7 +407,7 @@ Namespace SIM.DeviceHandler
 
                         Dim strMsg As String = Nothing
 
-                        strMsg = Chr(2) & "S95" & Chr(3)
+                        strMsg = STX & "S95" & ETX
                         strMsg = StringUtils.AddLRC(strMsg)
 
                         Do While intAttempts > 0
@@ -502,7 +502,7 @@ Namespace SIM.DeviceHandler
                     If .IsOpen Then
 
                         'Send cancel
-                        strMsg = Chr(2) & "S00" & Chr(3)
+                        strMsg = STX & "S00" & ETX
 
                         strMsg = StringUtils.AddLRC(strMsg)
 
@@ -523,7 +523,7 @@ Namespace SIM.DeviceHandler
                         Loop
 
                         'Send query state request
-                        strMsg = Chr(2) & "S01" & Chr(3)
+                        strMsg = STX & "S01" & ETX
 
                         strMsg = StringUtils.AddLRC(strMsg)
 
@@ -603,12 +603,12 @@ Namespace SIM.DeviceHandler
                             Throw New Exception(strErrMsg)
                         End If
 
-                        strMsg = Chr(2) & "Z62." & strAccount _
-                                & Chr(28) & "0412" _
-                                & "YPlease Enter Pin" & Chr(28) _
-                                & " " & Chr(28) _
+                        strMsg = STX & "Z62." & strAccount _
+                                & FS & "0412" _
+                                & "YPlease Enter Pin" & FS _
+                                & " " & FS _
                                 & "Processing..." _
-                                & Chr(3)
+                                & ETX
 
                         strMsg = StringUtils.AddLRC(strMsg)
 
@@ -644,8 +644,8 @@ Namespace SIM.DeviceHandler
 
                 ' Sample Response: <ACK> <SOH> Ver <x> PTID <ACK> Device Serial Number <Extended Data> <CR>
                 '               (<PTRANSNUM> <ACQUIERERID> <TRANSID > <TROUTD>)? <STX>710(?<pindata>(?<ksn>[\w\d]{10,20})(?<pin>[\w\d]{16}))<ETX>
-                Dim strPatternPinResp As String = Chr(2) & "710(?<pindata>(?<ksn>[\w\d]{10,20})" _
-                            & "(?<pin>[\w\d]{16}))" & Chr(3)
+                Dim strPatternPinResp As String = STX & "710(?<pindata>(?<ksn>[\w\d]{10,20})" _
+                            & "(?<pin>[\w\d]{16}))" & ETX
 
                 Dim m As Match = Regex.Match(msg, strPatternPinResp)
 
@@ -689,7 +689,7 @@ Namespace SIM.DeviceHandler
                     If .IsOpen Then
 
                         'Sets display
-                        strMsg = Chr(2) & "Z2" & Chr(26) & displayString & Chr(3)
+                        strMsg = STX & "Z2" & [SUB] & displayString & ETX
                         strMsg = StringUtils.AddLRC(strMsg)
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.SetDisplay", 2, 2, "Attempts Remaining:" & intAttempts.ToString())
@@ -778,7 +778,7 @@ Namespace SIM.DeviceHandler
                     If .IsOpen Then
 
                         ' Power on
-                        strMsg = Chr(2) & "Q40" & Chr(3)
+                        strMsg = STX & "Q40" & ETX
                         strMsg = StringUtils.AddLRC(strMsg)
 
                         Do While intAttempts > 0
@@ -791,7 +791,7 @@ Namespace SIM.DeviceHandler
 
                         ' MSR on
                         intAttempts = 2
-                        strMsg = Chr(2) & "S20000" & Chr(3)
+                        strMsg = STX & "S20000" & ETX
                         strMsg = StringUtils.AddLRC(strMsg)
 
                         Do While intAttempts > 0
@@ -845,7 +845,7 @@ Namespace SIM.DeviceHandler
                     If .IsOpen Then
 
                         'MSR Cancel
-                        strMsg = Chr(2) & "S00" & Chr(3)
+                        strMsg = STX & "S00" & ETX
                         strMsg = StringUtils.AddLRC(strMsg)
 
                         Do While intAttempts > 0
@@ -858,7 +858,7 @@ Namespace SIM.DeviceHandler
 
                         'MSR power off
                         intAttempts = 2
-                        strMsg = Chr(2) & "Q41" & Chr(3)
+                        strMsg = STX & "Q41" & ETX
                         strMsg = StringUtils.AddLRC(strMsg)
 
                         Do While intAttempts > 0
@@ -895,7 +895,7 @@ Namespace SIM.DeviceHandler
             Dim strMembershipPattern As String = "[\^](?<member>[^\^]+)[\^]"
             Dim strTrackIIPattern As String = "(?<track>[;%][^?]+[?])"
             Dim strMSRCtrlRespPattern As String = "(?<resp>\x02(?<code>0[0-3])[;%].*\x03.{1})"
-            Dim strMSRCancelMsg As String = Chr(2) & "03" & Chr(3)
+            Dim strMSRCancelMsg As String = STX & "03" & ETX
             Dim strTrackII As String = ";(?<track>(?<account>[^=;]+)(?:=(?<year>[0-9]{2})(?<month>[0-9]{2})[^?]*)*)\?"
 
             Dim ht As New Hashtable
@@ -1051,10 +1051,10 @@ Namespace SIM.DeviceHandler
                             Dim ch As Integer = .ReadChar
 
                             Select Case ChrW(ch)
-                                Case Chr(21) ' NAK
+                                Case NAK ' NAK
                                     rReply.ResultStatus = Result.RStatus.RECIEVED_NAK
                                     Exit Do
-                                Case Chr(6) ' ACK
+                                Case ACK ' ACK
                                     rReply.ResultStatus = Result.RStatus.OK
                                     rReply.Result = True
                                     Exit Do
@@ -1114,14 +1114,14 @@ Namespace SIM.DeviceHandler
                                     rReply.ResultText = sReply.ToString
                                     rReply.Result = True
                                     rReply.ResultStatus = Result.RStatus.OK
-                                    .Write(Chr(6)) ' Send ACK 
+                                    .Write(ACK) ' Send ACK 
                                     Exit Do
-                                ElseIf sReply.Contains(Chr(21)) Then ' NAK
+                                ElseIf sReply.Contains(NAK) Then ' NAK
                                     rReply.ResultText = sReply.ToString
                                     rReply.Result = False
                                     rReply.ResultStatus = Result.RStatus.RECIEVED_NAK
                                     Exit Do
-                                ElseIf sReply.Contains(Chr(&H4)) Then ' EOT
+                                ElseIf sReply.Contains(EOT) Then ' EOT
                                     rReply.ResultText = sReply.ToString
                                     rReply.Result = False
                                     rReply.ResultStatus = Result.RStatus.RECIEVED_EOT
@@ -1195,7 +1195,7 @@ Namespace SIM.DeviceHandler
             Dim stValue As New Hashtable
 
             ' Send ACK 
-            SendMessage(Chr(6), True)
+            SendMessage(ACK, True)
 
             'Signal Vx700 swipe event
             objLog.LogText("Vx700.SP_DataReceived", 2, 2, "Parse swipe data")
