@@ -719,7 +719,7 @@ Namespace SIM
 
                             If ReplyString.Length > 0 Then
                                 'Check for ack
-                                If Asc(ReplyString) = 6 Then
+                                If Asc(ReplyString) = Asc(ACK) Then
                                     'Pin pad is reset
                                     RtnVal = True
                                     objLog.LogText(Me.GetType.Name & ".Initialize", LogSeverity.warning, 1, "Pin pad initialized")
@@ -738,7 +738,7 @@ Namespace SIM
                                     Thread.Sleep(500)
                                     ReplyString = ExecuteCommand(HostString, 5) 'Note execute command takes timeout in seconds
                                     If ReplyString.Length > 0 Then
-                                        If Asc(ReplyString) = 6 Then
+                                        If Asc(ReplyString) = Asc(ACK) Then
                                             RtnVal = True
                                             objLog.LogText(Me.GetType.Name & ".Initialize", LogSeverity.info, 2, "Pin pad initialized")
                                         Else
@@ -1171,7 +1171,7 @@ Namespace SIM
                             Sleep(500)
                             replystring = ExecuteCommand(HostString, 5)
                             If replystring.Length > 0 Then
-                                If Asc(replystring) = 6 Then
+                                If Asc(replystring) = Asc(ACK) Then
                                 Else
                                 End If
                             End If

@@ -13,7 +13,7 @@ Public MustInherit Class OPOSHandlerBase
     Protected Const OPOSERREXT As Long = 200
 
     'OPOS global constants
-    Protected Const OPOS_SUCCESS As Long = (0 + 0)
+    Protected Const OPOS_SUCCESS As Long = 0
     ''' <summary>
     ''' OPOS error codes are OPOSERR plus an offset: OPOS_E_CLOSED is 101, OPOS_E_ILLEGAL is 106 and
     ''' OPOS_E_EXTENDED is 114.
