@@ -167,15 +167,15 @@ Namespace SIM
         Dim memPattern As String = "[\^](?<member>[^\^]+)[\^]"
         ' Each sentinel-delimited track is matched separately, so "%B...?;123=2512?" gives two
         ' matches.
-        Dim trackPattern2 As String = "(?<track>[;%][^?]+[?])"
+        Dim trackPattern As String = "(?<track>[;%][^?]+[?])"
         ' For example, ";123456=2512101?" gives account "123456", year "25" and month "12".
         ' Without "=", only the account is set.
-        Dim trackPattern As String = ";(?<track>(?<account>[^=;]+)(?:=(?<year>[0-9]{2})(?<month>[0-9]{2})[^?]*)*)\?"
+        Dim trackTwoPattern As String = ";(?<track>(?<account>[^=;]+)(?:=(?<year>[0-9]{2})(?<month>[0-9]{2})[^?]*)*)\?"
 
         Try
             ' A null msg makes Matches throw, which lands in the Catch and returns False. The null
             ' check below only logs.
-            Dim mcRegEx As MatchCollection = Regex.Matches(msg, trackPattern2)
+            Dim mcRegEx As MatchCollection = Regex.Matches(msg, trackPattern)
 
             If msg IsNot Nothing Then
                 objLog.LogText("USB_HID.ParseData", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "msg.Length: " & msg.Length.ToString)
@@ -208,7 +208,7 @@ Namespace SIM
                         End If
                     ElseIf rMatch.Groups("track").Value.Contains(";") Then
                         Dim trackTwoData As String = rMatch.Groups("track").Value
-                        Dim trackTwoMatch As Match = Regex.Match(trackTwoData, trackPattern)
+                        Dim trackTwoMatch As Match = Regex.Match(trackTwoData, trackTwoPattern)
                         objLog.LogText("USB_HID.ParseData", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "Track II detected...")
                         objLog.LogText("USB_HID.ParseData", LOG_DEBUG_DEVICE, Log.TraceLevel.TraceInfo, "Track II.length: " & trackTwoData.Length.ToString)
 

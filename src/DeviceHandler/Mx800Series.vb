@@ -531,7 +531,7 @@ Friend Class Mx800Series
 
         objLog.LogText("Mx800Series.ParseSwipe", 2, 2, "Enter")
         Dim ht As New Hashtable
-        Dim xmlPattern As String = "\x02.+?[\^](?<member>[^\^]+)[\^]"
+        Dim memberPattern As String = "\x02.+?[\^](?<member>[^\^]+)[\^]"
         Dim readMethodPattern As String = "(?<method>[M|R])" & ETX
         Dim valueaddPattern As String = _
             "(?<format>[" & SYN & ChrW(15) & "]{1})(?<code>[\d]{2}).(?<data>[^" & ETX & ChrW(14) & "]*)[" & ETX & ChrW(14) & "]{1}"
@@ -557,14 +557,14 @@ Friend Class Mx800Series
                         End If
                     End If
 
-                    match = Regex.Match(msg, xmlPattern)
+                    match = Regex.Match(msg, memberPattern)
                     If match.Success Then
-                        ht.Add("MEMBER", Regex.Match(msg, xmlPattern).Groups.Item("member").Value)
+                        ht.Add("MEMBER", Regex.Match(msg, memberPattern).Groups.Item("member").Value)
                     End If
 
                     Dim matches As System.Text.RegularExpressions.MatchCollection = Regex.Matches(msg, pattern_track)
                     Dim acc As String
-                    Dim CT As String
+                    Dim trackII As String
                     Dim m As String
                     Dim y As String
 
@@ -579,7 +579,7 @@ Friend Class Mx800Series
 
                                 acc = IIf(match.Groups.Item("account") Is Nothing, _
                                           "", match.Groups.Item("account").Value)
-                                CT = IIf(match.Groups.Item("track") Is Nothing, _
+                                trackII = IIf(match.Groups.Item("track") Is Nothing, _
                                          "", match.Groups.Item("track").Value)
                                 m = IIf(match.Groups.Item("month") Is Nothing, _
                                        "", match.Groups.Item("month").Value)
@@ -591,9 +591,9 @@ Friend Class Mx800Series
                                     ht.Add("EXPDATE", m & y)
                                 End If
 
-                                ht.Add("TRACKII", CT)
+                                ht.Add("TRACKII", trackII)
                                 If acc.StartsWith("601056") Then
-                                    acc = BuildValuelinkAcctNum(CT)
+                                    acc = BuildValuelinkAcctNum(trackII)
                                 End If
                                 objLog.LogText("Mx800Series.ParseSwipe", 2, 2, "Acc Len: " & acc.Length.ToString)
                                 ht.Add("ACCOUNT", acc)
@@ -2632,14 +2632,14 @@ Friend Class Mx800Series
     'handles incoming data
     Private Sub IP_DataReceived(ByVal bytesWaiting As Object)
 
-        Dim startTime As Date
+        Dim timerEnd As Date
 
         objLog.LogText("Mx800Series.IP_DataReceived", 2, 2, "Event fired")
         objLog.LogText("Mx800Series.IP_DataReceived", 2, 2, "Data waiting: " & CType(bytesWaiting, Integer).ToString)
         Dim inString As String
         Dim ht As Hashtable
         Dim sb As New StringBuilder
-        startTime = Now.AddSeconds(Integer.Parse(TimeOut))
+        timerEnd = Now.AddSeconds(Integer.Parse(TimeOut))
 
         Try
 
@@ -2655,7 +2655,7 @@ Friend Class Mx800Series
 
                 Threading.Thread.Sleep(50)
 
-                If Now > startTime Then
+                If Now > timerEnd Then
                     Throw New TimeoutException("IP read timeout. Timeout:" & TimeOut)
                 End If
 
@@ -2751,9 +2751,9 @@ Friend Class Mx800Series
         Dim inString As String
         Dim ht As Hashtable
         Dim sb As New StringBuilder
-        Dim startTime As Date
+        Dim timerEnd As Date
         Dim asyncDeact As IAsyncResult
-        startTime = Now.AddSeconds(Integer.Parse(TimeOut))
+        timerEnd = Now.AddSeconds(Integer.Parse(TimeOut))
 
         Try
 
@@ -2771,7 +2771,7 @@ Friend Class Mx800Series
 
                 Threading.Thread.Sleep(50)
 
-                If Now > startTime Then
+                If Now > timerEnd Then
                     Throw New TimeoutException("Serial read timeout. Timeout:" & TimeOut)
                 End If
 

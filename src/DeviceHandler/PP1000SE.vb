@@ -556,7 +556,7 @@ Friend Class PP1000SE
 
                 .Write(msg)
 
-                Dim numToms As Date = Now.AddSeconds(timeout)
+                Dim endTime As Date = Now.AddSeconds(timeout)
                 While (True)
                     Try
                         Dim val As Integer = .ReadChar()
@@ -574,7 +574,7 @@ Friend Class PP1000SE
                     Catch exc As TimeoutException
                         objLog.LogText("PP1000SE.SendSimpleMessage", 0, 0, exc.Message)
                     End Try
-                    If numToms < Now Then
+                    If endTime < Now Then
                         'timeout
                         retVal.ResultStatus = Result.RStatus.TIMEOUT
                         Exit While
@@ -603,7 +603,7 @@ Friend Class PP1000SE
                     .DiscardInBuffer()
                 End If
                 If SendSimpleMessage(msg, 5, False).Result Then
-                    Dim numTOms As Date = Now.AddSeconds(timeout / 1000)
+                    Dim endTime As Date = Now.AddSeconds(timeout / 1000)
                     While (True)
                         Try
                             resultData &= .ReadExisting()
@@ -630,7 +630,7 @@ Friend Class PP1000SE
                         Catch exc As TimeoutException
                             objLog.LogText("PP1000SE.SendMessageWithReply", 0, 0, exc.Message)
                         End Try
-                        If numTOms < Now Then
+                        If endTime < Now Then
                             'timeout
                             retVal.ResultStatus = Result.RStatus.TIMEOUT
                             Exit While

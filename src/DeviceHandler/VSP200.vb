@@ -53,7 +53,7 @@ Namespace SIM.DeviceHandler
 
         Private Delegate Function DeactivateMSRDelegate(ByVal ht As Hashtable) As Result
 
-        Private recDelegate As New DeactivateMSRDelegate(AddressOf DeactivateMSR)
+        Private _deactivateMSRDelegate As New DeactivateMSRDelegate(AddressOf DeactivateMSR)
 
         Private _cancelMsgLoop As Boolean = False
 
@@ -674,14 +674,14 @@ Namespace SIM.DeviceHandler
             objLog.LogText("VSP200.ParseSwipe", 2, 2, "Enter")
 
             Dim sht As New Hashtable
-            Dim accountpattern As String
+            Dim responsePattern As String
             Dim trackpattern As String
             Dim cancelpattern As String = "\x04"
             Dim memberpattern As String = "[\x5E](?<member>[^\x5E]+)[\x5E]"
             Dim trackIIpatern As String = "\.(?<track>[\d=]+)"
 
             Try
-                accountpattern = "(?<format>[\x02\x0F]{1})" & _
+                responsePattern = "(?<format>[\x02\x0F]{1})" & _
                                  "(?<code>[\d]{2})" & _
                                  ".{1}" & _
                                  "(?<data>[^\x03\x0E]*)" & _
@@ -699,9 +699,9 @@ Namespace SIM.DeviceHandler
                                ")*" & _
                                ")"
 
-                If Regex.IsMatch(msg, accountpattern) Then
+                If Regex.IsMatch(msg, responsePattern) Then
 
-                    Dim matchObj As Match = Regex.Match(msg, accountpattern)
+                    Dim matchObj As Match = Regex.Match(msg, responsePattern)
 
                     If matchObj.Groups("code").Value.Equals("81") Then
 
@@ -751,13 +751,13 @@ Namespace SIM.DeviceHandler
                     ElseIf matchObj.Groups("code").Value.Equals("01") Then
 
                         'use track II pattern
-                        Dim matchObj2 As Match = Regex.Match(matchObj.Groups("data").Value, trackpattern)
+                        Dim trackMatch As Match = Regex.Match(matchObj.Groups("data").Value, trackpattern)
 
-                        If matchObj2.Success Then
+                        If trackMatch.Success Then
 
                             sht.Add("RESULT", "OK")  'set the value to OK
-                            sht.Add("TRACKII", IIf(matchObj2.Groups("track") Is Nothing, "", matchObj2.Groups("track").Value))
-                            sht.Add("ACCOUNT", IIf(matchObj2.Groups("account") Is Nothing, "", matchObj2.Groups("account").Value))
+                            sht.Add("TRACKII", IIf(trackMatch.Groups("track") Is Nothing, "", trackMatch.Groups("track").Value))
+                            sht.Add("ACCOUNT", IIf(trackMatch.Groups("account") Is Nothing, "", trackMatch.Groups("account").Value))
 
                         End If
 
@@ -1033,7 +1033,7 @@ Namespace SIM.DeviceHandler
                 objLog.LogText("VSP200.SP_DataReceived", 2, 2, "ht(result): " & swipeData("RESULT"))
 
                 'send instruction to stop blinking light
-                recDelegate.BeginInvoke(Nothing, Nothing, Nothing)
+                _deactivateMSRDelegate.BeginInvoke(Nothing, Nothing, Nothing)
 
                 If bgTimer.IsBusy Then
                     objLog.LogText("VSP200.SP_DataReceived", 2, 2, "CancelAsync")

@@ -747,7 +747,7 @@ Namespace SIM.DeviceHandler
         End Property
 
         Private Delegate Function DeactivateMSRDelegate(ByVal ht As Hashtable) As Result
-        Private recDelegate As New DeactivateMSRDelegate(AddressOf DeactivateMSR)
+        Private _deactivateMSRDelegate As New DeactivateMSRDelegate(AddressOf DeactivateMSR)
 
         ' Required by IMSRSupport.
         Friend Property MaxSwipeAttempts As Integer Implements IMSRSupport.MaxSwipeAttempts
@@ -893,10 +893,10 @@ Namespace SIM.DeviceHandler
             objLog.LogText("Vx700.ParseSwipe", 2, 2, "Enter")
 
             Dim strMembershipPattern As String = "[\^](?<member>[^\^]+)[\^]"
-            Dim strTrackIIPattern As String = "(?<track>[;%][^?]+[?])"
+            Dim strTrackPattern As String = "(?<track>[;%][^?]+[?])"
             Dim strMSRCtrlRespPattern As String = "(?<resp>\x02(?<code>0[0-3])[;%].*\x03.{1})"
             Dim strMSRCancelMsg As String = STX & "03" & ETX
-            Dim strTrackII As String = ";(?<track>(?<account>[^=;]+)(?:=(?<year>[0-9]{2})(?<month>[0-9]{2})[^?]*)*)\?"
+            Dim strTrackIIPattern As String = ";(?<track>(?<account>[^=;]+)(?:=(?<year>[0-9]{2})(?<month>[0-9]{2})[^?]*)*)\?"
 
             Dim ht As New Hashtable
 
@@ -919,7 +919,7 @@ Namespace SIM.DeviceHandler
                         ht.Add("RESULT", "OK")
 
 
-                        Dim mColl As MatchCollection = Regex.Matches(msg, strTrackIIPattern)
+                        Dim mColl As MatchCollection = Regex.Matches(msg, strTrackPattern)
 
                         For Each m As Match In mColl
                             ' There could be several tracks
@@ -937,7 +937,7 @@ Namespace SIM.DeviceHandler
 
                                     ' Process Track II data track
                                     Dim ctString As String = m.Groups("track").Value
-                                    Dim ctMatch As Match = Regex.Match(ctString, strTrackII)
+                                    Dim ctMatch As Match = Regex.Match(ctString, strTrackIIPattern)
 
                                     If ctMatch IsNot Nothing AndAlso ctMatch.Groups.Count > 0 Then
                                         ht.Add("TRACKII", IIf(ctMatch.Groups("track") Is Nothing, "", ctMatch.Groups("track").Value))
@@ -955,7 +955,7 @@ Namespace SIM.DeviceHandler
                     ElseIf RespMatch.Groups("code").Value.Equals("01") Then
 
 
-                        Dim ctMatch As Match = Regex.Match(msg, strTrackII)
+                        Dim ctMatch As Match = Regex.Match(msg, strTrackIIPattern)
 
                         If ctMatch.Success Then
 
@@ -1203,7 +1203,7 @@ Namespace SIM.DeviceHandler
             If stValue IsNot Nothing Then
                 If stValue.Contains("RESULT") Then
                     objLog.LogText("Vx700.SP_DataReceived", 2, 2, "ht(result): " & stValue("RESULT"))
-                    recDelegate.BeginInvoke(Nothing, Nothing, Nothing)
+                    _deactivateMSRDelegate.BeginInvoke(Nothing, Nothing, Nothing)
                     If stValue.Item("RESULT") = "CANCEL" Then
                         ' Raise cancel event
                         objLog.LogText("Vx700.SP_DataReceived", 2, 2, "Raise cancel event")
