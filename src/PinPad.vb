@@ -1587,13 +1587,13 @@ Namespace SIM
             objLog.LogText(Me.GetType.Name & ".KeyLoadRequest", LogSeverity.info, 2, "Exit")
             Return False
         End Function
-        Public Function RequestCardSwipe(ByVal m_SwipeTimeOut As Integer) As Boolean
+        Public Function RequestCardSwipe(ByVal swipeTimeOut As Integer) As Boolean
             objLog.LogText(Me.GetType.Name & ".RequestCardSwipe", LogSeverity.info, 2, "Enter")
             Dim RtnVal As Boolean = False
             Select Case Device
                 Case DeviceType.ppdVerifone_Mx830, DeviceType.ppdVerifone_Mx850, DeviceType.ppdVerifone_MX870, DeviceType.ppdVerifone_MX860, DeviceType.ppdVerifone_Mx880, DeviceType.ppdVerifone_Mx760
-                    If m_SwipeTimeOut <> 0 Then
-                        objMx800Series.TimeOut = CStr(m_SwipeTimeOut)
+                    If swipeTimeOut <> 0 Then
+                        objMx800Series.TimeOut = CStr(swipeTimeOut)
                     Else
                         objMx800Series.TimeOut = CStr(10)
                     End If
@@ -1615,12 +1615,12 @@ Namespace SIM
                 Case DeviceType.ppdVerifone_SC5000_Interac, DeviceType.ppdVerifone_Vx810_Interac, DeviceType.ppdVerifone_Vx810_Duet_Interac
                     With SC5x
                         .Activate()
-                        .PromptForCardSwipe(CStr(m_SwipeTimeOut))
+                        .PromptForCardSwipe(CStr(swipeTimeOut))
                     End With
 
                 Case DeviceType.ppdVerifone_Vx700
-                    If m_SwipeTimeOut <> 0 Then
-                        objVx700.TimeOut = CStr(m_SwipeTimeOut)
+                    If swipeTimeOut <> 0 Then
+                        objVx700.TimeOut = CStr(swipeTimeOut)
                     Else
                         objVx700.TimeOut = CStr(10)
                     End If
@@ -1628,8 +1628,8 @@ Namespace SIM
                     RtnVal = ActivateMSR()
                 Case DeviceType.ppdVerifone_VSP200
 
-                    If m_SwipeTimeOut <> 0 Then
-                        objVSP200.TimeOut = CStr(m_SwipeTimeOut)
+                    If swipeTimeOut <> 0 Then
+                        objVSP200.TimeOut = CStr(swipeTimeOut)
                     Else
                         objVSP200.TimeOut = CStr(10)
                     End If
@@ -1645,16 +1645,16 @@ Namespace SIM
             objLog.LogText(Me.GetType.Name & ".RequestCardSwipe", LogSeverity.info, 2, "Exit")
             Return RtnVal
         End Function
-        Public Function RequestCustomerSignature(ByVal m_SignTimeOut As Integer, troutd As String) As Boolean
+        Public Function RequestCustomerSignature(ByVal signTimeOut As Integer, troutd As String) As Boolean
             objLog.LogText(Me.GetType.Name & ".RequestCustomerSignature", LogSeverity.info, 2, "Enter")
             Select Case Device
                 Case DeviceType.ppdVerifone_Mx830, DeviceType.ppdVerifone_Mx850, DeviceType.ppdVerifone_MX870, DeviceType.ppdVerifone_MX860, DeviceType.ppdVerifone_Mx880, DeviceType.ppdVerifone_Mx760
                     Dim res As New DeviceHandler.Result(False)
                     Dim timeoutValue As String = String.Empty
-                    If m_SignTimeOut <= 0 Then
+                    If signTimeOut <= 0 Then
                         timeoutValue = "30"
                     Else
-                        timeoutValue = m_SignTimeOut
+                        timeoutValue = signTimeOut
                     End If
 
                     objMx800Series.TimeOut = timeoutValue
@@ -2291,7 +2291,7 @@ Namespace SIM
             objLog.LogText(Me.GetType.Name & ".RequestYesNo810", LogSeverity.info, 2, "Exit")
             Return result
         End Function
-        Public Function RequestManualCardEntry(ByVal m_SwipeTimeOut As Integer) As Boolean
+        Public Function RequestManualCardEntry(ByVal swipeTimeOut As Integer) As Boolean
             objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Enter")
             Dim RtnVal As Boolean = False
             Select Case m_Device
@@ -2300,8 +2300,8 @@ Namespace SIM
                     objMx800Series.DeactivateMSR(Nothing)
 
                     If TypeOf objMx800Series Is DeviceHandler.IDataInputSupport Then
-                        If m_SwipeTimeOut <> 0 Then
-                            objMx800Series.TimeOut = CStr(m_SwipeTimeOut)
+                        If swipeTimeOut <> 0 Then
+                            objMx800Series.TimeOut = CStr(swipeTimeOut)
                         Else
                             objMx800Series.TimeOut = CStr(10)
                         End If
@@ -2334,8 +2334,8 @@ Namespace SIM
 
                 Case DeviceType.ppdVerifone_Vx700
                     If TypeOf objVx700 Is DeviceHandler.IDataInputSupport Then
-                        If m_SwipeTimeOut <> 0 Then
-                            objVx700.TimeOut = CStr(m_SwipeTimeOut)
+                        If swipeTimeOut <> 0 Then
+                            objVx700.TimeOut = CStr(swipeTimeOut)
                         Else
                             objVx700.TimeOut = CStr(10)
                         End If
@@ -2381,8 +2381,8 @@ Namespace SIM
                     objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Disabling MSR during manual card entry")
 
                     If TypeOf objVSP200 Is DeviceHandler.IDataInputSupport Then
-                        If m_SwipeTimeOut <> 0 Then
-                            objVSP200.TimeOut = CStr(m_SwipeTimeOut)
+                        If swipeTimeOut <> 0 Then
+                            objVSP200.TimeOut = CStr(swipeTimeOut)
                         Else
                             objVSP200.TimeOut = CStr(10)
                         End If
@@ -2603,12 +2603,12 @@ Namespace SIM
                     If Not .IsOpen Then .Open()
                     If discardBuffer Then .DiscardInBuffer()
                     WriteToPort(msg)
-                    Dim char2 As Integer
+                    Dim ch As Integer
                     Dim timeoutTime As DateTime = Now.AddSeconds(msgTimeout)
                     Do
                         Try
-                            char2 = .ReadChar()
-                            Select Case ChrW(char2)
+                            ch = .ReadChar()
+                            Select Case ChrW(ch)
                                 Case NAK
                                     result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_NAK
                                     Exit Do
@@ -3128,7 +3128,7 @@ Namespace SIM
         End Sub
         Function ParseData(ByVal strInString As String) As Boolean
             objLog.LogText("SP.ParseData", LogSeverity.info, 2, "Enter")
-            Dim lrcv As String
+            Dim reply As String
             Dim RtnVal As Boolean = False
 
             Try
@@ -3148,30 +3148,30 @@ Namespace SIM
                                 If Me.Device = DeviceType.ppdVerifone_SC5000 Or
                                    Me.Device = DeviceType.ppdVerifone_Vx810 Or
                                    m_Device = DeviceType.ppdVerifone_Vx810_Duet Then
-                                    lrcv = ACK
+                                    reply = ACK
                                 Else
                                     If format = STX Then
-                                        lrcv = SI
+                                        reply = SI
                                     Else
-                                        lrcv = SO
+                                        reply = SO
                                     End If
-                                    lrcv = StringUtils.AddLRC(lrcv)
+                                    reply = StringUtils.AddLRC(reply)
                                 End If
-                                WriteToPort(lrcv)
+                                WriteToPort(reply)
                             Else
                                 If Me.Device = DeviceType.ppdVerifone_SC5000 Or
                                     Me.Device = DeviceType.ppdVerifone_Vx810 Or
                                     m_Device = DeviceType.ppdVerifone_Vx810_Duet Then
-                                    lrcv = NAK
+                                    reply = NAK
                                 Else
                                     If format = STX Then
-                                        lrcv = SI
+                                        reply = SI
                                     Else
-                                        lrcv = SO
+                                        reply = SO
                                     End If
-                                    lrcv = StringUtils.AddLRC(lrcv)
+                                    reply = StringUtils.AddLRC(reply)
                                 End If
-                                WriteToPort(lrcv)
+                                WriteToPort(reply)
                             End If
 
                             regMatch = Regex.Match(unparsed, regMember)
