@@ -2343,7 +2343,7 @@ Namespace SIM
                         Dim result As DeviceHandler.Result
                         result = objVx700.GetManualAccount(Nothing)
                         If result.Result Then
-                            Card = CStr(result.ResultText)
+                            Card = result.ResultText
 
                         Else
                             If result.ResultStatus = DeviceHandler.Result.RStatus.TIMEOUT Then
@@ -2358,7 +2358,7 @@ Namespace SIM
                         End If
                         result = objVx700.GetManualExpDate(Nothing)
                         If result.Result Then
-                            Expdate = CStr(result.ResultText)
+                            Expdate = result.ResultText
 
                         Else
                             If result.ResultStatus = DeviceHandler.Result.RStatus.TIMEOUT Then
@@ -2553,19 +2553,19 @@ Namespace SIM
                                 message = message + .ReadExisting
                                 regPattern = STX & ".+" & ETX & "."
                                 If Regex.IsMatch(message, regPattern) Then
-                                    result.ResultText = message.ToString
+                                    result.ResultText = message
                                     result.Result = True
                                     result.ResultStatus = DeviceHandler.Result.RStatus.OK
                                     WriteToPort(ACK)
                                     Exit Do
                                 Else
                                     If message.Contains(NAK) Then
-                                        result.ResultText = message.ToString
+                                        result.ResultText = message
                                         result.Result = False
                                         result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_NAK
                                         Exit Do
                                     ElseIf message.Contains(EOT) Then
-                                        result.ResultText = message.ToString
+                                        result.ResultText = message
                                         result.Result = False
                                         result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_EOT
                                         Exit Do

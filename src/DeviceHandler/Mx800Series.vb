@@ -1922,7 +1922,7 @@ Friend Class Mx800Series
 
                                 Dim sigData As Byte() = Encoding.Default.GetBytes(data.Substring(0, byteCount))
 
-                                result.ResultText = respData.ToString
+                                result.ResultText = respData
                                 result.Result = True
                                 result.ResultStatus = Result.RStatus.OK
                                 result.ReturnValues = New Hashtable
@@ -2012,7 +2012,7 @@ Friend Class Mx800Series
                                 .Write(ACK)
                                 Dim sigData As Byte() = Encoding.Default.GetBytes(data.Substring(0, byteCount))
 
-                                result.ResultText = respData.ToString
+                                result.ResultText = respData
                                 result.Result = True
                                 result.ResultStatus = Result.RStatus.OK
                                 result.ReturnValues = New Hashtable
@@ -2071,7 +2071,7 @@ Friend Class Mx800Series
                         respData &= .ReadExisting(True)
 
                         If Regex.IsMatch(respData, SYN & ".+" & ETX) Then
-                            result.ResultText = respData.ToString
+                            result.ResultText = respData
                             result.Result = True
                             result.ResultStatus = Result.RStatus.OK
                             .Write(ACK, IPAddress, IPPort, timeout)
@@ -2080,7 +2080,7 @@ Friend Class Mx800Series
 
                         'NAK
                         If respData.Contains(NAK) Then
-                            result.ResultText = respData.ToString
+                            result.ResultText = respData
                             result.Result = False
                             result.ResultStatus = Result.RStatus.RECIEVED_NAK
                             Exit Do
@@ -2088,7 +2088,7 @@ Friend Class Mx800Series
 
                         'EOT cancel
                         If respData.Contains(EOT) Then
-                            result.ResultText = respData.ToString
+                            result.ResultText = respData
                             result.Result = False
                             result.ResultStatus = Result.RStatus.RECIEVED_EOT
                             Exit Do
@@ -2159,7 +2159,7 @@ Friend Class Mx800Series
                         respData &= .ReadExisting
 
                         If Regex.IsMatch(respData, SYN & ".+" & ETX) Then
-                            result.ResultText = respData.ToString
+                            result.ResultText = respData
                             result.Result = True
                             result.ResultStatus = Result.RStatus.OK
                             .Write(ACK)
@@ -2168,7 +2168,7 @@ Friend Class Mx800Series
 
                         'NAK
                         If respData.Contains(NAK) Then
-                            result.ResultText = respData.ToString
+                            result.ResultText = respData
                             result.Result = False
                             result.ResultStatus = Result.RStatus.RECIEVED_NAK
                             Exit Do
@@ -2176,7 +2176,7 @@ Friend Class Mx800Series
 
                         'EOT cancel
                         If respData.Contains(EOT) Then
-                            result.ResultText = respData.ToString
+                            result.ResultText = respData
                             result.Result = False
                             result.ResultStatus = Result.RStatus.RECIEVED_EOT
                             Exit Do
@@ -2468,7 +2468,7 @@ Friend Class Mx800Series
                             respData &= .ReadExisting
 
                             If Regex.IsMatch(respData, SYN & ".+" & ETX) Then
-                                result.ResultText = respData.ToString
+                                result.ResultText = respData
                                 result.Result = True
                                 result.ResultStatus = Result.RStatus.OK
                                 .Write(ACK)
@@ -2477,7 +2477,7 @@ Friend Class Mx800Series
 
                             'NAK
                             If respData.Contains(NAK) Then
-                                result.ResultText = respData.ToString
+                                result.ResultText = respData
                                 result.Result = False
                                 result.ResultStatus = Result.RStatus.RECIEVED_NAK
                                 Exit Do
@@ -2485,7 +2485,7 @@ Friend Class Mx800Series
 
                             'EOT cancel
                             If respData.Contains(EOT) Then
-                                result.ResultText = respData.ToString
+                                result.ResultText = respData
                                 result.Result = False
                                 result.ResultStatus = Result.RStatus.RECIEVED_EOT
                                 Exit Do
@@ -2557,7 +2557,7 @@ Friend Class Mx800Series
                             respData &= .ReadExisting(True)
 
                             If Regex.IsMatch(respData, SYN & ".+" & ETX) Then
-                                result.ResultText = respData.ToString
+                                result.ResultText = respData
                                 result.Result = True
                                 result.ResultStatus = Result.RStatus.OK
                                 .Write(ACK, IPAddress, IPPort, timeout)
@@ -2566,7 +2566,7 @@ Friend Class Mx800Series
 
                             'NAK
                             If respData.Contains(NAK) Then
-                                result.ResultText = respData.ToString
+                                result.ResultText = respData
                                 result.Result = False
                                 result.ResultStatus = Result.RStatus.RECIEVED_NAK
                                 Exit Do
@@ -2574,7 +2574,7 @@ Friend Class Mx800Series
 
                             'EOT cancel
                             If respData.Contains(EOT) Then
-                                result.ResultText = respData.ToString
+                                result.ResultText = respData
                                 result.Result = False
                                 result.ResultStatus = Result.RStatus.RECIEVED_EOT
                                 Exit Do

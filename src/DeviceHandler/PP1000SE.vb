@@ -610,18 +610,18 @@ Friend Class PP1000SE
 
 
                             If Regex.IsMatch(resultData, STX & ".+" & ETX & ".{1}") Then
-                                retVal.ResultText = resultData.ToString
+                                retVal.ResultText = resultData
                                 retVal.Result = True
                                 retVal.ResultStatus = Result.RStatus.OK
                                 .Write(ACK)
                                 Exit While
                             ElseIf resultData.Contains(NAK) Then
-                                retVal.ResultText = resultData.ToString
+                                retVal.ResultText = resultData
                                 retVal.Result = False
                                 retVal.ResultStatus = Result.RStatus.RECIEVED_NAK
                                 Exit While
                             ElseIf resultData.Contains(EOT) Then
-                                retVal.ResultText = resultData.ToString
+                                retVal.ResultText = resultData
                                 retVal.Result = False
                                 retVal.ResultStatus = Result.RStatus.RECIEVED_EOT
                                 Exit While

@@ -919,7 +919,7 @@ Namespace SIM.DeviceHandler
                                 If Regex.IsMatch(temp, "\x02.+\x03") Then
 
                                     'send ACK
-                                    res.ResultText = temp.ToString
+                                    res.ResultText = temp
                                     res.Result = True
                                     res.ResultStatus = Result.RStatus.OK
                                     .Write(ACK)
@@ -928,7 +928,7 @@ Namespace SIM.DeviceHandler
                                 ElseIf temp.Contains(NAK) Then
 
                                     'received NAK
-                                    res.ResultText = temp.ToString
+                                    res.ResultText = temp
                                     res.Result = False
                                     res.ResultStatus = Result.RStatus.RECIEVED_NAK
                                     Exit Do
@@ -936,7 +936,7 @@ Namespace SIM.DeviceHandler
                                 ElseIf temp.Contains(EOT) Then
 
                                     'received EOT
-                                    res.ResultText = temp.ToString
+                                    res.ResultText = temp
                                     res.Result = False
                                     res.ResultStatus = Result.RStatus.RECIEVED_EOT
                                     Exit Do

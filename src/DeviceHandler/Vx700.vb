@@ -1111,18 +1111,18 @@ Namespace SIM.DeviceHandler
                                 sReply &= .ReadExisting
 
                                 If Regex.IsMatch(sReply, "\x02.+\x03.{1}") Then
-                                    rReply.ResultText = sReply.ToString
+                                    rReply.ResultText = sReply
                                     rReply.Result = True
                                     rReply.ResultStatus = Result.RStatus.OK
                                     .Write(ACK) ' Send ACK 
                                     Exit Do
                                 ElseIf sReply.Contains(NAK) Then ' NAK
-                                    rReply.ResultText = sReply.ToString
+                                    rReply.ResultText = sReply
                                     rReply.Result = False
                                     rReply.ResultStatus = Result.RStatus.RECIEVED_NAK
                                     Exit Do
                                 ElseIf sReply.Contains(EOT) Then ' EOT
-                                    rReply.ResultText = sReply.ToString
+                                    rReply.ResultText = sReply
                                     rReply.Result = False
                                     rReply.ResultStatus = Result.RStatus.RECIEVED_EOT
                                     Exit Do
