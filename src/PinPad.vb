@@ -542,7 +542,7 @@ Namespace SIM
 
 
                     If b_cancelled Then
-                        g_ErrorCode = 34
+                        g_ErrorCode = Errors.Process_Cancelled_by_User
                         g_ErrorDesc = INFO_CUST_CANC
                         objLog.LogText(Me.GetType.Name & ".Process", LogSeverity.info, 2, "Transaction was cancelled")
                         Return False
@@ -861,7 +861,7 @@ Namespace SIM
                             Else
                                 Select Case res.ResultStatus
                                     Case DeviceHandler.Result.RStatus.RECIEVED_EOT
-                                        g_ErrorCode = 34
+                                        g_ErrorCode = Errors.Process_Cancelled_by_User
                                         g_ErrorDesc = INFO_CUST_CANC
                                         b_cancelled = True
                                         objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, "Customer hit cancel or clear button")
@@ -907,7 +907,7 @@ Namespace SIM
                             Else
                                 Select Case res.ResultStatus
                                     Case DeviceHandler.Result.RStatus.RECIEVED_EOT
-                                        g_ErrorCode = 34
+                                        g_ErrorCode = Errors.Process_Cancelled_by_User
                                         g_ErrorDesc = INFO_CUST_CANC
                                         b_cancelled = True
                                         objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, "Customer hit cancel or clear button")
@@ -950,7 +950,7 @@ Namespace SIM
                             Else
                                 Select Case res.ResultStatus
                                     Case DeviceHandler.Result.RStatus.RECIEVED_EOT
-                                        g_ErrorCode = 34
+                                        g_ErrorCode = Errors.Process_Cancelled_by_User
                                         g_ErrorDesc = INFO_CUST_CANC
                                         b_cancelled = True
                                         objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, "Customer hit cancel or clear button")
@@ -1008,7 +1008,7 @@ Namespace SIM
                                     If Len(ReplyString) > 0 Then
                                         Select Case Asc(ReplyString)
                                             Case Asc(EOT)
-                                                g_ErrorCode = 34
+                                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                                 g_ErrorDesc = INFO_CUST_CANC
                                                 b_cancelled = True
                                                 objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, "Customer hit cancel or clear button")
@@ -1230,7 +1230,7 @@ Namespace SIM
                     Return True
                 End If
                 If b_cancelled Then
-                    g_ErrorCode = 34
+                    g_ErrorCode = Errors.Process_Cancelled_by_User
                     g_ErrorDesc = INFO_CUST_CANC
                     Return False
                 End If
@@ -2319,7 +2319,7 @@ Namespace SIM
                                 g_ErrorCode = 20
                                 g_ErrorDesc = ERR_CARDENT_FAILED
                             ElseIf result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_EOT Then
-                                g_ErrorCode = 34
+                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                 g_ErrorDesc = INFO_CUST_CANC
                             End If
                             Return result.Result
@@ -2350,7 +2350,7 @@ Namespace SIM
                                 g_ErrorCode = 36
                                 g_ErrorDesc = ERR_ENTRY_TIMEOUT
                             ElseIf result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_EOT Then
-                                g_ErrorCode = 34
+                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                 g_ErrorDesc = INFO_CUST_CANC
                             End If
                             objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Exit")
@@ -2365,7 +2365,7 @@ Namespace SIM
                                 g_ErrorCode = 36
                                 g_ErrorDesc = ERR_ENTRY_TIMEOUT
                             ElseIf result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_EOT Then
-                                g_ErrorCode = 34
+                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                 g_ErrorDesc = INFO_CUST_CANC
                             End If
                             objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Exit")
@@ -2400,7 +2400,7 @@ Namespace SIM
                                 g_ErrorCode = 20
                                 g_ErrorDesc = ERR_CARDENT_FAILED
                             ElseIf result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_EOT Then
-                                g_ErrorCode = 34
+                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                 g_ErrorDesc = INFO_CUST_CANC
                             End If
                             objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Exit")
@@ -2463,7 +2463,7 @@ Namespace SIM
                                 g_ErrorDesc = ERR_CARDENT_FAILED
                                 objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.ErrorSeverity, 0, "Card Entry failed. NAK Recieved")
                             Case DeviceHandler.Result.RStatus.RECIEVED_EOT
-                                g_ErrorCode = 34
+                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                 g_ErrorDesc = INFO_CUST_CANC
                                 objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.warning, 1, "Customer hit cancel or clear button")
                             Case Else
@@ -2505,7 +2505,7 @@ Namespace SIM
                                     g_ErrorDesc = ERR_CARDENT_FAILED
                                     objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.ErrorSeverity, 0, "Exp Entry failed. NAK Recieved")
                                 Case DeviceHandler.Result.RStatus.RECIEVED_EOT
-                                    g_ErrorCode = 34
+                                    g_ErrorCode = Errors.Process_Cancelled_by_User
                                     g_ErrorDesc = INFO_CUST_CANC
                                     objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.warning, 1, "Customer hit cancel or clear button")
                                 Case Else
@@ -2693,7 +2693,7 @@ Namespace SIM
                             Select Case Asc(ReplyString)
                                 Case Asc(EOT)
                                     'The SC5000 set the cancel key
-                                    g_ErrorCode = 34
+                                    g_ErrorCode = Errors.Process_Cancelled_by_User
                                     g_ErrorDesc = INFO_CUST_CANC
                                     objLog.LogText(Me.GetType.Name & ".SC5kC", LogSeverity.warning, 1, "Customer hit cancel or clear button")
                                     'Cancel the pan entry
@@ -2823,7 +2823,7 @@ Namespace SIM
                             Select Case Asc(ReplyString)
                                 Case Asc(EOT)
                                     'The SC5000 set the cancel key
-                                    g_ErrorCode = 34
+                                    g_ErrorCode = Errors.Process_Cancelled_by_User
                                     g_ErrorDesc = INFO_CUST_CANC
                                     objLog.LogText(Me.GetType.Name & ".SC5kE", LogSeverity.warning, 1, "Customer hit cancel or clear button")
                                     'Cancel the pan entry
@@ -3122,7 +3122,7 @@ Namespace SIM
 
         End Sub
         Private Sub SP_ErrorReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialErrorReceivedEventArgs) Handles SP.ErrorReceived
-            g_ErrorCode = 27
+            g_ErrorCode = Errors.ERR_DEVICE_ERROR
             g_ErrorDesc = "Serial Port Error"
             objLog.LogText(Me.GetType.Name & ".SPErr", LogSeverity.ErrorSeverity, 0, g_ErrorDesc)
         End Sub
