@@ -1192,30 +1192,30 @@ Namespace SIM
             Dim TransConfirmTimeout As Date
 
             If TipFlag Then
-                tipVal = CStr(1)
+                tipVal = "1"
                 PromptCounter += 1
             Else
-                tipVal = CStr(0)
+                tipVal = "0"
             End If
 
             If CashbackFlag Then
-                cashbackVal = CStr(1)
+                cashbackVal = "1"
                 PromptCounter += 1
             Else
-                cashbackVal = CStr(0)
+                cashbackVal = "0"
             End If
 
             If SurchargeFlag Then
-                surchargeVal = CStr(1)
+                surchargeVal = "1"
                 PromptCounter += 1
             Else
-                surchargeVal = CStr(0)
+                surchargeVal = "0"
             End If
 
             If language = LanguageCode.English Then
-                languageVal = CStr(0)
+                languageVal = "0"
             Else
-                languageVal = CStr(1)
+                languageVal = "1"
             End If
 
             If PromptCounter = 0 Then PromptCounter = 1
@@ -1517,14 +1517,14 @@ Namespace SIM
             Dim timeoutAt As Date = Now.AddSeconds(118)
 
             If language = LanguageCode.English Then
-                languageVal = CStr(0)
+                languageVal = "0"
             Else
-                languageVal = CStr(1)
+                languageVal = "1"
             End If
 
             SC5x.Activate()
 
-            SC5x.InteracRequest(languageVal, transName, amount, card, macData, CStr(120))
+            SC5x.InteracRequest(languageVal, transName, amount, card, macData, "120")
 
             Do
                 If b_TransConfirmed = True Then
@@ -1595,7 +1595,7 @@ Namespace SIM
                     If swipeTimeOut <> 0 Then
                         objMx800Series.TimeOut = CStr(swipeTimeOut)
                     Else
-                        objMx800Series.TimeOut = CStr(10)
+                        objMx800Series.TimeOut = "10"
                     End If
 
                     objMx800Series.EnableManualRollOver = Not m_SupressManualEntryRollover
@@ -1622,7 +1622,7 @@ Namespace SIM
                     If swipeTimeOut <> 0 Then
                         objVx700.TimeOut = CStr(swipeTimeOut)
                     Else
-                        objVx700.TimeOut = CStr(10)
+                        objVx700.TimeOut = "10"
                     End If
 
                     RtnVal = ActivateMSR()
@@ -1631,7 +1631,7 @@ Namespace SIM
                     If swipeTimeOut <> 0 Then
                         objVSP200.TimeOut = CStr(swipeTimeOut)
                     Else
-                        objVSP200.TimeOut = CStr(10)
+                        objVSP200.TimeOut = "10"
                     End If
 
                     RtnVal = ActivateMSR()
@@ -2303,7 +2303,7 @@ Namespace SIM
                         If swipeTimeOut <> 0 Then
                             objMx800Series.TimeOut = CStr(swipeTimeOut)
                         Else
-                            objMx800Series.TimeOut = CStr(10)
+                            objMx800Series.TimeOut = "10"
                         End If
 
                         Dim result As DeviceHandler.Result
@@ -2337,7 +2337,7 @@ Namespace SIM
                         If swipeTimeOut <> 0 Then
                             objVx700.TimeOut = CStr(swipeTimeOut)
                         Else
-                            objVx700.TimeOut = CStr(10)
+                            objVx700.TimeOut = "10"
                         End If
 
                         Dim result As DeviceHandler.Result
@@ -2384,7 +2384,7 @@ Namespace SIM
                         If swipeTimeOut <> 0 Then
                             objVSP200.TimeOut = CStr(swipeTimeOut)
                         Else
-                            objVSP200.TimeOut = CStr(10)
+                            objVSP200.TimeOut = "10"
                         End If
 
                         Dim result As DeviceHandler.Result
