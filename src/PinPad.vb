@@ -542,7 +542,7 @@ Namespace SIM
 
 
                     If b_cancelled Then
-                        g_ErrorCode = 34
+                        g_ErrorCode = Errors.Process_Cancelled_by_User
                         g_ErrorDesc = INFO_CUST_CANC
                         objLog.LogText(Me.GetType.Name & ".Process", LogSeverity.info, 2, "Transaction was cancelled")
                         Return False
@@ -636,7 +636,7 @@ Namespace SIM
                         Else
                             objVSP200.TimeOut = CStr(CDbl(m_Timeout) * 1000)
                         End If
-                        RtnVal = objVSP200.Initialize.b
+                        RtnVal = objVSP200.Initialize.Result
 
                     Else
                         g_ErrorCode = 20
@@ -655,7 +655,7 @@ Namespace SIM
                         Else
                             objVx700.TimeOut = CStr(CDbl(m_Timeout) * 1000)
                         End If
-                        RtnVal = objVx700.Initialize.b
+                        RtnVal = objVx700.Initialize.Result
 
                     Else
                         g_ErrorCode = 20
@@ -674,7 +674,7 @@ Namespace SIM
                         Else
                             objPP1000SE.TimeOut = CStr(CDbl(m_Timeout) * 1000)
                         End If
-                        RtnVal = objPP1000SE.Initialize.b
+                        RtnVal = objPP1000SE.Initialize.Result
 
                     Else
                         g_ErrorCode = 20
@@ -719,7 +719,7 @@ Namespace SIM
 
                             If ReplyString.Length > 0 Then
                                 'Check for ack
-                                If Asc(ReplyString) = 6 Then
+                                If Asc(ReplyString) = Asc(ACK) Then
                                     'Pin pad is reset
                                     RtnVal = True
                                     objLog.LogText(Me.GetType.Name & ".Initialize", LogSeverity.warning, 1, "Pin pad initialized")
@@ -738,7 +738,7 @@ Namespace SIM
                                     Thread.Sleep(500)
                                     ReplyString = ExecuteCommand(HostString, 5) 'Note execute command takes timeout in seconds
                                     If ReplyString.Length > 0 Then
-                                        If Asc(ReplyString) = 6 Then
+                                        If Asc(ReplyString) = Asc(ACK) Then
                                             RtnVal = True
                                             objLog.LogText(Me.GetType.Name & ".Initialize", LogSeverity.info, 2, "Pin pad initialized")
                                         Else
@@ -790,7 +790,7 @@ Namespace SIM
                             End If
                         End With
 
-                        RtnVal = objMx800Series.Initialize.b
+                        RtnVal = objMx800Series.Initialize.Result
                     Else
                         g_ErrorCode = 20
                         g_ErrorDesc = "Device Error"
@@ -854,14 +854,14 @@ Namespace SIM
                             objMx800Series.TimeOut = pinTimeout
 
                             Dim res As DeviceHandler.Result = objMx800Series.GetPin(vals)
-                            If res.b Then
+                            If res.Result Then
                                 m_PinBlock = CStr(res.ReturnValues("PIN"))
                                 m_KSN = CStr(res.ReturnValues("KSN"))
-                                GotPin = res.b
+                                GotPin = res.Result
                             Else
                                 Select Case res.ResultStatus
                                     Case DeviceHandler.Result.RStatus.RECIEVED_EOT
-                                        g_ErrorCode = 34
+                                        g_ErrorCode = Errors.Process_Cancelled_by_User
                                         g_ErrorDesc = INFO_CUST_CANC
                                         b_cancelled = True
                                         objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, "Customer hit cancel or clear button")
@@ -891,10 +891,10 @@ Namespace SIM
                             objPP1000SE.TimeOut = "30000"
 
                             Dim res As DeviceHandler.Result = objPP1000SE.GetPin(vals)
-                            If res.b Then
-                                objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, res.b.ToString)
+                            If res.Result Then
+                                objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, res.Result.ToString)
                                 res = objPP1000SE.ParsePin(res.ResultText)
-                                If res.b Then
+                                If res.Result Then
                                     m_PinBlock = CStr(res.ReturnValues("PIN"))
                                     m_KSN = CStr(res.ReturnValues("KSN"))
                                 Else
@@ -903,11 +903,11 @@ Namespace SIM
                                     objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.ErrorSeverity, 0, "Pin entry failed")
                                     RaiseEvent PinError()
                                 End If
-                                GotPin = res.b
+                                GotPin = res.Result
                             Else
                                 Select Case res.ResultStatus
                                     Case DeviceHandler.Result.RStatus.RECIEVED_EOT
-                                        g_ErrorCode = 34
+                                        g_ErrorCode = Errors.Process_Cancelled_by_User
                                         g_ErrorDesc = INFO_CUST_CANC
                                         b_cancelled = True
                                         objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, "Customer hit cancel or clear button")
@@ -934,10 +934,10 @@ Namespace SIM
                             objVx700.TimeOut = "30"
 
                             Dim res As DeviceHandler.Result = objVx700.GetPin(vals)
-                            If res.b Then
-                                objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, res.b.ToString)
+                            If res.Result Then
+                                objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, res.Result.ToString)
                                 res = objVx700.ParsePin(res.ResultText)
-                                If res.b Then
+                                If res.Result Then
                                     m_PinBlock = CStr(res.ReturnValues("PIN"))
                                     m_KSN = CStr(res.ReturnValues("KSN"))
                                 Else
@@ -946,11 +946,11 @@ Namespace SIM
                                     objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.ErrorSeverity, 0, "Pin entry failed")
                                     RaiseEvent PinError()
                                 End If
-                                GotPin = res.b
+                                GotPin = res.Result
                             Else
                                 Select Case res.ResultStatus
                                     Case DeviceHandler.Result.RStatus.RECIEVED_EOT
-                                        g_ErrorCode = 34
+                                        g_ErrorCode = Errors.Process_Cancelled_by_User
                                         g_ErrorDesc = INFO_CUST_CANC
                                         b_cancelled = True
                                         objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, "Customer hit cancel or clear button")
@@ -1008,7 +1008,7 @@ Namespace SIM
                                     If Len(ReplyString) > 0 Then
                                         Select Case Asc(ReplyString)
                                             Case Asc(EOT)
-                                                g_ErrorCode = 34
+                                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                                 g_ErrorDesc = INFO_CUST_CANC
                                                 b_cancelled = True
                                                 objLog.LogText(Me.GetType.Name & ".GetPin", LogSeverity.warning, 1, "Customer hit cancel or clear button")
@@ -1171,7 +1171,7 @@ Namespace SIM
                             Sleep(500)
                             replystring = ExecuteCommand(HostString, 5)
                             If replystring.Length > 0 Then
-                                If Asc(replystring) = 6 Then
+                                If Asc(replystring) = Asc(ACK) Then
                                 Else
                                 End If
                             End If
@@ -1192,30 +1192,30 @@ Namespace SIM
             Dim TransConfirmTimeout As Date
 
             If TipFlag Then
-                tipVal = CStr(1)
+                tipVal = "1"
                 PromptCounter += 1
             Else
-                tipVal = CStr(0)
+                tipVal = "0"
             End If
 
             If CashbackFlag Then
-                cashbackVal = CStr(1)
+                cashbackVal = "1"
                 PromptCounter += 1
             Else
-                cashbackVal = CStr(0)
+                cashbackVal = "0"
             End If
 
             If SurchargeFlag Then
-                surchargeVal = CStr(1)
+                surchargeVal = "1"
                 PromptCounter += 1
             Else
-                surchargeVal = CStr(0)
+                surchargeVal = "0"
             End If
 
             If language = LanguageCode.English Then
-                languageVal = CStr(0)
+                languageVal = "0"
             Else
-                languageVal = CStr(1)
+                languageVal = "1"
             End If
 
             If PromptCounter = 0 Then PromptCounter = 1
@@ -1230,7 +1230,7 @@ Namespace SIM
                     Return True
                 End If
                 If b_cancelled Then
-                    g_ErrorCode = 34
+                    g_ErrorCode = Errors.Process_Cancelled_by_User
                     g_ErrorDesc = INFO_CUST_CANC
                     Return False
                 End If
@@ -1282,7 +1282,7 @@ Namespace SIM
 
                 Select Case m_Device
                     Case DeviceType.ppdVerifone_VSP200
-                        RtnVal = objVSP200.Reset().b
+                        RtnVal = objVSP200.Reset().Result
 
                     Case DeviceType.ppdVerifone_1000, DeviceType.ppdVerifone_2000, DeviceType.ppdVerifone_SC5000, DeviceType.ppdVerifone_Vx810, DeviceType.ppdVerifone_Vx810_Duet
                         With SP
@@ -1517,14 +1517,14 @@ Namespace SIM
             Dim timeoutAt As Date = Now.AddSeconds(118)
 
             If language = LanguageCode.English Then
-                languageVal = CStr(0)
+                languageVal = "0"
             Else
-                languageVal = CStr(1)
+                languageVal = "1"
             End If
 
             SC5x.Activate()
 
-            SC5x.InteracRequest(languageVal, transName, amount, card, macData, CStr(120))
+            SC5x.InteracRequest(languageVal, transName, amount, card, macData, "120")
 
             Do
                 If b_TransConfirmed = True Then
@@ -1587,15 +1587,15 @@ Namespace SIM
             objLog.LogText(Me.GetType.Name & ".KeyLoadRequest", LogSeverity.info, 2, "Exit")
             Return False
         End Function
-        Public Function RequestCardSwipe(ByVal m_SwipeTimeOut As Integer) As Boolean
+        Public Function RequestCardSwipe(ByVal swipeTimeOut As Integer) As Boolean
             objLog.LogText(Me.GetType.Name & ".RequestCardSwipe", LogSeverity.info, 2, "Enter")
             Dim RtnVal As Boolean = False
             Select Case Device
                 Case DeviceType.ppdVerifone_Mx830, DeviceType.ppdVerifone_Mx850, DeviceType.ppdVerifone_MX870, DeviceType.ppdVerifone_MX860, DeviceType.ppdVerifone_Mx880, DeviceType.ppdVerifone_Mx760
-                    If m_SwipeTimeOut <> 0 Then
-                        objMx800Series.TimeOut = CStr(m_SwipeTimeOut)
+                    If swipeTimeOut <> 0 Then
+                        objMx800Series.TimeOut = CStr(swipeTimeOut)
                     Else
-                        objMx800Series.TimeOut = CStr(10)
+                        objMx800Series.TimeOut = "10"
                     End If
 
                     objMx800Series.EnableManualRollOver = Not m_SupressManualEntryRollover
@@ -1615,23 +1615,23 @@ Namespace SIM
                 Case DeviceType.ppdVerifone_SC5000_Interac, DeviceType.ppdVerifone_Vx810_Interac, DeviceType.ppdVerifone_Vx810_Duet_Interac
                     With SC5x
                         .Activate()
-                        .PromptForCardSwipe(CStr(m_SwipeTimeOut))
+                        .PromptForCardSwipe(CStr(swipeTimeOut))
                     End With
 
                 Case DeviceType.ppdVerifone_Vx700
-                    If m_SwipeTimeOut <> 0 Then
-                        objVx700.TimeOut = CStr(m_SwipeTimeOut)
+                    If swipeTimeOut <> 0 Then
+                        objVx700.TimeOut = CStr(swipeTimeOut)
                     Else
-                        objVx700.TimeOut = CStr(10)
+                        objVx700.TimeOut = "10"
                     End If
 
                     RtnVal = ActivateMSR()
                 Case DeviceType.ppdVerifone_VSP200
 
-                    If m_SwipeTimeOut <> 0 Then
-                        objVSP200.TimeOut = CStr(m_SwipeTimeOut)
+                    If swipeTimeOut <> 0 Then
+                        objVSP200.TimeOut = CStr(swipeTimeOut)
                     Else
-                        objVSP200.TimeOut = CStr(10)
+                        objVSP200.TimeOut = "10"
                     End If
 
                     RtnVal = ActivateMSR()
@@ -1645,26 +1645,26 @@ Namespace SIM
             objLog.LogText(Me.GetType.Name & ".RequestCardSwipe", LogSeverity.info, 2, "Exit")
             Return RtnVal
         End Function
-        Public Function RequestCustomerSignature(ByVal m_SignTimeOut As Integer, troutd As String) As Boolean
+        Public Function RequestCustomerSignature(ByVal signTimeOut As Integer, troutd As String) As Boolean
             objLog.LogText(Me.GetType.Name & ".RequestCustomerSignature", LogSeverity.info, 2, "Enter")
             Select Case Device
                 Case DeviceType.ppdVerifone_Mx830, DeviceType.ppdVerifone_Mx850, DeviceType.ppdVerifone_MX870, DeviceType.ppdVerifone_MX860, DeviceType.ppdVerifone_Mx880, DeviceType.ppdVerifone_Mx760
                     Dim res As New DeviceHandler.Result(False)
                     Dim timeoutValue As String = String.Empty
-                    If m_SignTimeOut <= 0 Then
+                    If signTimeOut <= 0 Then
                         timeoutValue = "30"
                     Else
-                        timeoutValue = m_SignTimeOut
+                        timeoutValue = signTimeOut
                     End If
 
                     objMx800Series.TimeOut = timeoutValue
 
                     res = objMx800Series.GetSignature(Nothing)
-                    If res.b Then
+                    If res.Result Then
                         M_SignatureData = res.ResultText
                     End If
 
-                    Return res.b
+                    Return res.Result
 
                 Case DeviceType.ppdVerifone_Vx810, DeviceType.ppdVerifone_Vx810_Duet
 
@@ -1703,13 +1703,13 @@ Namespace SIM
             Try
                 Select Case m_Device
                     Case DeviceType.ppdVerifone_Vx700
-                        RtnVal = objVx700.ActivateMSR(Nothing).b
+                        RtnVal = objVx700.ActivateMSR(Nothing).Result
                     Case DeviceType.ppdVerifone_VSP200
-                        RtnVal = objVSP200.ActivateMSR(Nothing).b
+                        RtnVal = objVSP200.ActivateMSR(Nothing).Result
                     Case DeviceType.ppdVerifone_Mx880, DeviceType.ppdVerifone_Mx830, DeviceType.ppdVerifone_Mx850, DeviceType.ppdVerifone_MX870, DeviceType.ppdVerifone_MX860, DeviceType.ppdVerifone_Mx760
                         Dim input As New Collections.Hashtable
                         input.Add("RESET_ATTEMPT_COUNT", Nothing)
-                        RtnVal = objMx800Series.ActivateMSR(input).b
+                        RtnVal = objMx800Series.ActivateMSR(input).Result
                 End Select
             Catch ex As Exception
                 objLog.LogText(Me.GetType.Name & ".ActivateMSR()", LogSeverity.ErrorSeverity, 0, ex.Message)
@@ -1735,7 +1735,7 @@ Namespace SIM
                             inputs.Add("PROMPT", "AMOUNT OK?")
                             inputs.Add("AMOUNT", amount)
                             res = objMx800Series.ConfirmAmount(inputs)
-                            Return res.b
+                            Return res.Result
                         Else
                             Return False
                         End If
@@ -1756,7 +1756,7 @@ Namespace SIM
                             inputs.Add("PROMPT", "AMOUNT OK?")
                             inputs.Add("AMOUNT", amount)
                             res = objPP1000SE.ConfirmAmount(inputs)
-                            Return res.b
+                            Return res.Result
                         Else
                             Return False
                         End If
@@ -2194,7 +2194,7 @@ Namespace SIM
                     cf_Cmd = StringUtils.AddLRC(STX & "Z501" & (CDbl(timeoutValue) / 1000).ToString & ETX)
                     timeRes = SendMessageWithReply(cf_Cmd, CInt(timeoutValue), True)
                     objLog.LogText(Me.GetType.Name & ".RequestCashBack810", LogSeverity.info, 2, "Request data: " & timeRes.ResultStatus.ToString)
-                    If timeRes.b Then
+                    If timeRes.Result Then
                         result = timeRes.ResultText
                         Dim regMatch As Match = Regex.Match(result, STX & "Z51(?<data>[^" & ETX & "]+)" & ETX)
                         objLog.LogText(Me.GetType.Name & ".RequestCashBack810", LogSeverity.info, 2, "Response OK: " & regMatch.Success.ToString)
@@ -2291,7 +2291,7 @@ Namespace SIM
             objLog.LogText(Me.GetType.Name & ".RequestYesNo810", LogSeverity.info, 2, "Exit")
             Return result
         End Function
-        Public Function RequestManualCardEntry(ByVal m_SwipeTimeOut As Integer) As Boolean
+        Public Function RequestManualCardEntry(ByVal swipeTimeOut As Integer) As Boolean
             objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Enter")
             Dim RtnVal As Boolean = False
             Select Case m_Device
@@ -2300,15 +2300,15 @@ Namespace SIM
                     objMx800Series.DeactivateMSR(Nothing)
 
                     If TypeOf objMx800Series Is DeviceHandler.IDataInputSupport Then
-                        If m_SwipeTimeOut <> 0 Then
-                            objMx800Series.TimeOut = CStr(m_SwipeTimeOut)
+                        If swipeTimeOut <> 0 Then
+                            objMx800Series.TimeOut = CStr(swipeTimeOut)
                         Else
-                            objMx800Series.TimeOut = CStr(10)
+                            objMx800Series.TimeOut = "10"
                         End If
 
                         Dim result As DeviceHandler.Result
                         result = objMx800Series.GetManualAccount(Nothing)
-                        If result.b Then
+                        If result.Result Then
                             Card = CStr(result.ReturnValues("ACCOUNT"))
                             Expdate = CStr(result.ReturnValues("EXPDATE"))
                         Else
@@ -2319,10 +2319,10 @@ Namespace SIM
                                 g_ErrorCode = 20
                                 g_ErrorDesc = ERR_CARDENT_FAILED
                             ElseIf result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_EOT Then
-                                g_ErrorCode = 34
+                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                 g_ErrorDesc = INFO_CUST_CANC
                             End If
-                            Return result.b
+                            Return result.Result
                         End If
 
                         Return True
@@ -2334,42 +2334,42 @@ Namespace SIM
 
                 Case DeviceType.ppdVerifone_Vx700
                     If TypeOf objVx700 Is DeviceHandler.IDataInputSupport Then
-                        If m_SwipeTimeOut <> 0 Then
-                            objVx700.TimeOut = CStr(m_SwipeTimeOut)
+                        If swipeTimeOut <> 0 Then
+                            objVx700.TimeOut = CStr(swipeTimeOut)
                         Else
-                            objVx700.TimeOut = CStr(10)
+                            objVx700.TimeOut = "10"
                         End If
 
                         Dim result As DeviceHandler.Result
                         result = objVx700.GetManualAccount(Nothing)
-                        If result.b Then
-                            Card = CStr(result.ResultText)
+                        If result.Result Then
+                            Card = result.ResultText
 
                         Else
                             If result.ResultStatus = DeviceHandler.Result.RStatus.TIMEOUT Then
                                 g_ErrorCode = 36
                                 g_ErrorDesc = ERR_ENTRY_TIMEOUT
                             ElseIf result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_EOT Then
-                                g_ErrorCode = 34
+                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                 g_ErrorDesc = INFO_CUST_CANC
                             End If
                             objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Exit")
-                            Return result.b
+                            Return result.Result
                         End If
                         result = objVx700.GetManualExpDate(Nothing)
-                        If result.b Then
-                            Expdate = CStr(result.ResultText)
+                        If result.Result Then
+                            Expdate = result.ResultText
 
                         Else
                             If result.ResultStatus = DeviceHandler.Result.RStatus.TIMEOUT Then
                                 g_ErrorCode = 36
                                 g_ErrorDesc = ERR_ENTRY_TIMEOUT
                             ElseIf result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_EOT Then
-                                g_ErrorCode = 34
+                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                 g_ErrorDesc = INFO_CUST_CANC
                             End If
                             objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Exit")
-                            Return result.b
+                            Return result.Result
                         End If
                         Return True
                     Else
@@ -2381,15 +2381,15 @@ Namespace SIM
                     objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Disabling MSR during manual card entry")
 
                     If TypeOf objVSP200 Is DeviceHandler.IDataInputSupport Then
-                        If m_SwipeTimeOut <> 0 Then
-                            objVSP200.TimeOut = CStr(m_SwipeTimeOut)
+                        If swipeTimeOut <> 0 Then
+                            objVSP200.TimeOut = CStr(swipeTimeOut)
                         Else
-                            objVSP200.TimeOut = CStr(10)
+                            objVSP200.TimeOut = "10"
                         End If
 
                         Dim result As DeviceHandler.Result
                         result = objVSP200.GetManualAccount(Nothing)
-                        If result.b Then
+                        If result.Result Then
                             Card = CStr(result.ReturnValues("ACCOUNT"))
                             Expdate = CStr(result.ReturnValues("EXP"))
                         Else
@@ -2400,11 +2400,11 @@ Namespace SIM
                                 g_ErrorCode = 20
                                 g_ErrorDesc = ERR_CARDENT_FAILED
                             ElseIf result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_EOT Then
-                                g_ErrorCode = 34
+                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                 g_ErrorDesc = INFO_CUST_CANC
                             End If
                             objLog.LogText(Me.GetType.Name & ".RequestManualCardEntry", LogSeverity.info, 2, "Exit")
-                            Return result.b
+                            Return result.Result
                         End If
 
                         Return True
@@ -2440,18 +2440,18 @@ Namespace SIM
                 SendSimpleMessage(HostString, 5, True) 'Get rid of any junk.
                 HostString = STX & "Z2" & [SUB] & "ENTER CARD" & ETX
                 HostString = StringUtils.AddLRC(HostString)
-                If SendSimpleMessage(HostString, 5, True).b Then
+                If SendSimpleMessage(HostString, 5, True).Result Then
                     HostString = STX & "Z500" & sc5_timeout.ToString("000") & ETX
                     HostString = StringUtils.AddLRC(HostString)
                     RtnVal = SendMessageWithReply(HostString, 60000, True)
 
-                    If RtnVal.b Then
+                    If RtnVal.Result Then
                         Dim regPattern As String = STX & "Z51(?<account>[\d]+)" & ETX & "."
                         If Regex.IsMatch(RtnVal.ResultText, regPattern) Then
                             Dim regMatch As Match = Regex.Match(RtnVal.ResultText, regPattern)
                             m_Card = regMatch.Groups("account").Value
                         Else
-                            RtnVal.b = False
+                            RtnVal.Result = False
                             g_ErrorCode = 29
                             g_ErrorDesc = ERR_CARDENT_FAILED
                             objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.ErrorSeverity, 0, "Card Entry failed. May have timeout")
@@ -2463,7 +2463,7 @@ Namespace SIM
                                 g_ErrorDesc = ERR_CARDENT_FAILED
                                 objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.ErrorSeverity, 0, "Card Entry failed. NAK Recieved")
                             Case DeviceHandler.Result.RStatus.RECIEVED_EOT
-                                g_ErrorCode = 34
+                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                 g_ErrorDesc = INFO_CUST_CANC
                                 objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.warning, 1, "Customer hit cancel or clear button")
                             Case Else
@@ -2480,15 +2480,15 @@ Namespace SIM
                     objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.info, 2, "Error sending prompt.")
                 End If
 
-                objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch (Account)", LogSeverity.info, 2, "Return.Result" & RtnVal.b)
-                If RtnVal.b Then
+                objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch (Account)", LogSeverity.info, 2, "Return.Result" & RtnVal.Result)
+                If RtnVal.Result Then
                     HostString = STX & "Z2" & [SUB] & "ENTER EXPIR DATE" & ETX
                     HostString = StringUtils.AddLRC(HostString)
-                    If SendSimpleMessage(HostString, 5, True).b Then
+                    If SendSimpleMessage(HostString, 5, True).Result Then
                         HostString = STX & "Z500" & sc5_timeout.ToString("000") & ETX
                         HostString = StringUtils.AddLRC(HostString)
                         RtnVal = SendMessageWithReply(HostString, 60000, True)
-                        If RtnVal.b Then
+                        If RtnVal.Result Then
                             Dim regPattern As String = STX & "Z51(?<expiration>[^" & ETX & "]+)" & ETX & "."
                             If Regex.IsMatch(RtnVal.ResultText, regPattern) Then
                                 Dim regMatch As Match = Regex.Match(RtnVal.ResultText, regPattern)
@@ -2505,7 +2505,7 @@ Namespace SIM
                                     g_ErrorDesc = ERR_CARDENT_FAILED
                                     objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.ErrorSeverity, 0, "Exp Entry failed. NAK Recieved")
                                 Case DeviceHandler.Result.RStatus.RECIEVED_EOT
-                                    g_ErrorCode = 34
+                                    g_ErrorCode = Errors.Process_Cancelled_by_User
                                     g_ErrorDesc = INFO_CUST_CANC
                                     objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.warning, 1, "Customer hit cancel or clear button")
                                 Case Else
@@ -2532,7 +2532,7 @@ Namespace SIM
                 b_DisableReceiveEvent = False
             End Try
             objLog.LogText(Me.GetType.Name & ".SC5K_CardEntry_Synch", LogSeverity.info, 2, "Exit")
-            Return RtnVal.b
+            Return RtnVal.Result
         End Function
         Private Function SendMessageWithReply(ByVal msg As String, ByVal msgTimeout As Integer, ByVal discardBuffer As Boolean) As DeviceHandler.Result
             objLog.LogText(Me.GetType.Name & ".SendMessageWithReply", LogSeverity.info, 2, "Enter")
@@ -2545,7 +2545,7 @@ Namespace SIM
                     If discardBuffer Then .DiscardInBuffer()
                     Dim msgResult As DeviceHandler.Result = SendSimpleMessage(msg, 5, False)
 
-                    If msgResult.b Then
+                    If msgResult.Result Then
                         Dim timeoutTime As DateTime = Now.AddSeconds((msgTimeout / 1000))
                         Dim regPattern As String
                         Do
@@ -2553,20 +2553,20 @@ Namespace SIM
                                 message = message + .ReadExisting
                                 regPattern = STX & ".+" & ETX & "."
                                 If Regex.IsMatch(message, regPattern) Then
-                                    result.ResultText = message.ToString
-                                    result.b = True
+                                    result.ResultText = message
+                                    result.Result = True
                                     result.ResultStatus = DeviceHandler.Result.RStatus.OK
                                     WriteToPort(ACK)
                                     Exit Do
                                 Else
                                     If message.Contains(NAK) Then
-                                        result.ResultText = message.ToString
-                                        result.b = False
+                                        result.ResultText = message
+                                        result.Result = False
                                         result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_NAK
                                         Exit Do
                                     ElseIf message.Contains(EOT) Then
-                                        result.ResultText = message.ToString
-                                        result.b = False
+                                        result.ResultText = message
+                                        result.Result = False
                                         result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_EOT
                                         Exit Do
                                     End If
@@ -2587,7 +2587,7 @@ Namespace SIM
             Catch ex As Exception
                 objLog.LogText(Me.GetType.Name & ".SendMessageWithReply", LogSeverity.ErrorSeverity, 0, ex.Message)
             End Try
-            objLog.LogText(Me.GetType.Name & ".SendMessageWithReply", LogSeverity.info, 2, "Return.Result: " & result.b)
+            objLog.LogText(Me.GetType.Name & ".SendMessageWithReply", LogSeverity.info, 2, "Return.Result: " & result.Result)
             objLog.LogText(Me.GetType.Name & ".SendMessageWithReply", LogSeverity.info, 2, "Exit")
 
             Return result
@@ -2603,18 +2603,18 @@ Namespace SIM
                     If Not .IsOpen Then .Open()
                     If discardBuffer Then .DiscardInBuffer()
                     WriteToPort(msg)
-                    Dim char2 As Integer
+                    Dim ch As Integer
                     Dim timeoutTime As DateTime = Now.AddSeconds(msgTimeout)
                     Do
                         Try
-                            char2 = .ReadChar()
-                            Select Case ChrW(char2)
+                            ch = .ReadChar()
+                            Select Case ChrW(ch)
                                 Case NAK
                                     result.ResultStatus = DeviceHandler.Result.RStatus.RECIEVED_NAK
                                     Exit Do
                                 Case ACK
                                     result.ResultStatus = DeviceHandler.Result.RStatus.OK
-                                    result.b = True
+                                    result.Result = True
                                     Exit Do
                             End Select
                         Catch ex As TimeoutException
@@ -2632,7 +2632,7 @@ Namespace SIM
             Catch ex As Exception
                 objLog.LogText(Me.GetType.Name & ".SendSimpleMessage", LogSeverity.ErrorSeverity, 0, ex.Message)
             End Try
-            objLog.LogText(Me.GetType.Name & ".SendSimpleMessage", LogSeverity.info, 2, "Return.Result: " & result.b)
+            objLog.LogText(Me.GetType.Name & ".SendSimpleMessage", LogSeverity.info, 2, "Return.Result: " & result.Result)
             objLog.LogText(Me.GetType.Name & ".SendSimpleMessage", LogSeverity.info, 2, "Exit")
             Return result
         End Function
@@ -2693,7 +2693,7 @@ Namespace SIM
                             Select Case Asc(ReplyString)
                                 Case Asc(EOT)
                                     'The SC5000 set the cancel key
-                                    g_ErrorCode = 34
+                                    g_ErrorCode = Errors.Process_Cancelled_by_User
                                     g_ErrorDesc = INFO_CUST_CANC
                                     objLog.LogText(Me.GetType.Name & ".SC5kC", LogSeverity.warning, 1, "Customer hit cancel or clear button")
                                     'Cancel the pan entry
@@ -2823,7 +2823,7 @@ Namespace SIM
                             Select Case Asc(ReplyString)
                                 Case Asc(EOT)
                                     'The SC5000 set the cancel key
-                                    g_ErrorCode = 34
+                                    g_ErrorCode = Errors.Process_Cancelled_by_User
                                     g_ErrorDesc = INFO_CUST_CANC
                                     objLog.LogText(Me.GetType.Name & ".SC5kE", LogSeverity.warning, 1, "Customer hit cancel or clear button")
                                     'Cancel the pan entry
@@ -3122,13 +3122,13 @@ Namespace SIM
 
         End Sub
         Private Sub SP_ErrorReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialErrorReceivedEventArgs) Handles SP.ErrorReceived
-            g_ErrorCode = 27
+            g_ErrorCode = Errors.ERR_DEVICE_ERROR
             g_ErrorDesc = "Serial Port Error"
             objLog.LogText(Me.GetType.Name & ".SPErr", LogSeverity.ErrorSeverity, 0, g_ErrorDesc)
         End Sub
         Function ParseData(ByVal strInString As String) As Boolean
             objLog.LogText("SP.ParseData", LogSeverity.info, 2, "Enter")
-            Dim lrcv As String
+            Dim reply As String
             Dim RtnVal As Boolean = False
 
             Try
@@ -3148,30 +3148,30 @@ Namespace SIM
                                 If Me.Device = DeviceType.ppdVerifone_SC5000 Or
                                    Me.Device = DeviceType.ppdVerifone_Vx810 Or
                                    m_Device = DeviceType.ppdVerifone_Vx810_Duet Then
-                                    lrcv = ACK
+                                    reply = ACK
                                 Else
                                     If format = STX Then
-                                        lrcv = SI
+                                        reply = SI
                                     Else
-                                        lrcv = SO
+                                        reply = SO
                                     End If
-                                    lrcv = StringUtils.AddLRC(lrcv)
+                                    reply = StringUtils.AddLRC(reply)
                                 End If
-                                WriteToPort(lrcv)
+                                WriteToPort(reply)
                             Else
                                 If Me.Device = DeviceType.ppdVerifone_SC5000 Or
                                     Me.Device = DeviceType.ppdVerifone_Vx810 Or
                                     m_Device = DeviceType.ppdVerifone_Vx810_Duet Then
-                                    lrcv = NAK
+                                    reply = NAK
                                 Else
                                     If format = STX Then
-                                        lrcv = SI
+                                        reply = SI
                                     Else
-                                        lrcv = SO
+                                        reply = SO
                                     End If
-                                    lrcv = StringUtils.AddLRC(lrcv)
+                                    reply = StringUtils.AddLRC(reply)
                                 End If
-                                WriteToPort(lrcv)
+                                WriteToPort(reply)
                             End If
 
                             regMatch = Regex.Match(unparsed, regMember)

@@ -53,7 +53,7 @@ Namespace SIM.DeviceHandler
 
         Private Delegate Function DeactivateMSRDelegate(ByVal ht As Hashtable) As Result
 
-        Private recDelegate As New DeactivateMSRDelegate(AddressOf DeactivateMSR)
+        Private _deactivateMSRDelegate As New DeactivateMSRDelegate(AddressOf DeactivateMSR)
 
         Private _cancelMsgLoop As Boolean = False
 
@@ -179,9 +179,9 @@ Namespace SIM.DeviceHandler
                         '*  Expiration date always returned. So don't waste prompt and don't
                         '*  ask for expdate.
                         tmpStrCmd = "" & _
-                                        ChrW(2) & _
+                                        STX & _
                                         "S160" & _
-                                        ChrW(3)
+                                        ETX
 
                         tmpStrCmd = AddLRC(tmpStrCmd)
 
@@ -191,12 +191,12 @@ Namespace SIM.DeviceHandler
 
                             res = SendMessageWithReply(tmpStrCmd, TimeOut, True)
 
-                            objLog.LogText("VSP200.GetManualData", 2, 2, "Attempt result: " & res.b)
+                            objLog.LogText("VSP200.GetManualData", 2, 2, "Attempt result: " & res.Result)
 
-                            If res.b Then
+                            If res.Result Then
 
                                 'send DAT and response msgs
-                                res.b = ParseManualDataRequest(res)
+                                res.Result = ParseManualDataRequest(res)
 
                                 'break from loop
                                 Exit While
@@ -276,9 +276,9 @@ Namespace SIM.DeviceHandler
                     'create message
                     msg = Nothing
                     msg = "" & _
-                          ChrW(2) & _
+                          STX & _
                           "11" & _
-                          ChrW(3)
+                          ETX
                     msg = AddLRC(msg)
 
                     'send ENQ until success or attempts expire
@@ -288,9 +288,9 @@ Namespace SIM.DeviceHandler
 
                         res = SendSimpleMessage(msg, 5, True)
 
-                        objLog.LogText("VSP200.Initialize", 2, 2, "Attempt result: " & res.b)
+                        objLog.LogText("VSP200.Initialize", 2, 2, "Attempt result: " & res.Result)
 
-                        If res.b Then Exit While
+                        If res.Result Then Exit While
                         attempts -= 1
 
                     End While
@@ -327,9 +327,9 @@ Namespace SIM.DeviceHandler
 
                         'build command
                         cmd = "" & _
-                            ChrW(2) & _
+                            STX & _
                             "S95" & _
-                            ChrW(3)
+                            ETX
                         cmd = AddLRC(cmd)
 
                         While attempts > 0
@@ -338,14 +338,14 @@ Namespace SIM.DeviceHandler
 
                             res = SendMessageWithReply(cmd, 5, True)
 
-                            objLog.LogText("VSP200.RequestDeviceID", 2, 2, "Attempt result: " & res.b)
+                            objLog.LogText("VSP200.RequestDeviceID", 2, 2, "Attempt result: " & res.Result)
 
-                            If res.b Then Exit While
+                            If res.Result Then Exit While
                             attempts -= 1
 
                         End While
 
-                        If res.b Then
+                        If res.Result Then
 
                             'build the pattern
                             Dim pattern As String = "" & _
@@ -360,7 +360,7 @@ Namespace SIM.DeviceHandler
                             If Regex.IsMatch(resMsg, pattern) Then
                                 res.ResultText = Regex.Match(resMsg, pattern).Groups("serialnum").ToString.Trim
                             Else
-                                res.b = False
+                                res.Result = False
                             End If
 
                         End If
@@ -432,9 +432,9 @@ Namespace SIM.DeviceHandler
                         _cancelMsgLoop = True
 
                         msg = "" & _
-                              ChrW(2) & _
+                              STX & _
                               "72" & _
-                              ChrW(3)
+                              ETX
                         msg = AddLRC(msg)
 
                         objLog.LogText("VSP200.Reset", 2, 2, "Attempting cancel request...")
@@ -446,9 +446,9 @@ Namespace SIM.DeviceHandler
 
                             res = SendSimpleMessage(msg, 2, True)
 
-                            objLog.LogText("VSP200.Reset", 2, 2, "Attempt result: " & res.b)
+                            objLog.LogText("VSP200.Reset", 2, 2, "Attempt result: " & res.Result)
 
-                            If res.b Then Exit While
+                            If res.Result Then Exit While
                             attempts -= 1
 
                         End While
@@ -535,9 +535,9 @@ Namespace SIM.DeviceHandler
 
                         'create command
                         msg = "" & _
-                                ChrW(2) & _
+                                STX & _
                                 "Q40" & _
-                                ChrW(3)
+                                ETX
 
                         msg = AddLRC(msg)
 
@@ -548,9 +548,9 @@ Namespace SIM.DeviceHandler
 
                             res = SendSimpleMessage(msg, 5, True)
 
-                            objLog.LogText("VSP200.ActivateMSR", 2, 2, "(MSR On)Attempt result: " & res.b)
+                            objLog.LogText("VSP200.ActivateMSR", 2, 2, "(MSR On)Attempt result: " & res.Result)
 
-                            If res.b Then Exit While
+                            If res.Result Then Exit While
 
                             attempts -= 1
 
@@ -561,9 +561,9 @@ Namespace SIM.DeviceHandler
                         If res.ResultStatus = Result.RStatus.OK Then
 
                             msg = "" & _
-                                    ChrW(2) & _
+                                    STX & _
                                     "Q1" & _
-                                    ChrW(3)
+                                    ETX
 
                             msg = AddLRC(msg)
 
@@ -574,9 +574,9 @@ Namespace SIM.DeviceHandler
 
                                 res = SendSimpleMessage(msg, 5, True)
 
-                                objLog.LogText("VSP200.ActivateMSR", 2, 2, "(Display msg)Attempt result: " & res.b)
+                                objLog.LogText("VSP200.ActivateMSR", 2, 2, "(Display msg)Attempt result: " & res.Result)
 
-                                If res.b Then Exit While
+                                If res.Result Then Exit While
                                 attempts -= 1
 
                             End While
@@ -629,9 +629,9 @@ Namespace SIM.DeviceHandler
 
                         'build command message
                         msg = "" & _
-                                ChrW(2) & _
+                                STX & _
                                 "S00" & _
-                                ChrW(3)
+                                ETX
                         msg = AddLRC(msg)
 
                         'send message until success or attempts are exceeded
@@ -641,9 +641,9 @@ Namespace SIM.DeviceHandler
 
                             res = SendSimpleMessage(msg, 5, True)
 
-                            objLog.LogText("VSP200.DeactivateMSR", 2, 2, "(MSR Cancel)Attempt result: " & res.b)
+                            objLog.LogText("VSP200.DeactivateMSR", 2, 2, "(MSR Cancel)Attempt result: " & res.Result)
 
-                            If res.b Then Exit While
+                            If res.Result Then Exit While
                             attempts -= 1
 
                         End While
@@ -674,14 +674,14 @@ Namespace SIM.DeviceHandler
             objLog.LogText("VSP200.ParseSwipe", 2, 2, "Enter")
 
             Dim sht As New Hashtable
-            Dim accountpattern As String
+            Dim responsePattern As String
             Dim trackpattern As String
             Dim cancelpattern As String = "\x04"
             Dim memberpattern As String = "[\x5E](?<member>[^\x5E]+)[\x5E]"
             Dim trackIIpatern As String = "\.(?<track>[\d=]+)"
 
             Try
-                accountpattern = "(?<format>[\x02\x0F]{1})" & _
+                responsePattern = "(?<format>[\x02\x0F]{1})" & _
                                  "(?<code>[\d]{2})" & _
                                  ".{1}" & _
                                  "(?<data>[^\x03\x0E]*)" & _
@@ -699,9 +699,9 @@ Namespace SIM.DeviceHandler
                                ")*" & _
                                ")"
 
-                If Regex.IsMatch(msg, accountpattern) Then
+                If Regex.IsMatch(msg, responsePattern) Then
 
-                    Dim matchObj As Match = Regex.Match(msg, accountpattern)
+                    Dim matchObj As Match = Regex.Match(msg, responsePattern)
 
                     If matchObj.Groups("code").Value.Equals("81") Then
 
@@ -751,13 +751,13 @@ Namespace SIM.DeviceHandler
                     ElseIf matchObj.Groups("code").Value.Equals("01") Then
 
                         'use track II pattern
-                        Dim matchObj2 As Match = Regex.Match(matchObj.Groups("data").Value, trackpattern)
+                        Dim trackMatch As Match = Regex.Match(matchObj.Groups("data").Value, trackpattern)
 
-                        If matchObj2.Success Then
+                        If trackMatch.Success Then
 
                             sht.Add("RESULT", "OK")  'set the value to OK
-                            sht.Add("TRACKII", IIf(matchObj2.Groups("track") Is Nothing, "", matchObj2.Groups("track").Value))
-                            sht.Add("ACCOUNT", IIf(matchObj2.Groups("account") Is Nothing, "", matchObj2.Groups("account").Value))
+                            sht.Add("TRACKII", IIf(trackMatch.Groups("track") Is Nothing, "", trackMatch.Groups("track").Value))
+                            sht.Add("ACCOUNT", IIf(trackMatch.Groups("account") Is Nothing, "", trackMatch.Groups("account").Value))
 
                         End If
 
@@ -801,7 +801,7 @@ Namespace SIM.DeviceHandler
                     If Not .IsOpen Then .Open()
                     If discardBuffer Then .DiscardInBuffer()
                     .Write(msg)
-                    res.b = True
+                    res.Result = True
 
                 End With
             Catch ex As Exception
@@ -842,16 +842,16 @@ Namespace SIM.DeviceHandler
                             rec = .ReadChar  'read the next character from the buffer
                             Select Case ChrW(rec)   'match the char so we can take appropriate action
 
-                                Case ChrW(21)
+                                Case NAK
 
                                     res.ResultStatus = Result.RStatus.RECIEVED_NAK
 
                                     Exit Do
 
-                                Case ChrW(6)
+                                Case ACK
 
                                     res.ResultStatus = Result.RStatus.OK
-                                    res.b = True
+                                    res.Result = True
                                     Exit Do
 
                             End Select
@@ -900,7 +900,7 @@ Namespace SIM.DeviceHandler
                     If discardBuffer Then .DiscardInBuffer() 'discard the in buffer
 
                     'send message and receive ACK
-                    If Not SendSimpleMessage(msg, 5, False).b Then
+                    If Not SendSimpleMessage(msg, 5, False).Result Then
                         '----- receiving ACK-----
 
                     Else
@@ -919,25 +919,25 @@ Namespace SIM.DeviceHandler
                                 If Regex.IsMatch(temp, "\x02.+\x03") Then
 
                                     'send ACK
-                                    res.ResultText = temp.ToString
-                                    res.b = True
+                                    res.ResultText = temp
+                                    res.Result = True
                                     res.ResultStatus = Result.RStatus.OK
-                                    .Write(ChrW(6))
+                                    .Write(ACK)
                                     Exit Do
 
-                                ElseIf temp.Contains(ChrW(21)) Then
+                                ElseIf temp.Contains(NAK) Then
 
                                     'received NAK
-                                    res.ResultText = temp.ToString
-                                    res.b = False
+                                    res.ResultText = temp
+                                    res.Result = False
                                     res.ResultStatus = Result.RStatus.RECIEVED_NAK
                                     Exit Do
 
-                                ElseIf temp.Contains(ChrW(4)) Then
+                                ElseIf temp.Contains(EOT) Then
 
                                     'received EOT
-                                    res.ResultText = temp.ToString
-                                    res.b = False
+                                    res.ResultText = temp
+                                    res.Result = False
                                     res.ResultStatus = Result.RStatus.RECIEVED_EOT
                                     Exit Do
 
@@ -1002,7 +1002,7 @@ Namespace SIM.DeviceHandler
                         Throw New TimeoutException("Serial read timeout. Timeout:" & TimeOut)
                     End If
 
-                Loop Until Regex.IsMatch(memData.ToString, "\x02.+\x03") Or memData.ToString.Equals(ChrW(4))
+                Loop Until Regex.IsMatch(memData.ToString, "\x02.+\x03") Or memData.ToString.Equals(EOT)
 
                 objLog.LogText("VSP200.SP_DataReceived", 2, 2, "Full data packet recieved")
 
@@ -1021,7 +1021,7 @@ Namespace SIM.DeviceHandler
             Dim swipeData As New Hashtable
 
             'send ack so that padid can receive another message after it has a received a msr track
-            SendMessage(ChrW(6), True)
+            SendMessage(ACK, True)
 
             objLog.LogText("VSP200.SP_DataReceived", 2, 2, "Parse swipe data")
 
@@ -1033,7 +1033,7 @@ Namespace SIM.DeviceHandler
                 objLog.LogText("VSP200.SP_DataReceived", 2, 2, "ht(result): " & swipeData("RESULT"))
 
                 'send instruction to stop blinking light
-                recDelegate.BeginInvoke(Nothing, Nothing, Nothing)
+                _deactivateMSRDelegate.BeginInvoke(Nothing, Nothing, Nothing)
 
                 If bgTimer.IsBusy Then
                     objLog.LogText("VSP200.SP_DataReceived", 2, 2, "CancelAsync")

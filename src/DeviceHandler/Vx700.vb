@@ -148,7 +148,7 @@ Namespace SIM.DeviceHandler
 
             rReply = SetDisplay(strDisplayText)
 
-            If rReply.b Then
+            If rReply.Result Then
 
                 Try
 
@@ -158,7 +158,7 @@ Namespace SIM.DeviceHandler
 
                             Dim strMsg As String = Nothing
 
-                            strMsg = Chr(2) & "Z500" & TimeOut.PadLeft(3, "0") & Chr(3)
+                            strMsg = STX & "Z500" & TimeOut.PadLeft(3, "0") & ETX
 
                             strMsg = StringUtils.AddLRC(strMsg)
 
@@ -168,9 +168,9 @@ Namespace SIM.DeviceHandler
 
                                 rReply = SendMessageWithReply(strMsg, CInt(TimeOut), True)
 
-                                objLog.LogText("Vx700.GetManualData", 2, 2, "Attempt result: " & rReply.b.ToString())
+                                objLog.LogText("Vx700.GetManualData", 2, 2, "Attempt result: " & rReply.Result.ToString())
 
-                                If rReply.b Then
+                                If rReply.Result Then
 
                                     strData = ParseDataRequest(rReply.ResultText)
 
@@ -178,7 +178,7 @@ Namespace SIM.DeviceHandler
 
                                         rReply.ResultStatus = Result.RStatus.TIMEOUT
 
-                                        rReply.b = False
+                                        rReply.Result = False
 
                                     Else
 
@@ -353,7 +353,7 @@ Namespace SIM.DeviceHandler
 
                     Dim strMsg As String = Nothing
 
-                    strMsg = Chr(2) & "11" & Chr(3)
+                    strMsg = STX & "11" & ETX
 
                     strMsg = StringUtils.AddLRC(strMsg)
 
@@ -363,9 +363,9 @@ Namespace SIM.DeviceHandler
 
                         rReply = SendSimpleMessage(strMsg, 5, True)
 
-                        objLog.LogText("Vx700.Initialize", 2, 2, "Attempt result: " & rReply.b.ToString())
+                        objLog.LogText("Vx700.Initialize", 2, 2, "Attempt result: " & rReply.Result.ToString())
 
-                        If rReply.b Then Exit Do
+                        If rReply.Result Then Exit Do
 
                         intAttempts -= 1
 
@@ -407,18 +407,18 @@ Namespace SIM.DeviceHandler
 
                         Dim strMsg As String = Nothing
 
-                        strMsg = Chr(2) & "S95" & Chr(3)
+                        strMsg = STX & "S95" & ETX
                         strMsg = StringUtils.AddLRC(strMsg)
 
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.RequestDeviceID", 2, 2, "Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendMessageWithReply(strMsg, 5, True)
-                            objLog.LogText("Vx700.RequestDeviceID", 2, 2, "Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.RequestDeviceID", 2, 2, "Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
 
-                        If rReply.b Then
+                        If rReply.Result Then
                             'Expected reply: <SOH><Ver><x><PTID><ACK><Dev Serial Num><ExtenedData><CR>(<PTRANNUM><AcquirerID><TransID><TroutD>)  
 
                             ' Use Regex to parse 
@@ -429,7 +429,7 @@ Namespace SIM.DeviceHandler
                             If Regex.IsMatch(strMsgRecd, strPattern) Then
                                 rReply.ResultText = Regex.Match(strMsgRecd, strPattern).Groups("serialnum").ToString().Trim()
                             Else
-                                rReply.b = False
+                                rReply.Result = False
 
                             End If
 
@@ -502,7 +502,7 @@ Namespace SIM.DeviceHandler
                     If .IsOpen Then
 
                         'Send cancel
-                        strMsg = Chr(2) & "S00" & Chr(3)
+                        strMsg = STX & "S00" & ETX
 
                         strMsg = StringUtils.AddLRC(strMsg)
 
@@ -514,16 +514,16 @@ Namespace SIM.DeviceHandler
 
                             rReply = SendSimpleMessage(strMsg, 2, True)
 
-                            objLog.LogText("Vx700.Reset", 2, 2, "Attempt result: " & rReply.b.ToString())
+                            objLog.LogText("Vx700.Reset", 2, 2, "Attempt result: " & rReply.Result.ToString())
 
-                            If rReply.b Then Exit Do
+                            If rReply.Result Then Exit Do
 
                             intAttempts -= 1
 
                         Loop
 
                         'Send query state request
-                        strMsg = Chr(2) & "S01" & Chr(3)
+                        strMsg = STX & "S01" & ETX
 
                         strMsg = StringUtils.AddLRC(strMsg)
 
@@ -535,9 +535,9 @@ Namespace SIM.DeviceHandler
 
                             rReply = SendSimpleMessage(strMsg, 2, True)
 
-                            objLog.LogText("Vx700.Reset", 2, 2, "Attempt result: " & rReply.b.ToString())
+                            objLog.LogText("Vx700.Reset", 2, 2, "Attempt result: " & rReply.Result.ToString())
 
-                            If rReply.b Then Exit Do
+                            If rReply.Result Then Exit Do
 
                             intAttempts -= 1
 
@@ -603,12 +603,12 @@ Namespace SIM.DeviceHandler
                             Throw New Exception(strErrMsg)
                         End If
 
-                        strMsg = Chr(2) & "Z62." & strAccount _
-                                & Chr(28) & "0412" _
-                                & "YPlease Enter Pin" & Chr(28) _
-                                & " " & Chr(28) _
+                        strMsg = STX & "Z62." & strAccount _
+                                & FS & "0412" _
+                                & "YPlease Enter Pin" & FS _
+                                & " " & FS _
                                 & "Processing..." _
-                                & Chr(3)
+                                & ETX
 
                         strMsg = StringUtils.AddLRC(strMsg)
 
@@ -616,8 +616,8 @@ Namespace SIM.DeviceHandler
                             objLog.LogText("Vx700.GetPin", 2, 2, "Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendMessageWithReply(strMsg, CInt(TimeOut), True)
 
-                            objLog.LogText("Vx700.GetPin", 2, 2, "Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.GetPin", 2, 2, "Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
                     Else
@@ -644,15 +644,15 @@ Namespace SIM.DeviceHandler
 
                 ' Sample Response: <ACK> <SOH> Ver <x> PTID <ACK> Device Serial Number <Extended Data> <CR>
                 '               (<PTRANSNUM> <ACQUIERERID> <TRANSID > <TROUTD>)? <STX>710(?<pindata>(?<ksn>[\w\d]{10,20})(?<pin>[\w\d]{16}))<ETX>
-                Dim strPatternPinResp As String = Chr(2) & "710(?<pindata>(?<ksn>[\w\d]{10,20})" _
-                            & "(?<pin>[\w\d]{16}))" & Chr(3)
+                Dim strPatternPinResp As String = STX & "710(?<pindata>(?<ksn>[\w\d]{10,20})" _
+                            & "(?<pin>[\w\d]{16}))" & ETX
 
                 Dim m As Match = Regex.Match(msg, strPatternPinResp)
 
                 If m IsNot Nothing AndAlso m.Success AndAlso m.Groups.Count >= 3 Then
                     ht.Add("KSN", m.Groups("ksn").Value)
                     ht.Add("PIN", m.Groups("pin").Value)
-                    rReply.b = True
+                    rReply.Result = True
                     rReply.ReturnValues = ht
                 End If
             Catch ex As Exception
@@ -689,13 +689,13 @@ Namespace SIM.DeviceHandler
                     If .IsOpen Then
 
                         'Sets display
-                        strMsg = Chr(2) & "Z2" & Chr(26) & displayString & Chr(3)
+                        strMsg = STX & "Z2" & [SUB] & displayString & ETX
                         strMsg = StringUtils.AddLRC(strMsg)
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.SetDisplay", 2, 2, "Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendSimpleMessage(strMsg, 5, True)
-                            objLog.LogText("Vx700.SetDisplay", 2, 2, "Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.SetDisplay", 2, 2, "Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
                     Else
@@ -747,7 +747,7 @@ Namespace SIM.DeviceHandler
         End Property
 
         Private Delegate Function DeactivateMSRDelegate(ByVal ht As Hashtable) As Result
-        Private recDelegate As New DeactivateMSRDelegate(AddressOf DeactivateMSR)
+        Private _deactivateMSRDelegate As New DeactivateMSRDelegate(AddressOf DeactivateMSR)
 
         ' Required by IMSRSupport.
         Friend Property MaxSwipeAttempts As Integer Implements IMSRSupport.MaxSwipeAttempts
@@ -778,27 +778,27 @@ Namespace SIM.DeviceHandler
                     If .IsOpen Then
 
                         ' Power on
-                        strMsg = Chr(2) & "Q40" & Chr(3)
+                        strMsg = STX & "Q40" & ETX
                         strMsg = StringUtils.AddLRC(strMsg)
 
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.ActivateMSR", 2, 2, "(Power On)Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendSimpleMessage(strMsg, 5, True)
-                            objLog.LogText("Vx700.ActivateMSR", 2, 2, "(Power On)Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.ActivateMSR", 2, 2, "(Power On)Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
 
                         ' MSR on
                         intAttempts = 2
-                        strMsg = Chr(2) & "S20000" & Chr(3)
+                        strMsg = STX & "S20000" & ETX
                         strMsg = StringUtils.AddLRC(strMsg)
 
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.ActivateMSR", 2, 2, "(MSR On)Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendSimpleMessage(strMsg, 5, True)
-                            objLog.LogText("Vx700.ActivateMSR", 2, 2, "(MSR On)Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.ActivateMSR", 2, 2, "(MSR On)Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
 
@@ -845,27 +845,27 @@ Namespace SIM.DeviceHandler
                     If .IsOpen Then
 
                         'MSR Cancel
-                        strMsg = Chr(2) & "S00" & Chr(3)
+                        strMsg = STX & "S00" & ETX
                         strMsg = StringUtils.AddLRC(strMsg)
 
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.DeactivateMSR", 2, 2, "(MSR Cancel)Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendSimpleMessage(strMsg, 5, True)
-                            objLog.LogText("Vx700.DeactivateMSR", 2, 2, "(MSR Cancel)Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.DeactivateMSR", 2, 2, "(MSR Cancel)Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
 
                         'MSR power off
                         intAttempts = 2
-                        strMsg = Chr(2) & "Q41" & Chr(3)
+                        strMsg = STX & "Q41" & ETX
                         strMsg = StringUtils.AddLRC(strMsg)
 
                         Do While intAttempts > 0
                             objLog.LogText("Vx700.DeactivateMSR", 2, 2, "(Power Off)Attempts Remaining:" & intAttempts.ToString())
                             rReply = SendSimpleMessage(strMsg, 5, True)
-                            objLog.LogText("Vx700.DeactivateMSR", 2, 2, "(Power Off)Attempt result: " & rReply.b.ToString())
-                            If rReply.b Then Exit Do
+                            objLog.LogText("Vx700.DeactivateMSR", 2, 2, "(Power Off)Attempt result: " & rReply.Result.ToString())
+                            If rReply.Result Then Exit Do
                             intAttempts -= 1
                         Loop
 
@@ -893,10 +893,10 @@ Namespace SIM.DeviceHandler
             objLog.LogText("Vx700.ParseSwipe", 2, 2, "Enter")
 
             Dim strMembershipPattern As String = "[\^](?<member>[^\^]+)[\^]"
-            Dim strTrackIIPattern As String = "(?<track>[;%][^?]+[?])"
+            Dim strTrackPattern As String = "(?<track>[;%][^?]+[?])"
             Dim strMSRCtrlRespPattern As String = "(?<resp>\x02(?<code>0[0-3])[;%].*\x03.{1})"
-            Dim strMSRCancelMsg As String = Chr(2) & "03" & Chr(3)
-            Dim strTrackII As String = ";(?<track>(?<account>[^=;]+)(?:=(?<year>[0-9]{2})(?<month>[0-9]{2})[^?]*)*)\?"
+            Dim strMSRCancelMsg As String = STX & "03" & ETX
+            Dim strTrackIIPattern As String = ";(?<track>(?<account>[^=;]+)(?:=(?<year>[0-9]{2})(?<month>[0-9]{2})[^?]*)*)\?"
 
             Dim ht As New Hashtable
 
@@ -919,7 +919,7 @@ Namespace SIM.DeviceHandler
                         ht.Add("RESULT", "OK")
 
 
-                        Dim mColl As MatchCollection = Regex.Matches(msg, strTrackIIPattern)
+                        Dim mColl As MatchCollection = Regex.Matches(msg, strTrackPattern)
 
                         For Each m As Match In mColl
                             ' There could be several tracks
@@ -937,7 +937,7 @@ Namespace SIM.DeviceHandler
 
                                     ' Process Track II data track
                                     Dim ctString As String = m.Groups("track").Value
-                                    Dim ctMatch As Match = Regex.Match(ctString, strTrackII)
+                                    Dim ctMatch As Match = Regex.Match(ctString, strTrackIIPattern)
 
                                     If ctMatch IsNot Nothing AndAlso ctMatch.Groups.Count > 0 Then
                                         ht.Add("TRACKII", IIf(ctMatch.Groups("track") Is Nothing, "", ctMatch.Groups("track").Value))
@@ -955,7 +955,7 @@ Namespace SIM.DeviceHandler
                     ElseIf RespMatch.Groups("code").Value.Equals("01") Then
 
 
-                        Dim ctMatch As Match = Regex.Match(msg, strTrackII)
+                        Dim ctMatch As Match = Regex.Match(msg, strTrackIIPattern)
 
                         If ctMatch.Success Then
 
@@ -1010,7 +1010,7 @@ Namespace SIM.DeviceHandler
                     If Not .IsOpen Then .Open()
                     If discardBuffer Then .DiscardInBuffer()
                     .Write(msg)
-                    rReply.b = True
+                    rReply.Result = True
                 End With
             Catch ex As Exception
                 objLog.LogText("Vx700.SendMessage", 0, 0, ex.Message)
@@ -1051,12 +1051,12 @@ Namespace SIM.DeviceHandler
                             Dim ch As Integer = .ReadChar
 
                             Select Case ChrW(ch)
-                                Case Chr(21) ' NAK
+                                Case NAK ' NAK
                                     rReply.ResultStatus = Result.RStatus.RECIEVED_NAK
                                     Exit Do
-                                Case Chr(6) ' ACK
+                                Case ACK ' ACK
                                     rReply.ResultStatus = Result.RStatus.OK
-                                    rReply.b = True
+                                    rReply.Result = True
                                     Exit Do
                             End Select
 
@@ -1102,7 +1102,7 @@ Namespace SIM.DeviceHandler
 
                     If discardBuffer Then .DiscardInBuffer()
 
-                    If SendSimpleMessage(msg, 5, False).b Then
+                    If SendSimpleMessage(msg, 5, False).Result Then
 
                         Dim dTimeOut As Date = Now.AddSeconds(timeout)
 
@@ -1111,19 +1111,19 @@ Namespace SIM.DeviceHandler
                                 sReply &= .ReadExisting
 
                                 If Regex.IsMatch(sReply, "\x02.+\x03.{1}") Then
-                                    rReply.ResultText = sReply.ToString
-                                    rReply.b = True
+                                    rReply.ResultText = sReply
+                                    rReply.Result = True
                                     rReply.ResultStatus = Result.RStatus.OK
-                                    .Write(Chr(6)) ' Send ACK 
+                                    .Write(ACK) ' Send ACK 
                                     Exit Do
-                                ElseIf sReply.Contains(Chr(21)) Then ' NAK
-                                    rReply.ResultText = sReply.ToString
-                                    rReply.b = False
+                                ElseIf sReply.Contains(NAK) Then ' NAK
+                                    rReply.ResultText = sReply
+                                    rReply.Result = False
                                     rReply.ResultStatus = Result.RStatus.RECIEVED_NAK
                                     Exit Do
-                                ElseIf sReply.Contains(Chr(&H4)) Then ' EOT
-                                    rReply.ResultText = sReply.ToString
-                                    rReply.b = False
+                                ElseIf sReply.Contains(EOT) Then ' EOT
+                                    rReply.ResultText = sReply
+                                    rReply.Result = False
                                     rReply.ResultStatus = Result.RStatus.RECIEVED_EOT
                                     Exit Do
                                 End If
@@ -1195,7 +1195,7 @@ Namespace SIM.DeviceHandler
             Dim stValue As New Hashtable
 
             ' Send ACK 
-            SendMessage(Chr(6), True)
+            SendMessage(ACK, True)
 
             'Signal Vx700 swipe event
             objLog.LogText("Vx700.SP_DataReceived", 2, 2, "Parse swipe data")
@@ -1203,7 +1203,7 @@ Namespace SIM.DeviceHandler
             If stValue IsNot Nothing Then
                 If stValue.Contains("RESULT") Then
                     objLog.LogText("Vx700.SP_DataReceived", 2, 2, "ht(result): " & stValue("RESULT"))
-                    recDelegate.BeginInvoke(Nothing, Nothing, Nothing)
+                    _deactivateMSRDelegate.BeginInvoke(Nothing, Nothing, Nothing)
                     If stValue.Item("RESULT") = "CANCEL" Then
                         ' Raise cancel event
                         objLog.LogText("Vx700.SP_DataReceived", 2, 2, "Raise cancel event")
