@@ -3030,7 +3030,6 @@ Class RitaAPI
         Dim r As System.Xml.XmlTextReader
         Dim sNode As String
 
-
         ' This is reset before the routing, so a settle or DCC parse also leaves IsDuplicate
         ' False.
         m_Resp_IsDuplicate = False
@@ -3661,7 +3660,6 @@ Class RitaAPI
 
         StrRead = New StringReader(XMLStream)
         XMLTextReader = New XmlTextReader(StrRead)
-
 
         Try
 
