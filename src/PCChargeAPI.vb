@@ -21,7 +21,7 @@ Namespace SIM
 ''' REFERENCE, BATCHNUM, GIFTCARDBALANCE ...). A key-load reply has COMMAND "CMD_MAC" and
 ''' INTERACDATA "TPK=..;TAK=..;MACBLOCK=..;MACDATA=..", which ParseOMCResponse splits.
 '''
-''' Action codes, as Charge sets them (Charge.5.vb:867-1098, Charge.8.vb:117-126, 433, 522):
+''' Action codes, as Charge sets them (Charge.Process.vb:867-1098, Charge.Interac.vb:117-126, 433, 522):
 '''   Credit  1 Sale, 2 Return, 3 Void, 4 Pre-Auth, 5 Post-Auth, 6 Void Return, 7 Void Post-Auth,
 '''           8 Commercial Sale, 9 Commercial Return, 10 Commercial Post-Auth, 13 Gratuity,
 '''           14 Sale with Gratuity

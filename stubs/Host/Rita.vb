@@ -458,7 +458,7 @@ Namespace SIMHost
             Report(t, If(why = "", "APPROVAL", why))
         End Sub
 
-        ' ---- Interac (Charge.8.vb): pending first leg, MAC_UPDATE, MAC_REVERSAL, KEY_LOAD ----
+        ' ---- Interac (Charge.Interac.vb): pending first leg, MAC_UPDATE, MAC_REVERSAL, KEY_LOAD ----
 
         ''' <summary>First leg of an Interac SALE, CREDIT or VOID (PAYMENT_TYPE DEBIT without PIN_BLOCK):
         ''' held as MAC_UPDATE_PENDING with MAC_DATA for the pad to MAC.</summary>
