@@ -21,13 +21,13 @@ Partial Public Class Charge
         objLog.LogText("Charge.Process", 2, 2, "Enter")
 
         Dim cardRDYTimer As Date
-        Dim myTrace As String = String.Empty
+        Dim response As String = String.Empty
         Dim xml As String = String.Empty
         Dim i As Integer
         Dim k As Integer
         Dim z As Integer
         Dim timestart As Date
-        Dim tt As Date
+        Dim sendStart As Date
 
         ' Every early Return below returns False. True is set only after a usable gateway reply is
         ' received.
@@ -1428,7 +1428,7 @@ CardReady:
 
             objLog.LogText("Process", 2, 2, "Going to send")
 
-            tt = Now
+            sendStart = Now
 
             If b_UseTIMPassthrough Then
                 ' The cap is applied after Comm.TIMAttempts was set from the uncapped value, so it
@@ -1441,18 +1441,18 @@ CardReady:
                 ' still sends once.
                 z = Math.Max(Val(m_TIMAttempts), 1) - 1
                 For i = 0 To z
-                    myTrace = Comm.Send(xml)
-                    If myTrace <> "0" Then
+                    response = Comm.Send(xml)
+                    If response <> "0" Then
                         Exit For
                     End If
                 Next
             Else
-                myTrace = Comm.Send(xml)
-                objLog.LogText("Charge.Process()", 2, 2, "Engine Transaction Time: " & (Now - tt).ToString)
+                response = Comm.Send(xml)
+                objLog.LogText("Charge.Process()", 2, 2, "Engine Transaction Time: " & (Now - sendStart).ToString)
             End If
 
             'Checks if Inet has failure or timed out, if URL Complete time out is eneabled.
-            If DoRetryURL(myTrace) Then
+            If DoRetryURL(response) Then
                 ' The cap is written back to the field, so it also holds for every later
                 ' transaction on this instance.
                 If m_URLAttempts > 5 Then
@@ -1475,8 +1475,8 @@ CardReady:
 
                         Comm.CommMethod = Communications.CommType.URL 'use primary URL once more
 
-                        myTrace = Comm.Send(xml)
-                        If myTrace = "0" Then
+                        response = Comm.Send(xml)
+                        If response = "0" Then
                             Continue For
                         Else
                             Exit For
@@ -1492,16 +1492,16 @@ CardReady:
                         If m_URLAttempts <= 1 Then Exit For
                         If k = 0 Or k = 2 Then
                             Comm.CommMethod = Communications.CommType.RetryURL
-                            myTrace = Comm.Send(xml)
-                            If myTrace = "0" Then
+                            response = Comm.Send(xml)
+                            If response = "0" Then
                                 Continue For
                             Else
                                 Exit For
                             End If
                         Else
                             Comm.CommMethod = Communications.CommType.URL
-                            myTrace = Comm.Send(xml)
-                            If myTrace = "0" Then
+                            response = Comm.Send(xml)
+                            If response = "0" Then
                                 Continue For
                             Else
                                 Exit For
@@ -1512,18 +1512,18 @@ CardReady:
             End If
 
             'Replys with true if the URL Fails and Enable dail backup is enabled
-            If DoDialBackup(myTrace) Then
+            If DoDialBackup(response) Then
                 ' Assigning m_CommType changes the field, not just this call. Later calls to
                 ' Process start from the DIAL case when configuring Comm.
                 Comm.CommMethod = Communications.CommType.DIAL
                 Me.m_CommType = CommType.DIAL
-                myTrace = Comm.Send(xml)
+                response = Comm.Send(xml)
             End If
 
             ' Comm.Send returns "0" on failure. Any other reply is accepted only if "RESPONSE" or
             ' "XML_REQUEST" appears at a position past the first character. An empty reply gives
             ' -1 for both and is rejected.
-            If myTrace = "0" Or (myTrace.IndexOf("RESPONSE") <= 0 And myTrace.IndexOf("XML_REQUEST") <= 0) Then
+            If response = "0" Or (response.IndexOf("RESPONSE") <= 0 And response.IndexOf("XML_REQUEST") <= 0) Then
                 If IsInitialized = True Then PinPad.ResetPinPad(m_DisplayString, 1)
                 objLog.LogText("Process", 0, 0, "Error Sending Transaction")
                 objLog.LogText("Process", 1, 1, "******************************Transaction Complete******************************")
@@ -1535,10 +1535,10 @@ CardReady:
             ' fails.
             Process = True
             ' The raw reply is kept before parsing, so it is still available when parsing fails.
-            m_XMLResponse = myTrace
+            m_XMLResponse = response
 
             If m_PaymentEngine = PaymentSoftware.PCCharge Then
-                If PCC.ParsePCCXML(myTrace) = False Then
+                If PCC.ParsePCCXML(response) = False Then
                     g_ErrorCode = PCC.ErrorCode
                     g_ErrorDesc = PCC.ErrorDescription
                     objLog.LogText("Process", 0, 0, "Error Parsing PCC Response")
@@ -1550,11 +1550,11 @@ CardReady:
                     End If
                 End If
             Else
-                If RiTA.ParseRitaXML(myTrace) = False Then
+                If RiTA.ParseRitaXML(response) = False Then
                     objLog.LogText("Process", 0, 0, "Error Parsing RiTA/IPC Response")
                     Process = False
                 Else
-                    myTrace = myTrace.Replace(Chr(0), "")
+                    response = response.Replace(Chr(0), "")
                     objLog.LogText("Process", 1, 1, "Response is parsed.  Transaction Complete")
                     If m_PromptForSigCap = True Then
                         PromptForSignature()
