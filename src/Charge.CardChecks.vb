@@ -266,7 +266,6 @@ Partial Public Class Charge
     Public Function GetCreditCardType(ByVal CardNumber As String) As String
 
         Dim strCardNumber As String
-        Dim strCT As String
 
         'Use the Global value for card number if none is passed
         'UPGRADE_WARNING: Couldn't resolve default property of object Len(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
@@ -280,10 +279,7 @@ Partial Public Class Charge
 
         ' GetIssuer returns mixed-case codes such as "Visa" and "Disc", so callers compare with
         ' UCase.
-        strCT = GetIssuer(strCardNumber)
-
-
-        Return (strCT)
+        Return GetIssuer(strCardNumber)
 
     End Function
 
