@@ -333,9 +333,9 @@ Partial Public Class Charge
 
         ' Stays False for any issuer not listed below, such as ENRT, ABC, CFNA or UnKn.
         ' VerifyCreditCard then rejects those numbers.
-        Dim x As Boolean
+        Dim validLength As Boolean
 
-        x = False
+        validLength = False
 
         'Get the Card Issuer, based on the first two digits of the card:
         strCardIssuer = GetCreditCardType(strCardNumber)
@@ -346,80 +346,80 @@ Partial Public Class Charge
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(strCardNumber). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If Len(Trim(strCardNumber)) = 13 Or Len(Trim(strCardNumber)) = 16 Then
-                x = True
+                validLength = True
             End If
 
         ElseIf UCase(strCardIssuer) = "MC" Then
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(strCardNumber). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If Len(Trim(strCardNumber)) = 16 Or Len(Trim(strCardNumber)) = 14 Or Len(Trim(strCardNumber)) = 20 Then
-                x = True
+                validLength = True
             End If
 
         ElseIf UCase(strCardIssuer) = "AMEX" Then
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(strCardNumber). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If Len(Trim(strCardNumber)) = 15 Then
-                x = True
+                validLength = True
             End If
 
         ElseIf UCase(strCardIssuer) = "DISC" Then
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(strCardNumber). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If Len(Trim(strCardNumber)) = 16 Then
-                x = True
+                validLength = True
             End If
 
         ElseIf UCase(strCardIssuer) = "DCCB" Then
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(strCardNumber). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If Len(Trim(strCardNumber)) = 14 Then
-                x = True
+                validLength = True
             End If
 
         ElseIf UCase(strCardIssuer) = "CBLN" Then
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(strCardNumber). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If Len(Trim(strCardNumber)) = 14 Then
-                x = True
+                validLength = True
             End If
 
 
         ElseIf UCase(strCardIssuer) = "JAL " Then
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(strCardNumber). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If Len(Trim(strCardNumber)) = 15 Then
-                x = True
+                validLength = True
             End If
 
         ElseIf UCase(strCardIssuer) = "JCB " Then
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(strCardNumber). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If Len(Trim(strCardNumber)) = 16 Then
-                x = True
+                validLength = True
             End If
 
         ElseIf UCase(strCardIssuer) = "VGER" Then
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(strCardNumber). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If Len(Trim(strCardNumber)) = 19 Then
-                x = True
+                validLength = True
             End If
         ElseIf UCase(strCardIssuer) = "WEX" Then
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(strCardNumber). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If Len(Trim(strCardNumber)) = 19 Then
-                x = True
+                validLength = True
             End If
         ElseIf UCase(strCardIssuer) = "FUEL" Then
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(strCardNumber). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If Len(Trim(strCardNumber)) = 17 Then
                 ' 17 is the only FUEL length accepted. VerifyCreditCard accepts FUEL numbers on
                 ' this check alone.
-                x = True
+                validLength = True
             End If
 
         ElseIf UCase(strCardIssuer) = "FLT1" Then
             'UPGRADE_WARNING: Couldn't resolve default property of object Len(strCardNumber). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If Len(Trim(strCardNumber)) = 19 Then
-                x = True
+                validLength = True
             End If
 
         End If
 
 
-        Return (x)
+        Return (validLength)
 
     End Function
 
