@@ -522,19 +522,19 @@ Partial Public Class Charge
 
     Public ReadOnly Property GetMember() As String
         Get
-            GetMember = CStr(m_Member)
+            GetMember = m_Member
         End Get
     End Property
 
     Private ReadOnly Property GetTrackData() As String
         Get
-            GetTrackData = CStr(m_Track)
+            GetTrackData = m_Track
         End Get
     End Property
 
     Public ReadOnly Property GetExpDate() As String
         Get
-            GetExpDate = CStr(m_Expdate)
+            GetExpDate = m_Expdate
         End Get
     End Property
 
@@ -542,10 +542,10 @@ Partial Public Class Charge
         Get
             ' The full number is returned only when Config reports VF brands and the card falls in
             ' an unmasked BIN range. Otherwise the caller gets MaskedCard's output.
-            If Config.isVFBrands() AndAlso Config.UnmaskedBinRange(CStr(m_Card)) Then
-                Return CStr(m_Card)
+            If Config.isVFBrands() AndAlso Config.UnmaskedBinRange(m_Card) Then
+                Return m_Card
             Else
-                Return MaskedCard(CStr(m_Card))
+                Return MaskedCard(m_Card)
             End If
         End Get
     End Property
