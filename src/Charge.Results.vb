@@ -560,8 +560,7 @@ Partial Public Class Charge
 
     Public ReadOnly Property GetXMLRequest() As String
         Get
-            Dim str As String = objLog.MaskRequest(m_XMLRequest)
-            Return (str)
+            Return objLog.MaskRequest(m_XMLRequest)
         End Get
     End Property
 
