@@ -99,17 +99,17 @@ Partial Public Class Charge
 
                     Dim PCCParams As PCChargeAPI = PCC
                     MACData = BuildMACdata()
-                    Dim Tempstring As String = String.Empty
+                    Dim displayAmount As String = String.Empty
 
                     ' getting a Behaviour of import output paramter DisplayAmount from the device
                     If DeviceDisplayAmount = String.Empty Then
-                        Tempstring = m_Amount
+                        displayAmount = m_Amount
                     Else
-                        Tempstring = DeviceDisplayAmount
+                        displayAmount = DeviceDisplayAmount
                     End If
 
                     'Send MACData to device and write MACBlock to output xml
-                    If Me.PinPad.PerformInteracRequest(CType(m_LanguageCode, PinPad.LanguageCode), CmdType, Tempstring, m_Card, MACData) Then
+                    If Me.PinPad.PerformInteracRequest(CType(m_LanguageCode, PinPad.LanguageCode), CmdType, displayAmount, m_Card, MACData) Then
                         objLog.LogText("ProCD", 2, 2, "Interac request to device was successful")
 
                         'Write PC*Charge variables to output xml
