@@ -572,7 +572,7 @@ Partial Public Class Charge
         objLog.LogText("CardSwipeError", 0, 0, "CardSwipeError Event Fired.")
         ' The error code and the read-error flag are set before Err is raised, so handlers see
         ' them.
-        g_ErrorCode = 27
+        g_ErrorCode = GEC_DEVICE_ERR
         g_ErrorDesc = ERR_CARD_READ_FAILED
         If IsInitialized Then PinPad.ResetPinPad(m_DisplayString, MxToneSet.TONESET_FAIL)
         b_SwipeReadError = True
