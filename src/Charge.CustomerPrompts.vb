@@ -133,7 +133,7 @@ Partial Public Class Charge
                         OrElse ReturnValue.Equals("CANCELED", StringComparison.OrdinalIgnoreCase) _
                         OrElse ReturnValue.Equals("UNKNOWN", StringComparison.OrdinalIgnoreCase) Then
                     If b_cancelled Then
-                        Globals.g_ErrorCode = 34
+                        Globals.g_ErrorCode = Errors.Process_Cancelled_by_User
                         Globals.g_ErrorDesc = INFO_CUST_CANC
                         If IsInitialized = True Then
                             PinPad.ResetPinPad(m_DisplayString, DisplayOptions.CenterDisplay)
@@ -171,7 +171,7 @@ Partial Public Class Charge
             ReturnValue = PinPad.RequestZIP
             If (Not String.IsNullOrEmpty(ReturnValue)) AndAlso ReturnValue.Equals("CANCELED", StringComparison.OrdinalIgnoreCase) Then
                 'Customer cancelled the transaction
-                Globals.g_ErrorCode = 34
+                Globals.g_ErrorCode = Errors.Process_Cancelled_by_User
                 Globals.g_ErrorDesc = INFO_CUST_CANC
                 If IsInitialized = True Then
                     PinPad.ResetPinPad(m_DisplayString, DisplayOptions.CenterDisplay)
@@ -202,7 +202,7 @@ Partial Public Class Charge
             ReturnValue = PinPad.RequestCVV
             If (Not String.IsNullOrEmpty(ReturnValue)) AndAlso ReturnValue.Equals("CANCELED", StringComparison.OrdinalIgnoreCase) Then
                 'Customer cancelled the transaction
-                Globals.g_ErrorCode = 34
+                Globals.g_ErrorCode = Errors.Process_Cancelled_by_User
                 Globals.g_ErrorDesc = INFO_CUST_CANC
                 If IsInitialized = True Then
                     PinPad.ResetPinPad(m_DisplayString, DisplayOptions.CenterDisplay)
@@ -234,7 +234,7 @@ Partial Public Class Charge
                 m_CustomerCashBack = PinPad.RequestCashBack(m_CashbackLimit, m_PredefinedCB)
                 If (Not String.IsNullOrEmpty(m_CustomerCashBack)) AndAlso m_CustomerCashBack.Equals("CANCELED", StringComparison.OrdinalIgnoreCase) Then
                     'Customer cancelled the transaction
-                    Globals.g_ErrorCode = 34
+                    Globals.g_ErrorCode = Errors.Process_Cancelled_by_User
                     Globals.g_ErrorDesc = INFO_CUST_CANC
                     If IsInitialized = True Then
                         PinPad.ResetPinPad(m_DisplayString, DisplayOptions.CenterDisplay)
@@ -274,7 +274,7 @@ Partial Public Class Charge
                 ' A rejected amount ends the step with code 34 and a warning on the pad.
                 If PinPad.RequestAmountConfirmation(Amounttoshow) = False Then
                     'Customer rejected the amount
-                    Globals.g_ErrorCode = 34
+                    Globals.g_ErrorCode = Errors.Process_Cancelled_by_User
                     Globals.g_ErrorDesc = "Customer rejected the transaction amount"
                     objLog.LogText("Charge.PCI", LogLevels.Error, DebugLevels.Major, _
                     "Error Event Fired.  Error: " & Globals.g_ErrorCode & ", ErrorDesc: " & Globals.g_ErrorDesc)
@@ -464,7 +464,7 @@ Partial Public Class Charge
         m_Command = Command.Credit_Void
         ' Code 34 is set whether or not the void succeeds, and only the description differs. Err
         ' is raised in both cases.
-        Globals.g_ErrorCode = 34
+        Globals.g_ErrorCode = Errors.Process_Cancelled_by_User
         If Not Process() Then
             Globals.g_ErrorDesc = "The customer hit the cancel button on the device or the device timeout occured waiting for a signature.  " & _
                     "An void was issued for TroutD " & troutd & " but the reversal failed.  Please issue a reversal or void on this transaction"
@@ -522,7 +522,7 @@ Partial Public Class Charge
             ' It then overrides a True result from ConfirmTransData.
             If .GetSurchargeFlag = "0" And PromptForSurchargeConfirmation Then
                 'Customer rejected the surcharge
-                Globals.g_ErrorCode = 34
+                Globals.g_ErrorCode = Errors.Process_Cancelled_by_User
                 Globals.g_ErrorDesc = "Customer rejected the surcharge amount"
                 objLog.LogText("Charge.ProCC", LogLevels.Error, DebugLevels.Major, _
                 "Error Event Fired.  Error: " & Globals.g_ErrorCode & ", ErrorDesc: " & Globals.g_ErrorDesc)

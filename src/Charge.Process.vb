@@ -457,7 +457,7 @@ Partial Public Class Charge
             ' Cancellation is checked again before each stage that would touch the device or the
             ' network. Each check resets the pad and returns False with error 34.
             If b_cancelled Then
-                g_ErrorCode = 34
+                g_ErrorCode = Errors.Process_Cancelled_by_User
                 g_ErrorDesc = INFO_CUST_CANC
                 If IsInitialized = True Then PinPad.ResetPinPad(m_DisplayString, 1)
                 objLog.LogText("Process", 1, 1, "Transaction was cancelled")
@@ -624,7 +624,7 @@ CardReady:
                         Do While Not b_CardSwiped
 
                             If b_cancelled Then
-                                g_ErrorCode = 34
+                                g_ErrorCode = Errors.Process_Cancelled_by_User
                                 g_ErrorDesc = INFO_CUST_CANC
                                 If IsInitialized = True Then PinPad.ResetPinPad(m_DisplayString, 1)
                                 objLog.LogText("Process", 1, 1, "Transaction was cancelled")
@@ -725,7 +725,7 @@ CardReady:
             End Select
 
             If b_cancelled Then
-                g_ErrorCode = 34
+                g_ErrorCode = Errors.Process_Cancelled_by_User
                 g_ErrorDesc = INFO_CUST_CANC
                 If IsInitialized = True Then PinPad.ResetPinPad(m_DisplayString, 1)
                 objLog.LogText("Process", 1, 1, "Transaction was cancelled")
@@ -823,7 +823,7 @@ CardReady:
                 End Select
 
                 If b_cancelled Then
-                    g_ErrorCode = 34
+                    g_ErrorCode = Errors.Process_Cancelled_by_User
                     g_ErrorDesc = INFO_CUST_CANC
                     If IsInitialized = True Then PinPad.ResetPinPad(m_DisplayString, 1)
                     objLog.LogText("Process", 1, 1, "Transaction was cancelled")
@@ -1417,7 +1417,7 @@ CardReady:
             End With
 
             If b_cancelled Then
-                g_ErrorCode = 34
+                g_ErrorCode = Errors.Process_Cancelled_by_User
                 g_ErrorDesc = INFO_CUST_CANC
                 If IsInitialized = True Then PinPad.ResetPinPad(m_DisplayString, 1)
                 objLog.LogText("Process", 1, 1, "Transaction was cancelled")

@@ -84,7 +84,7 @@ Partial Public Class Charge
             ' sending or retries does not stop them. Nothing in this method clears the flag.
             If b_cancelled Then
                 'Charge has been cancelled.  Abort
-                g_ErrorCode = 34
+                g_ErrorCode = Errors.Process_Cancelled_by_User
                 g_ErrorDesc = INFO_CUST_CANC
                 objLog.LogText("Process", 1, 1, "Transaction was cancelled")
                 objLog.LogText("Process", 1, 1, "******************************Transaction Complete******************************")
@@ -300,7 +300,7 @@ Partial Public Class Charge
 
             If b_cancelled Then
                 'Charge has been cancelled.  Abort
-                g_ErrorCode = 34
+                g_ErrorCode = Errors.Process_Cancelled_by_User
                 g_ErrorDesc = INFO_CUST_CANC
                 objLog.LogText("Charge.ProcessConnectRequest", 2, 2, "Transaction was cancelled")
                 ' Exit Try skips the send but still runs Finally, and the method returns False.
