@@ -490,13 +490,12 @@ Partial Public Class Charge
     End Property
 
     ''' <summary>
-    ''' Shares storage with LoggingLevel. Convert.ToInt32 on an Integer returns the same value, so
-    ''' both properties always read and write the same number. For example, setting
-    ''' LoggingLevelInt32 = 3 makes LoggingLevel read 3.
+    ''' Shares storage with LoggingLevel, so both properties always read and write the same
+    ''' number. For example, setting LoggingLevelInt32 = 3 makes LoggingLevel read 3.
     ''' </summary>
     Public Property LoggingLevelInt32() As Integer
         Get
-            Return Convert.ToInt32(LoggingLevel)
+            Return LoggingLevel
         End Get
         Set(ByVal value As Integer)
             LoggingLevel = value
@@ -513,12 +512,12 @@ Partial Public Class Charge
     End Property
 
     ''' <summary>
-    ''' Shares storage with MaxLogSize. The conversion is an identity on Integer, so setting
-    ''' MaxLogSizeInt32 = 500 makes MaxLogSize read 500, and the reverse also holds.
+    ''' Shares storage with MaxLogSize, so setting MaxLogSizeInt32 = 500 makes MaxLogSize read
+    ''' 500, and the reverse also holds.
     ''' </summary>
     Public Property MaxLogSizeInt32() As Integer
         Get
-            Return Convert.ToInt32(MaxLogSize)
+            Return MaxLogSize
         End Get
         Set(ByVal value As Integer)
             MaxLogSize = value
